@@ -18,12 +18,12 @@ Sub Alpha2Num(ByVal num_case As String, ByRef c_dep As Integer, ByRef c_arr As I
 End Sub
 'Return a game position to the previous step
 Sub Retour_Arriere()
-    Dim position_copie(300) As Long
+    Dim position_copie(hist_bitboard.Length - 1) As Long
     Dim hist_copie() As String
     Dim A As Integer, B As Integer, coup As Integer, joueur As Integer
     Dim C_Comp As Integer = Comp, C_Comp_Tour As Integer = Comp_Tour
 '13.1 Récupérer le contenu de la partie avant les moves non-joués
-    ReDim hist_copie(300)
+    ReDim hist_copie(history.Length - 1)
     history.CopyTo(hist_copie, 0)
     hist_bitboard.CopyTo(position_copie, 0)
 '13.2 Revenir à une position initiale connue

@@ -329,7 +329,7 @@ Public Module Search
     ''' QuiJoue = 1 selects Position_Roi_Ordi, anything else Position_Roi_Adver, and colours follow
     ''' Comp.
     ''' </summary>
-    Private Function Echecs(ByVal QuiJoue As Integer) As Integer
+    Friend Function Echecs(ByVal QuiJoue As Integer) As Integer
 
         Dim w As Integer
         Dim i_Dep As Integer

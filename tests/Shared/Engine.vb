@@ -24,7 +24,8 @@ Friend Module Engine
         Next
         If Cfg IsNot Nothing Then File.WriteAllText(Path.Combine(Dir, "Milady.cfg"), Cfg)
 
-        Dim Info As New ProcessStartInfo("mono", "Milady.exe")
+        Dim Exe As String = If(File.Exists(Path.Combine(Dir, "Milady325.exe")), "Milady325.exe", "Milady.exe")
+        Dim Info As New ProcessStartInfo("mono", Exe)
         Info.WorkingDirectory = Dir
         Info.UseShellExecute = False
         Info.RedirectStandardInput = True
