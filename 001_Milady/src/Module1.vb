@@ -880,5 +880,6 @@ CommanceBlancs:
         Table.Coeff_Developpement = CByte(Chaine)
         Chaine = Mid(LineInput(4), 21, 1)
         Table.Coeff_SecuriteRoi = CByte(Chaine)
+        FileClose(4)
     End Sub
 End Module

@@ -37,6 +37,8 @@ Sub Retour_Arriere()
     joueur = 1
     For coup = 1 To i_bouc
         Alpha2Num(history(coup), B, A)
+        ' A pawn going aside onto an empty square takes en passant the pawn beside it.
+        If Math.Abs(position(B)) = 100 AndAlso position(A) = 0 AndAlso (A - B) Mod 10 <> 0 Then position(A - 10 * Math.Sign(A - B)) = 0
         If joueur = Comp Then ' --> si le player est un ordi
             ' A rook leaving its corner square removes castling on that side only.
             If position(B) * Comp = 500 Then
@@ -94,6 +96,7 @@ Sub Retour_Arriere()
             End If
             If TestPromotion_pere() Then position(A) = -1000 * Comp
         End If
+        If Math.Abs(position(A)) = 100 AndAlso Math.Abs(A - B) = 20 Then P_e_P(0) = (A + B) \ 2 Else P_e_P(0) = 0
         joueur = -joueur
     Next
 End Sub

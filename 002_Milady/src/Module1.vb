@@ -216,11 +216,15 @@ Module Module1
 
             WriteTmp = System.Console.ReadLine()
 
-            ' "go" means the engine moves now. Anything else is the opponent's move, followed at
-            ' once by the engine's reply, one ply each.
+            ' "go" means the engine moves now, playing the side to move: it changes sides only when
+            ' the turn is not its own (after new or its own move), not after setboard or force
+            ' moves. Anything else is the opponent's move, followed at once by the engine's reply,
+            ' one ply each.
             If WriteTmp = "go" Then
-                Search.Comp = -Search.Comp
-                Search.Comp_Tour = -Search.Comp_Tour
+                If Search.Comp_Tour = -1 Then
+                    Search.Comp = -Search.Comp
+                    Search.Comp_Tour = -Search.Comp_Tour
+                End If
                 Search.i_bouc += 1
                 Think.Think1()
             Else
@@ -571,6 +575,7 @@ Module Module1
         Search.Comp_Tour = -1
         Search.Num_coup = 0
         Search.IsInBook = True
+        Search.P_e_P(0) = 0
 
         Table.Init_tables()
 
@@ -672,6 +677,7 @@ Module Module1
         Coeff_Developpement = CInt(Chaine)
         Chaine = Mid(LineInput(4), 21, 1)
         Coeff_SecuriteRoi = CInt(Chaine)
+        FileClose(4)
 
     End Sub
 

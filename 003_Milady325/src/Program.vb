@@ -782,6 +782,7 @@ Module Program
         Search.Comp_Tour = - 1
         Search.Num_coup = 0
         Search.IsInBook = True
+        Search.P_e_P(0) = 0
 
         Init_tables()
 
@@ -899,6 +900,7 @@ Module Program
 
         Chaine = Microsoft.VisualBasic.Mid(LineInput(4), 21, 1)
         Table.Coeff_SecuriteRoi = CType(Chaine, Integer)
+        FileClose(4)
 
     End Sub
 

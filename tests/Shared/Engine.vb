@@ -1,18 +1,20 @@
 Imports System.Diagnostics
 Imports System.IO
+Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' Starts the engine as a chess GUI starts it: Milady.exe under Mono, in a fresh folder that holds
-''' the data files beside it and the given Milady.cfg, fed the protocol lines on standard input.
-''' Message boxes are dismissed with xdotool, as the README says.
+''' Starts the engine as a chess GUI starts it: the part's program under Mono, in a folder that
+''' holds its data files, fed the protocol lines on standard input. Message boxes are dismissed
+''' with xdotool, as the README says. The in-process tests run in a folder of their own, with the
+''' log open as file 1, as Main leaves it.
 ''' </summary>
 Friend Module Engine
 
     ''' <summary>The twenty legal replies of black to 1.e4.</summary>
     Public ReadOnly RepliesToE4 As String() = Split("a7a6 a7a5 b7b6 b7b5 c7c6 c7c5 d7d6 d7d5 e7e6 e7e5 f7f6 f7f5 g7g6 g7g5 h7h6 h7h5 b8a6 b8c6 g8f6 g8h6")
 
-    ''' <summary>Cfg Nothing keeps the shipped Milady.cfg.</summary>
-    Function Run(ByVal Cfg As String, ByVal Input As String, Optional ByVal Seconds As Integer = 120) As String
+    ''' <summary>A fresh folder holding the program and the data files that ship with it.</summary>
+    Function Folder() As String
         Dim Here As String = AppDomain.CurrentDomain.BaseDirectory
         Dim Dir As String = Path.Combine(Path.GetTempPath(), "milady-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Dir)
@@ -22,8 +24,19 @@ Friend Module Engine
                     File.Copy(F, Path.Combine(Dir, Path.GetFileName(F)))
             End Select
         Next
-        If Cfg IsNot Nothing Then File.WriteAllText(Path.Combine(Dir, "Milady.cfg"), Cfg)
+        Return Dir
+    End Function
 
+    ''' <summary>Runs the program in a fresh folder; Cfg Nothing keeps the shipped Milady.cfg.</summary>
+    Function Run(ByVal Cfg As String, ByVal Input As String, Optional ByVal Seconds As Integer = 120) As String
+        Return Run(Folder(), Cfg, Input, Seconds)
+    End Function
+
+    ''' <summary>
+    ''' Runs the program in Dir until it ends, or kills it after Seconds; returns what it printed.
+    ''' </summary>
+    Function Run(ByVal Dir As String, ByVal Cfg As String, ByVal Input As String, ByVal Seconds As Integer) As String
+        If Cfg IsNot Nothing Then File.WriteAllText(Path.Combine(Dir, "Milady.cfg"), Cfg)
         Dim Exe As String = If(File.Exists(Path.Combine(Dir, "Milady325.exe")), "Milady325.exe", "Milady.exe")
         Dim Info As New ProcessStartInfo("mono", Exe)
         Info.WorkingDirectory = Dir
@@ -32,7 +45,7 @@ Friend Module Engine
         Info.RedirectStandardOutput = True
         Using P As Process = Process.Start(Info)
             Dim Output = P.StandardOutput.ReadToEndAsync()
-            P.StandardInput.Write(Input)
+            P.StandardInput.Write(Input.Replace("|", vbLf))
             P.StandardInput.Flush()
             Dim Waited As Integer = 0
             Do Until P.WaitForExit(1000)
@@ -49,12 +62,29 @@ Friend Module Engine
         End Using
     End Function
 
-    ''' <summary>The squares of the first "move" line that the engine printed.</summary>
-    Function FirstMove(ByVal Output As String) As String
-        For Each L As String In Output.Split(ChrW(10))
-            If L.StartsWith("move ") Then Return L.Substring(5).Trim()
-        Next
-        Return ""
+    ''' <summary>The squares of each "move" line that the engine printed, in order.</summary>
+    Function Moves(ByVal Output As String) As String()
+        Return Regex.Matches(Output, "^move (\S+)", RegexOptions.Multiline).Cast(Of Match)().Select(Function(M) M.Groups(1).Value).ToArray()
     End Function
+
+    Function FirstMove(ByVal Output As String) As String
+        Return Moves(Output).FirstOrDefault()
+    End Function
+
+    Private Opened As Boolean
+
+    ''' <summary>
+    ''' Once for the whole test run: makes a folder with the data files the current directory and
+    ''' runs the part's Main there with Cfg, a batch configuration that runs no job, so that Main
+    ''' opens Logfile.log as file 1 and returns. Visual Basic keeps file numbers per assembly, so
+    ''' only the part's own code can open the files it writes to.
+    ''' </summary>
+    Sub InProcess(ByVal Cfg As String, ByVal Main As Action)
+        If Opened Then Return
+        Environment.CurrentDirectory = Folder()
+        File.WriteAllText("Milady.cfg", Cfg.Replace("|", vbLf))
+        Main()
+        Opened = True
+    End Sub
 
 End Module
