@@ -33,19 +33,22 @@ Module Fonctions
 
     Sub Retour_Arriere()
         Dim c_arr, c_dep As Integer
+        Dim C_Comp As Integer = Comp
 
         ' Indices 0 to 300; CopyTo throws if history holds more than 301 entries.
         Dim save_history(300) As String
-        Num_coup -= 1
+        ' Two plies are taken back; the i_bouc plies left are replayed from the start.
+        i_bouc -= 2
         ' history is kept aside across Initialisation_Milady so the replay reads the record as
         ' it was before that call.
         history.CopyTo(save_history, 0)
         Initialisation_Milady()
         save_history.CopyTo(history, 0)
 
-        ' Each full move uses two history entries: the engine side at 2*coup-1 and the other
-        ' side at 2*coup. Move 3 reads entries 5 and 6.
-        For coup As Integer = 1 To Num_coup
+        ' Each full move uses two history entries: white's at 2*coup-1 and black's at 2*coup,
+        ' so the replay runs as if the engine played white. Move 3 reads entries 5 and 6.
+        Comp = 1
+        For coup As Integer = 1 To (i_bouc + 1) \ 2
             Comp_Tour = 1
             Alpha2Num(history(2 * (coup - 1) + 1), c_dep, c_arr)
             Proq(1) = 0
@@ -83,6 +86,7 @@ Module Fonctions
             End If
             MajdejaPRoque(c_dep)
             MajdejaGRoque(c_dep)
+            If 2 * coup > i_bouc Then Exit For
             Comp_Tour = -1
             Alpha2Num(history(2 * (coup - 1) + 2), c_dep, c_arr)
             If TestPRoque(position, c_dep, c_arr, -1) = True Then
@@ -112,6 +116,10 @@ Module Fonctions
             Comp_Tour = 1
 
         Next
+        Comp = C_Comp
+        ' A double step as the last ply left opens en passant to the reply.
+        If i_bouc > 0 Then Alpha2Num(history(i_bouc), c_dep, c_arr)
+        If i_bouc > 0 AndAlso Math.Abs(position(c_arr)) = 100 AndAlso Math.Abs(c_arr - c_dep) = 20 Then P_e_P(0) = (c_arr + c_dep) \ 2
     End Sub
     ''' <summary>
     ''' True when a -100 stands on 22..29 or a 100 stands on 92..99, the first and last ranks in

@@ -177,7 +177,7 @@ JeuArgos:
                             'on reinitialise et on set le board'
                             Initialisation_Milady()
                             Start_engine(MaxCountMoves)
-                            Set_Position(Comp_coup)
+                            Set_Position(Mid(Comp_coup, 10))
                         ElseIf Comp_coup = "analyse" Then
                             'on lit la prochaine ligne, on considere que c'est black'
                             Comp_coup = Test_Lect()
@@ -260,7 +260,7 @@ JeuArgos:
                         If Left(Comp_coup, 8) = "setboard" Or Left(Comp_coup, 4) = "edit" Then
                             Initialisation_Milady()
                             Start_engine(MaxCountMoves)
-                            Set_Position(Comp_coup)
+                            Set_Position(Mid(Comp_coup, 10))
                             GoTo CommanceBlancs
                         End If
                         Comp_coup = Lecture_board()
@@ -329,10 +329,11 @@ CommanceBlancs:
             'on quitte le jeu
             End
         End If
-        ' After taking back two moves, "remove" is still returned to the caller.
+        ' After taking back two moves, the next line is read and returned in place of "remove".
         If Comp_coup = "remove" Then
             'on backtrack deux coups'
             Retour_Arriere()
+            Return Test_Lect()
         End If
         Return Comp_coup
     End Function
@@ -784,6 +785,7 @@ CommanceBlancs:
         Comp_Tour = -1
         Num_coup = 0
         IsInBook = True
+        P_e_P(0) = 0
         Table.Init_tables()
         deja_Groq = 0 : deja_Proq = 0 : deja_G_roque_adver = 0 : deja_P_roque_adver = 0
         Pos_Roi_Ini()

@@ -161,6 +161,7 @@ Module Tests
     Dim column As Byte
 
     Search.depth_max = 1
+    Search.depth_term = 20
     t_init = Calc_MilliSecondes()
 
 

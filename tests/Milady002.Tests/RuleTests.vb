@@ -1,8 +1,8 @@
 Imports Xunit
 
 ''' <summary>
-''' The rules that the jobs rest on, through 002's own modules in this process, in a folder that
-''' holds the data files.
+''' The rules that the jobs rest on, through 002's own modules in this process, on the thread
+''' where Main, started with a configuration that runs no job, opened the log.
 ''' </summary>
 Public Class RuleTests
 
@@ -15,34 +15,43 @@ Public Class RuleTests
     <InlineData("Personnalite : Attaque", 2, 3, 1, 1)>
     <InlineData("Personnalite : Nobody", 1, 1, 1, 1)>
     Public Sub SetPersoLoadsTheRecord(ByVal Line As String, ByVal Centre As Integer, ByVal Mobilite As Integer, ByVal Developpement As Integer, ByVal Securite As Integer)
-        SetPerso(Line)
-        Assert.Equal({Centre, Mobilite, Developpement, Securite}, {CInt(Coeff_ControleCentre), CInt(Coeff_Mobilite), CInt(Coeff_Developpement), CInt(Coeff_SecuriteRoi)})
+        Engine.OnEngine(
+            Sub()
+                SetPerso(Line)
+                Assert.Equal({Centre, Mobilite, Developpement, Securite}, {CInt(Coeff_ControleCentre), CInt(Coeff_Mobilite), CInt(Coeff_Developpement), CInt(Coeff_SecuriteRoi)})
+            End Sub)
     End Sub
 
     ' Pieces, side to move, castling rights, en passant square and the mirrored FEN.
     <Fact>
     Public Sub SetPositionReadsTheFen()
-        Dim Sym As String = ""
-        Initialisation_Milady()
-        Set_Position("r3k2r/8/8/3pP3/8/8/8/R3K2R w Kq d6 0 1", Sym)
-        Assert.Equal({-500, -10000, -500, -100, 100, 500, 10000, 500, 0}, {92, 96, 99, 65, 66, 22, 26, 29, 23}.Select(Function(S) CInt(position(S))).ToArray())
-        Assert.Equal({1, 1, 1, 0, 1, 0}, {Comp, Comp_Tour, White_Can_RightCastle, White_Can_LeftCastle, Black_Can_LeftCastle, Black_Can_RightCastle})
-        Assert.False(IsInBook)
-        Assert.Equal(75, CInt(P_e_P(0)))
-        Assert.Equal("r3k2r/8/8/8/3Pp3/8/8/R3K2R b kQ d3 40 ;", Sym)
+        Engine.OnEngine(
+            Sub()
+                Dim Sym As String = ""
+                Initialisation_Milady()
+                Set_Position("r3k2r/8/8/3pP3/8/8/8/R3K2R w Kq d6 0 1", Sym)
+                Assert.Equal({-500, -10000, -500, -100, 100, 500, 10000, 500, 0}, {92, 96, 99, 65, 66, 22, 26, 29, 23}.Select(Function(S) CInt(position(S))).ToArray())
+                Assert.Equal({1, 1, 1, 0, 1, 0}, {Comp, Comp_Tour, White_Can_RightCastle, White_Can_LeftCastle, Black_Can_LeftCastle, Black_Can_RightCastle})
+                Assert.False(IsInBook)
+                Assert.Equal(75, CInt(P_e_P(0)))
+                Assert.Equal("r3k2r/8/8/8/3Pp3/8/8/R3K2R b kQ d3 40 ;", Sym)
+            End Sub)
     End Sub
 
     ' Perft through Gen2, MakeMove and UnMakeMove, as Alpha_Beta_Perft joins them: castling on both
     ' sides, en passant and pins.
     <Fact>
     Public Sub GenerationGivesThePerftCounts()
-        Dim Sym As String = ""
-        Initialisation_Milady()
-        Set_Position("r3k2r/p1ppqpb1/bn2pnp1/3PN3/1p2P3/2N2Q1p/PPPBBPPP/R3K2R w KQkq - 0 1", Sym)
-        Pos_Roi_Ini()
-        position.CopyTo(fils, 0)
-        Assert.Equal(48L, Perft(1, 1, 1))
-        Assert.Equal(2039L, Perft(1, 1, 2))
+        Engine.OnEngine(
+            Sub()
+                Dim Sym As String = ""
+                Initialisation_Milady()
+                Set_Position("r3k2r/p1ppqpb1/bn2pnp1/3PN3/1p2P3/2N2Q1p/PPPBBPPP/R3K2R w KQkq - 0 1", Sym)
+                Pos_Roi_Ini()
+                position.CopyTo(fils, 0)
+                Assert.Equal(48L, Perft(1, 1, 1))
+                Assert.Equal(2039L, Perft(1, 1, 2))
+            End Sub)
     End Sub
 
     Private Function Perft(ByVal CQJ As Integer, ByVal Ply As Integer, ByVal Left As Integer) As Long
@@ -66,34 +75,40 @@ Public Class RuleTests
     ' The opening book: a position of Milady.book is found after the book's move.
     <Fact>
     Public Sub NewReadBookPlaysABookMove()
-        Dim c_d, c_a As Integer
-        Initialisation_Milady()
-        ' As go leaves them for white's first move.
-        Comp = 1
-        Comp_Tour = 1
-        i_bouc = 1
-        NewReadBook(c_d, c_a)
-        Assert.True(IsInBook)
-        Assert.Contains(Num2Alpha(c_d) & Num2Alpha(c_a), {"e2e4", "d2d4"})
+        Engine.OnEngine(
+            Sub()
+                Dim c_d, c_a As Integer
+                Initialisation_Milady()
+                ' As go leaves them for white's first move.
+                Comp = 1
+                Comp_Tour = 1
+                i_bouc = 1
+                NewReadBook(c_d, c_a)
+                Assert.True(IsInBook)
+                Assert.Contains(Num2Alpha(c_d) & Num2Alpha(c_a), {"e2e4", "d2d4"})
+            End Sub)
     End Sub
 
     ' Taking back two plies replays the game: the board of the start, and no en passant square
     ' left from the double steps taken back.
     <Fact>
     Public Sub RetourArriereReplaysTheGame()
-        Initialisation_Milady()
-        i_bouc = 0
-        Dim Start As Integer() = CType(position.Clone(), Integer())
-        For Each Move As String In {"e2e4", "c7c5", "g1f3", "d7d5"}
-            i_bouc += 1
-            Think.Coup_Adverse(Move)
-            Comp = -Comp
-        Next
-        Assert.NotEqual(0, CInt(P_e_P(0)))
-        i_bouc -= 4
-        Retour_Arriere()
-        Assert.Equal(0, CInt(P_e_P(0)))
-        Assert.Equal(Start, position)
+        Engine.OnEngine(
+            Sub()
+                Initialisation_Milady()
+                i_bouc = 0
+                Dim Start As Integer() = CType(position.Clone(), Integer())
+                For Each Move As String In {"e2e4", "c7c5", "g1f3", "d7d5"}
+                    i_bouc += 1
+                    Think.Coup_Adverse(Move)
+                    Comp = -Comp
+                Next
+                Assert.NotEqual(0, CInt(P_e_P(0)))
+                i_bouc -= 4
+                Retour_Arriere()
+                Assert.Equal(0, CInt(P_e_P(0)))
+                Assert.Equal(Start, position)
+            End Sub)
     End Sub
 
 End Class

@@ -72,19 +72,59 @@ Friend Module Engine
     End Function
 
     Private Opened As Boolean
+    Private ReadOnly Work As New System.Collections.Concurrent.BlockingCollection(Of Action)
+
+    ''' <summary>Standard input of the in-process engine: a read runs the tests' work instead.</summary>
+    Private Class Work_Reader
+        Inherits TextReader
+        Public Overrides Function ReadLine() As String
+            Serve()
+            Return Nothing
+        End Function
+    End Class
+
+    Private Sub Serve()
+        Do
+            Work.Take()()
+        Loop
+    End Sub
 
     ''' <summary>
     ''' Once for the whole test run: makes a folder with the data files the current directory and
-    ''' runs the part's Main there with Cfg, a batch configuration that runs no job, so that Main
-    ''' opens Logfile.log as file 1 and returns. Visual Basic keeps file numbers per assembly, so
-    ''' only the part's own code can open the files it writes to.
+    ''' runs the part's Main there, on a thread of its own, with Cfg, a configuration that runs no
+    ''' job, so that Main opens Logfile.log as file 1 and sets the engine up. Visual Basic keeps the
+    ''' open files per thread and per assembly, so the tests' work runs on that thread (OnEngine),
+    ''' after Main returns or when it waits for a line.
     ''' </summary>
     Sub InProcess(ByVal Cfg As String, ByVal Main As Action)
         If Opened Then Return
+        Opened = True
         Environment.CurrentDirectory = Folder()
         File.WriteAllText("Milady.cfg", Cfg.Replace("|", vbLf))
-        Main()
-        Opened = True
+        Console.SetIn(New Work_Reader())
+        Dim T As New Threading.Thread(Sub()
+                                          Main()
+                                          Serve()
+                                      End Sub)
+        T.IsBackground = True
+        T.Start()
+    End Sub
+
+    ''' <summary>Runs Body on the engine's thread and passes on what it throws.</summary>
+    Sub OnEngine(ByVal Body As Action)
+        Dim Failure As Exception = Nothing
+        Using Done As New Threading.ManualResetEventSlim()
+            Work.Add(Sub()
+                         Try
+                             Body()
+                         Catch E As Exception
+                             Failure = E
+                         End Try
+                         Done.Set()
+                     End Sub)
+            Done.Wait()
+        End Using
+        If Failure IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(Failure).Throw()
     End Sub
 
 End Module

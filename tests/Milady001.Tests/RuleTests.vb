@@ -1,0 +1,79 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>
+''' The rules that the jobs rest on, through 001's own modules in this process, on the thread
+''' where Main, started with the Console interface, opened the log and set the engine up.
+''' </summary>
+Public Class RuleTests
+
+    Public Sub New()
+        Engine.InProcess("Milady|tests|Console|*****|", AddressOf Module1.Main)
+    End Sub
+
+    ' The record of Personnalites.txt named from column 16, or Default for an unknown name.
+    <Theory>
+    <InlineData("Personnalite : Attaque", 2, 3, 1, 1)>
+    <InlineData("Personnalite : Nobody", 1, 1, 1, 1)>
+    Public Sub SetPersoLoadsTheRecord(ByVal Line As String, ByVal Centre As Integer, ByVal Mobilite As Integer, ByVal Developpement As Integer, ByVal Securite As Integer)
+        Engine.OnEngine(
+            Sub()
+                SetPerso(Line)
+                Assert.Equal({Centre, Mobilite, Developpement, Securite}, {CInt(Coeff_ControleCentre), CInt(Coeff_Mobilite), CInt(Coeff_Developpement), CInt(Coeff_SecuriteRoi)})
+            End Sub)
+    End Sub
+
+    ' Pieces, side to move, castling rights (1 means none) and the en passant square.
+    <Fact>
+    Public Sub SetPositionReadsTheFen()
+        Engine.OnEngine(
+            Sub()
+                Initialisation_Milady()
+                Set_Position("r3k2r/8/8/3pP3/8/8/8/R3K2R w Kq d6")
+                Assert.Equal({-500, -10000, -500, -100, 100, 500, 10000, 500, 0}, {92, 96, 99, 65, 66, 22, 26, 29, 23}.Select(Function(S) CInt(position(S))).ToArray())
+                Assert.Equal({1, 1, 0, 1, 1, 0}, {CInt(Comp), CInt(Comp_Tour), CInt(deja_Proq), CInt(deja_Groq), CInt(deja_P_roque_adver), CInt(deja_G_roque_adver)})
+                Assert.Equal(75, CInt(P_e_P(0)))
+                Assert.False(IsInBook)
+            End Sub)
+    End Sub
+
+    ' The opening book: white's first move is one that Milady.book holds.
+    <Fact>
+    Public Sub NewReadBookPlaysABookMove()
+        Engine.OnEngine(
+            Sub()
+                Dim c_d, c_a As Byte
+                Initialisation_Milady()
+                Comp = 1
+                Comp_Tour = 1
+                i_bouc = 1
+                NewReadBook(c_d, c_a)
+                Assert.True(IsInBook)
+                Assert.Contains(Num2Alpha(c_d) & Num2Alpha(c_a), {"e2e4", "d2d4"})
+            End Sub)
+    End Sub
+
+    ' remove takes back two plies: the board of the two plies before, with the en passant square
+    ' of the last double step left.
+    <Fact>
+    Public Sub RetourArriereTakesBackTwoPlies()
+        Engine.OnEngine(
+            Sub()
+                Initialisation_Milady()
+                i_bouc = 0
+                Dim After As Integer() = Nothing
+                For Each Move As String In {"e2e4", "c7c5", "g1f3", "d7d5"}
+                    i_bouc += 1
+                    Think.Coup_Adverse(Move)
+                    Comp = -Comp
+                    If i_bouc = 2 Then After = position.Select(Function(P) CInt(P)).ToArray()
+                Next
+                Retour_Arriere()
+                Assert.Equal(2, i_bouc)
+                Assert.Equal(After, position.Select(Function(P) CInt(P)).ToArray())
+                Assert.Equal(Table.Ncol(84) + 0, Table.Ncol(CInt(P_e_P(0))))
+                Assert.Equal(84, CInt(P_e_P(0)) + 10)
+            End Sub)
+    End Sub
+
+End Class
