@@ -336,9 +336,13 @@ Module Program
                 ' that move and the engine's reply.
                 Console_Line = Console.ReadLine()
                 ' instruction 'go' : passage en mode console + calcul coup suivant
+                ' go makes the engine play the side to move: it changes sides only when the turn is
+                ' not its own (after new or its own move), not after setboard or force moves.
                 If Console_Line = "go" Then
-                    Search.Comp = - Search.Comp
-                    Search.Comp_Tour = - Search.Comp_Tour
+                    If Search.Comp_Tour = -1 Then
+                        Search.Comp = - Search.Comp
+                        Search.Comp_Tour = - Search.Comp_Tour
+                    End If
                     Search.i_bouc = Search.i_bouc + 1
 
                     Think.Think1()

@@ -256,9 +256,9 @@ Public Module Think
                     depth_max += 1
                     max_d = depth_max + depth_alpha
                     ' With depth_term 32 and depth_alpha 9 this fires at depth_max 23, when max_d
-                    ' first reaches 32. The arrays are sized to depth_term, and then depth_term
-                    ' grows by 4, so the loop bound moves ahead.
-                    If depth_max - 1 = depth_term - depth_alpha - 1 Then Increase_depth(depth_term)
+                    ' first reaches 32. The arrays are sized to the new depth_term, 4 more, and
+                    ' then depth_term grows by 4, so the loop bound moves ahead.
+                    If depth_max - 1 = depth_term - depth_alpha - 1 Then Increase_depth(depth_term + 4)
                     Score1 = Alpha_Beta(1, 1, Min_Score, Max_Score, 0, 0, 0, 0, hist_bitboard(i_bouc - 1), 0)
 
                     Root_Value = Score1
@@ -614,6 +614,10 @@ Public Module Think
 
         ReDim tab_best_variante1_from(d, d)
         ReDim tab_best_variante1_to(d, d)
+        ' Null-move flags and killers are read up to depth_term as well.
+        ReDim Preserve Null_depth(d)
+        ReDim Preserve tab_killer_from(C4, d)
+        ReDim Preserve tab_killer_to(C4, d)
 
 
         Call Increase_HH(d)

@@ -182,7 +182,7 @@ Public Module Search
 
     Private MyHash2 As New MoveHashtable
 
-    Private Null_depth(32) As Integer
+    Friend Null_depth(32) As Integer
 
 #End Region
 
@@ -505,10 +505,11 @@ Public Module Search
 
         If AllowHash Then
             ' The probe code lands in Alpha_Beta: 0 exact score, 1 upper bound at or below Alpha,
-            ' 2 lower bound at or above Beta, -1 no usable entry. Only 0 and 1 end the node. On 2
-            ' the search goes on with the stored move tried first.
+            ' 2 lower bound at or above Beta, -1 no usable entry. Only 0 and 1 end the node, and
+            ' never the root, whose moves must all be scored. Otherwise the search goes on with the
+            ' stored move tried first.
             Alpha_Beta = ProbeHashMove(CQJ, Board, depth, Adepth - Total_Depth_reduced, Alpha, Beta, Val_Stored, meilleur_d, meilleur_a)
-            If Alpha_Beta >= 0 Then
+            If Alpha_Beta >= 0 AndAlso depth > C1 Then
                 If Alpha_Beta = 0 Then
                     Return Val_Stored
                 ElseIf Alpha_Beta = C1 Then
@@ -547,12 +548,14 @@ Public Module Search
             Call Restore_Liste_Tactique(legalmove, td_liste_c_d, td_liste_c_a, Table_Mvt_LE)
         Else
             If Check_In <> 0 Then
-                Call Coup_Check(CQJ, depth, legalmove, NullMove, GivesCheck)
+                Call Coup_Check(CQJ, depth, legalmove, TotalNullMove, GivesCheck)
                 If legalmove <= C2 Then extension += depth * Check_In
             End If
             Gen_Count1 = 0
             Gen_Count2 = 0
-            Call Gen2(Alpha, CQJ, depth, legalmove, td_liste_c_d, td_liste_c_a, Table_Mvt_LE, Gen_Count1, Gen_Count2, Gen_Count3, NullMove)
+            ' The generator's NullMove is the count of null moves on the way here, TotalNullMove:
+            ' en passant is left out of null-move lines, as in the move loop below.
+            Call Gen2(Alpha, CQJ, depth, legalmove, td_liste_c_d, td_liste_c_a, Table_Mvt_LE, Gen_Count1, Gen_Count2, Gen_Count3, TotalNullMove)
         End If
 
         If legalmove = 0 Then

@@ -33,9 +33,10 @@ Friend Module Engine
     End Function
 
     ''' <summary>
-    ''' Runs the program in Dir until it ends, or kills it after Seconds; returns what it printed.
+    ''' Runs the program in Dir until it ends, or kills it after Seconds or once its output matches
+    ''' Until; returns what it printed.
     ''' </summary>
-    Function Run(ByVal Dir As String, ByVal Cfg As String, ByVal Input As String, ByVal Seconds As Integer) As String
+    Function Run(ByVal Dir As String, ByVal Cfg As String, ByVal Input As String, ByVal Seconds As Integer, Optional ByVal Until As String = Nothing) As String
         If Cfg IsNot Nothing Then File.WriteAllText(Path.Combine(Dir, "Milady.cfg"), Cfg)
         Dim Exe As String = If(File.Exists(Path.Combine(Dir, "Milady325.exe")), "Milady325.exe", "Milady.exe")
         Dim Info As New ProcessStartInfo("mono", Exe)
@@ -43,14 +44,20 @@ Friend Module Engine
         Info.UseShellExecute = False
         Info.RedirectStandardInput = True
         Info.RedirectStandardOutput = True
+        Dim Output As New Text.StringBuilder()
         Using P As Process = Process.Start(Info)
-            Dim Output = P.StandardOutput.ReadToEndAsync()
+            AddHandler P.OutputDataReceived, Sub(Sender, E)
+                                                 SyncLock Output
+                                                     If E.Data IsNot Nothing Then Output.Append(E.Data & vbLf)
+                                                 End SyncLock
+                                             End Sub
+            P.BeginOutputReadLine()
             P.StandardInput.Write(Input.Replace("|", vbLf))
             P.StandardInput.Flush()
             Dim Waited As Integer = 0
             Do Until P.WaitForExit(1000)
                 Waited += 1
-                If Waited > Seconds Then P.Kill() : Exit Do
+                If Waited > Seconds OrElse (Until IsNot Nothing AndAlso Regex.IsMatch(Printed(Output), Until)) Then P.Kill() : Exit Do
                 If Environment.GetEnvironmentVariable("DISPLAY") <> "" Then
                     Using Key As Process = Process.Start(New ProcessStartInfo("xdotool", "key Return") With {.UseShellExecute = False})
                         Key.WaitForExit()
@@ -58,8 +65,14 @@ Friend Module Engine
                 End If
             Loop
             P.WaitForExit()
-            Return Output.Result
         End Using
+        Return Printed(Output)
+    End Function
+
+    Private Function Printed(ByVal Output As Text.StringBuilder) As String
+        SyncLock Output
+            Return Output.ToString()
+        End SyncLock
     End Function
 
     ''' <summary>The squares of each "move" line that the engine printed, in order.</summary>

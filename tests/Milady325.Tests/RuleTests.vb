@@ -1,0 +1,71 @@
+Imports Xunit
+
+''' <summary>
+''' The rules that the jobs rest on, through 003's own modules in this process, on the thread
+''' where Main, started with a configuration that runs no job (all six flags True), opened the log.
+''' </summary>
+Public Class RuleTests
+
+    Public Sub New()
+        Engine.InProcess("Milady|tests|Console|AllowNullMove = True|AllowLMR = True|AllowFullEval = True|AllowExtensions = True|AllowHash = True|Debug = False|*****|",
+                         AddressOf Program.Main)
+    End Sub
+
+    ' The record of Personnalites.txt named from column 16, or Default for an unknown name.
+    <Theory>
+    <InlineData("Personnalite : Attaque", 2, 3, 1, 1)>
+    <InlineData("Personnalite : Nobody", 1, 1, 1, 1)>
+    Public Sub SetPersoLoadsTheRecord(ByVal Line As String, ByVal Centre As Integer, ByVal Mobilite As Integer, ByVal Developpement As Integer, ByVal Securite As Integer)
+        Engine.OnEngine(
+            Sub()
+                SetPerso(Line)
+                Assert.Equal({Centre, Mobilite, Developpement, Securite}, {Coeff_ControleCentre, Coeff_Mobilite, Coeff_Developpement, Coeff_SecuriteRoi})
+            End Sub)
+    End Sub
+
+    ' With the hash on, the root position is stored by one search; the next search at the same
+    ' depth must still score the root moves and give a best line.
+    <Fact>
+    Public Sub RootSearchScoresItsMovesWithTheHashOn()
+        Engine.OnEngine(
+            Sub()
+                Initialisation_Milady()
+                Comp = 1
+                Comp_Tour = 1
+                i_bouc = 1
+                depth_term = 32
+                For Pass As Integer = 1 To 2
+                    Clear_Tables()
+                    Pos_Roi_Ini()
+                    position.CopyTo(fils, 0)
+                    depth_max = 2
+                    max_d = depth_max + 9
+                    Alpha_Beta(1, 1, -20000, 20000, 0, 0, 0, 0, hist_bitboard(i_bouc - 1), 0)
+                    Assert.NotEqual(0, tab_best_variante1_from(1, 1))
+                Next
+            End Sub)
+    End Sub
+
+    ' Taking back two plies replays the game: the board of two plies before, with the en passant
+    ' square of the last double step; the history arrays hold 512 plies.
+    <Fact>
+    Public Sub RetourArriereTakesBackTwoPlies()
+        Engine.OnEngine(
+            Sub()
+                Initialisation_Milady()
+                i_bouc = 0
+                Dim After As Integer() = Nothing
+                For Each Move As String In {"e2e4", "c7c5", "g1f3", "d7d5"}
+                    i_bouc += 1
+                    Think.Coup_Adverse(Move)
+                    Comp = -Comp
+                    If i_bouc = 2 Then After = CType(position.Clone(), Integer())
+                Next
+                i_bouc -= 2
+                Retour_Arriere()
+                Assert.Equal(After, position)
+                Assert.Equal(74, P_e_P(0))
+            End Sub)
+    End Sub
+
+End Class
