@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Xunit
 
 ''' <summary>
@@ -94,13 +93,7 @@ Public Class JobTests
     ' Book writes Milady.book from Milady.pgn; the engine then opens with the book's move.
     <Fact>
     Public Sub BookWritesTheBookThatThePlayUses()
-        Dim Dir As String = Engine.Folder()
-        Dim Game As String = "[Event ""x""]" & vbLf & vbLf & "1.d4 d5 2.c4 e6" & vbLf & "1-0" & vbLf
-        File.WriteAllText(Path.Combine(Dir, "Milady.pgn"), Game & Game)
-        File.Delete(Path.Combine(Dir, "Milady.book"))
-        Engine.Run(Dir, Cfg("Winboard", "Book"), "", 60)
-        Assert.True(File.Exists(Path.Combine(Dir, "Milady.book")))
-        Dim Output As String = Engine.Run(Dir, Cfg("Winboard"), Xboard & "white|time 500|otim 500|computer|go|quit|", 60)
+        Dim Output As String = Engine.After_Book(Cfg("Winboard", "Book"), Cfg("Winboard"), Xboard & "white|time 500|otim 500|computer|go|quit|")
         Assert.Equal("d2d4", Engine.FirstMove(Output))
     End Sub
 

@@ -1,5 +1,3 @@
-Imports System.IO
-Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>
@@ -7,10 +5,7 @@ Imports Xunit
 ''' standard input, Milady.cfg set as the job needs.
 ''' </summary>
 Public Class JobTests
-
-    Private Const Xboard As String = "xboard|protover 2|new|level 40 1 0|"
-    Private Const Mate_W As String = "6k1/5ppp/8/8/8/8/5PPP/3R2K1 w - - 0 1"
-    Private Const Mate_B As String = "3r2k1/5ppp/8/8/8/8/5PPP/6K1 b - - 0 1"
+    Inherits XboardJobs
 
     Private Shared Function Cfg(ByVal Interface_Name As String, ByVal ParamArray Lines() As String) As String
         Return String.Join(vbLf, {"Milady", "tests", Interface_Name, "NullMove = True", "Debug = False"}.Concat(Lines).Concat({"*****", ""}))
@@ -33,36 +28,6 @@ Public Class JobTests
         Assert.Contains(Moves(0), {"e2e4", "d2d4"})
         Assert.DoesNotContain("Root_value", Output.Substring(0, Output.IndexOf("move ")))
         Assert.Contains("Root_value", Output)
-    End Sub
-
-    ' The engine plays the side to move after setboard, or after moves in force mode.
-    <Theory>
-    <InlineData("setboard " & Mate_W, "d1d8")>
-    <InlineData("setboard " & Mate_B, "d8d1")>
-    <InlineData("force|e2e4", "")>
-    Public Sub GoPlaysTheSideToMove(ByVal Setup As String, ByVal Expected As String)
-        Dim Output As String = Engine.Run(Nothing, Xboard & Setup & "|time 500|otim 500|go|quit|")
-        If Expected = "" Then
-            Assert.Contains(Engine.FirstMove(Output), Engine.RepliesToE4)
-        Else
-            Assert.Equal(Expected, Engine.FirstMove(Output))
-        End If
-    End Sub
-
-    ' After a take-back the game goes on: the engine answers every move.
-    <Fact>
-    Public Sub GoesOnAfterUndoAndRemove()
-        Dim Output As String = Engine.Run(Nothing, Xboard & "time 500|otim 500|e2e4|time 490|otim 490|g1f3|remove|time 480|otim 480|d2d4|" &
-                                          "undo|undo|time 470|otim 470|b1c3|quit|")
-        Assert.Equal(4, Engine.Moves(Output).Length)
-        Assert.DoesNotContain("Exception", Output)
-    End Sub
-
-    <Fact>
-    Public Sub AnalyzesThePosition()
-        Dim Output As String = Engine.Run(Nothing, Xboard & "setboard " & Mate_B & "|analyze|quit|")
-        Assert.Matches("(?m)^\d+ 19997 ", Output)
-        Assert.Equal("d8d1", Engine.FirstMove(Output))
     End Sub
 
     ' Each Console keyword runs its suite: every position of its file searched, its move printed.
@@ -99,13 +64,7 @@ Public Class JobTests
     ' NewBook writes Milady.book from Milady.pgn; the engine then opens with the book's move.
     <Fact>
     Public Sub NewBookWritesTheBookThatThePlayUses()
-        Dim Dir As String = Engine.Folder()
-        Dim Game As String = "[Event ""x""]" & vbLf & vbLf & "1.d4 d5 2.c4 e6" & vbLf & "1-0" & vbLf
-        File.WriteAllText(Path.Combine(Dir, "Milady.pgn"), Game & Game)
-        File.Delete(Path.Combine(Dir, "Milady.book"))
-        Engine.Run(Dir, Cfg("Console", "NewBook 20"), "", 60)
-        Assert.True(File.Exists(Path.Combine(Dir, "Milady.book")))
-        Dim Output As String = Engine.Run(Dir, Cfg("Winboard"), Xboard & "time 500|otim 500|go|quit|", 60)
+        Dim Output As String = Engine.After_Book(Cfg("Console", "NewBook 20"), Cfg("Winboard"), Xboard & "time 500|otim 500|go|quit|")
         Assert.Equal("d2d4", Engine.FirstMove(Output))
         Assert.DoesNotContain("Root_value", Output)
     End Sub

@@ -75,6 +75,20 @@ Friend Module Engine
         End SyncLock
     End Function
 
+    ''' <summary>
+    ''' The book job (Book_Cfg) in a fresh folder whose Milady.pgn holds two games of 1.d4, with no
+    ''' Milady.book, then play there (Play_Cfg, Play_Input); returns what the play printed.
+    ''' </summary>
+    Function After_Book(ByVal Book_Cfg As String, ByVal Play_Cfg As String, ByVal Play_Input As String) As String
+        Dim Dir As String = Folder()
+        Dim Game As String = "[Event ""x""]" & vbLf & vbLf & "1.d4 d5 2.c4 e6" & vbLf & "1-0" & vbLf
+        File.WriteAllText(Path.Combine(Dir, "Milady.pgn"), Game & Game)
+        File.Delete(Path.Combine(Dir, "Milady.book"))
+        Run(Dir, Book_Cfg, "", 60)
+        Xunit.Assert.True(File.Exists(Path.Combine(Dir, "Milady.book")))
+        Return Run(Dir, Play_Cfg, Play_Input, 60)
+    End Function
+
     ''' <summary>The squares of each "move" line that the engine printed, in order.</summary>
     Function Moves(ByVal Output As String) As String()
         Return Regex.Matches(Output, "^move (\S+)", RegexOptions.Multiline).Cast(Of Match)().Select(Function(M) M.Groups(1).Value).ToArray()

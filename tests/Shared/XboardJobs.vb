@@ -1,0 +1,43 @@
+Imports Xunit
+
+''' <summary>
+''' The xboard jobs that 002 and 003 run alike, from their start command: the side to move played
+''' after setboard or force moves, take-backs, analyze. Each part's JobTests inherits them.
+''' </summary>
+Public MustInherit Class XboardJobs
+
+    Protected Const Xboard As String = "xboard|protover 2|new|level 40 1 0|"
+    Protected Const Mate_W As String = "6k1/5ppp/8/8/8/8/5PPP/3R2K1 w - - 0 1"
+    Protected Const Mate_B As String = "3r2k1/5ppp/8/8/8/8/5PPP/6K1 b - - 0 1"
+
+    ' The engine plays the side to move after setboard, or after moves in force mode.
+    <Theory>
+    <InlineData("setboard " & Mate_W, "d1d8")>
+    <InlineData("setboard " & Mate_B, "d8d1")>
+    <InlineData("force|e2e4", "")>
+    Public Sub GoPlaysTheSideToMove(ByVal Setup As String, ByVal Expected As String)
+        Dim Output As String = Engine.Run(Nothing, Xboard & Setup & "|time 500|otim 500|go|quit|")
+        If Expected = "" Then
+            Assert.Contains(Engine.FirstMove(Output), Engine.RepliesToE4)
+        Else
+            Assert.Equal(Expected, Engine.FirstMove(Output))
+        End If
+    End Sub
+
+    ' After a take-back the game goes on: the engine answers every move.
+    <Fact>
+    Public Sub GoesOnAfterUndoAndRemove()
+        Dim Output As String = Engine.Run(Nothing, Xboard & "time 500|otim 500|e2e4|time 490|otim 490|g1f3|remove|time 480|otim 480|d2d4|" &
+                                          "undo|undo|time 470|otim 470|b1c3|quit|")
+        Assert.Equal(4, Engine.Moves(Output).Length)
+        Assert.DoesNotContain("Exception", Output)
+    End Sub
+
+    <Fact>
+    Public Sub AnalyzesThePosition()
+        Dim Output As String = Engine.Run(Nothing, Xboard & "setboard " & Mate_B & "|analyze|quit|")
+        Assert.Matches("(?m)^\d+ 19997 ", Output)
+        Assert.Equal("d8d1", Engine.FirstMove(Output))
+    End Sub
+
+End Class
