@@ -55,10 +55,7 @@ Public Class JobTests
     <Fact>
     Public Sub PerftPrintsTheLeafCounts()
         Dim Output As String = Engine.Run(Engine.Folder(), Cfg("Console", "Perft"), "", 25)
-        For Each Count As String In {"1 20", "2 400", "3 8902", "4 197281"}
-            Dim Parts As String() = Count.Split(" "c)
-            Assert.Matches("(?m)^" & Parts(0) & " 1 \d+ " & Parts(1) & " ", Output)
-        Next
+        Engine.Assert_Leaf_Counts(Output)
     End Sub
 
     ' NewBook writes Milady.book from Milady.pgn; the engine then opens with the book's move.

@@ -5,21 +5,10 @@ Imports Xunit
 ''' where Main, started with a configuration that runs no job, opened the log.
 ''' </summary>
 Public Class RuleTests
+    Inherits EngineRules
 
     Public Sub New()
         Engine.InProcess("Milady|tests|Console|NullMove = True|Debug = False|*****|", AddressOf Module1.Main)
-    End Sub
-
-    ' The record of Personnalites.txt named from column 16, or Default for an unknown name.
-    <Theory>
-    <InlineData("Personnalite : Attaque", 2, 3, 1, 1)>
-    <InlineData("Personnalite : Nobody", 1, 1, 1, 1)>
-    Public Sub SetPersoLoadsTheRecord(ByVal Line As String, ByVal Centre As Integer, ByVal Mobilite As Integer, ByVal Developpement As Integer, ByVal Securite As Integer)
-        Engine.OnEngine(
-            Sub()
-                SetPerso(Line)
-                Assert.Equal({Centre, Mobilite, Developpement, Securite}, {CInt(Coeff_ControleCentre), CInt(Coeff_Mobilite), CInt(Coeff_Developpement), CInt(Coeff_SecuriteRoi)})
-            End Sub)
     End Sub
 
     ' Pieces, side to move, castling rights, en passant square and the mirrored FEN.

@@ -5,22 +5,11 @@ Imports Xunit
 ''' where Main, started with a configuration that runs no job (all six flags True), opened the log.
 ''' </summary>
 Public Class RuleTests
+    Inherits EngineRules
 
     Public Sub New()
         Engine.InProcess("Milady|tests|Console|AllowNullMove = True|AllowLMR = True|AllowFullEval = True|AllowExtensions = True|AllowHash = True|Debug = False|*****|",
                          AddressOf Program.Main)
-    End Sub
-
-    ' The record of Personnalites.txt named from column 16, or Default for an unknown name.
-    <Theory>
-    <InlineData("Personnalite : Attaque", 2, 3, 1, 1)>
-    <InlineData("Personnalite : Nobody", 1, 1, 1, 1)>
-    Public Sub SetPersoLoadsTheRecord(ByVal Line As String, ByVal Centre As Integer, ByVal Mobilite As Integer, ByVal Developpement As Integer, ByVal Securite As Integer)
-        Engine.OnEngine(
-            Sub()
-                SetPerso(Line)
-                Assert.Equal({Centre, Mobilite, Developpement, Securite}, {Coeff_ControleCentre, Coeff_Mobilite, Coeff_Developpement, Coeff_SecuriteRoi})
-            End Sub)
     End Sub
 
     ' With the hash on, the root position is stored by one search; the next search at the same

@@ -89,6 +89,14 @@ Friend Module Engine
         Return Run(Dir, Play_Cfg, Play_Input, 60)
     End Function
 
+    ''' <summary>The leaf counts of depths 1 to 4 from the start position, as a Perft job prints them.</summary>
+    Sub Assert_Leaf_Counts(ByVal Output As String)
+        For Each Count As String In {"1 20", "2 400", "3 8902", "4 197281"}
+            Dim Parts As String() = Count.Split(" "c)
+            Xunit.Assert.Matches("(?m)^" & Parts(0) & " 1 \d+ " & Parts(1) & " ", Output)
+        Next
+    End Sub
+
     ''' <summary>The squares of each "move" line that the engine printed, in order.</summary>
     Function Moves(ByVal Output As String) As String()
         Return Regex.Matches(Output, "^move (\S+)", RegexOptions.Multiline).Cast(Of Match)().Select(Function(M) M.Groups(1).Value).ToArray()

@@ -1,0 +1,21 @@
+Imports Xunit
+
+''' <summary>
+''' The rules that every part rests on alike, through the part's own modules in this process (see
+''' Engine.InProcess). Each part's RuleTests inherits them and starts the engine in its constructor.
+''' </summary>
+Public MustInherit Class EngineRules
+
+    ' The record of Personnalites.txt named from column 16, or Default for an unknown name.
+    <Theory>
+    <InlineData("Personnalite : Attaque", 2, 3, 1, 1)>
+    <InlineData("Personnalite : Nobody", 1, 1, 1, 1)>
+    Public Sub SetPersoLoadsTheRecord(ByVal Line As String, ByVal Centre As Integer, ByVal Mobilite As Integer, ByVal Developpement As Integer, ByVal Securite As Integer)
+        Engine.OnEngine(
+            Sub()
+                SetPerso(Line)
+                Assert.Equal({Centre, Mobilite, Developpement, Securite}, {CInt(Coeff_ControleCentre), CInt(Coeff_Mobilite), CInt(Coeff_Developpement), CInt(Coeff_SecuriteRoi)})
+            End Sub)
+    End Sub
+
+End Class
