@@ -86,14 +86,14 @@ Module Generation
     End Sub
 
     ''' <summary>
-    ''' Counts in legalmove the legal replies of side CQJ, which is in check, en passant included.
-    ''' NullMove and GivesCheck are not used.
+    ''' Counts in legalmove the legal replies of side CQJ, which is in check, en passant included
+    ''' outside null-move lines. GivesCheck is not used.
     ''' </summary>
     Public Sub Coup_Check(ByVal CQJ As Integer, ByVal depth As Integer, ByRef legalmove As Integer, ByVal NullMove As Integer, ByVal GivesCheck As Integer)
         Dim ii, N, Ep_Pawn, Coul As Integer
         Dim fr(128), [to](128), Tri(128) As Integer
         Coul = Comp * CQJ
-        Pseudo_Moves(CQJ, depth, N, fr, [to], Tri, False, True)
+        Pseudo_Moves(CQJ, depth, N, fr, [to], Tri, False, NullMove = 0)
         legalmove = 0
         For ii = 1 To N
             Ep_Pawn = 0
