@@ -44,7 +44,7 @@ Public Class JobTests
     ' lines (6000000 ms a move), so the run is cut.
     <Fact>
     Public Sub AnalysesWithoutPlaying()
-        Dim Output As String = Engine.Run(Engine.Folder(), Nothing, Xboard & "time 500|otim 500|a2a3|force|analyse|x|time 490|otim 490|x|go|", 15)
+        Dim Output As String = Engine.Run(Engine.Folder(), Nothing, Xboard & "time 500|otim 500|a2a3|force|analyse|x|time 490|otim 490|x|go|", 15, "(?s)move .*\n5 ")
         Assert.Single(Engine.Moves(Output))
         Dim Analysis As String = Output.Substring(Output.IndexOf("move "))
         Assert.Matches("(?m)^5 -?\d+ \d+ \d+ ", Analysis)
@@ -83,7 +83,7 @@ Public Class JobTests
     ' Perft prints the leaf count of each depth; the job goes deeper for minutes, so it is cut.
     <Fact>
     Public Sub PerftPrintsTheLeafCounts()
-        Dim Output As String = Engine.Run(Engine.Folder(), Cfg("Winboard", "Perft"), "", 20)
+        Dim Output As String = Engine.Run(Engine.Folder(), Cfg("Winboard", "Perft"), "", 20, "(?m)^4 1 \d+ 197281 ")
         Engine.Assert_Leaf_Counts(Output)
     End Sub
 

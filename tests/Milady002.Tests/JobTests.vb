@@ -54,7 +54,7 @@ Public Class JobTests
     ' Perft prints the leaf count of each depth; the job goes deeper for minutes, so it is cut.
     <Fact>
     Public Sub PerftPrintsTheLeafCounts()
-        Dim Output As String = Engine.Run(Engine.Folder(), Cfg("Console", "Perft"), "", 25)
+        Dim Output As String = Engine.Run(Engine.Folder(), Cfg("Console", "Perft"), "", 25, "(?m)^4 1 \d+ 197281 ")
         Engine.Assert_Leaf_Counts(Output)
     End Sub
 
