@@ -26,22 +26,6 @@ Public Class RuleTests
             End Sub)
     End Sub
 
-    ' The opening book: white's first move is one that Milady.book holds.
-    <Fact>
-    Public Sub NewReadBookPlaysABookMove()
-        Engine.OnEngine(
-            Sub()
-                Dim c_d, c_a As Byte
-                Initialisation_Milady()
-                Comp = 1
-                Comp_Tour = 1
-                i_bouc = 1
-                NewReadBook(c_d, c_a)
-                Assert.True(IsInBook)
-                Assert.Contains(Num2Alpha(c_d) & Num2Alpha(c_a), {"e2e4", "d2d4"})
-            End Sub)
-    End Sub
-
     ' remove takes back two plies: the board of the two plies before, with the en passant square
     ' of the last double step left.
     <Fact>

@@ -7,7 +7,7 @@ Imports Xunit
 Public Class JobTests
     Inherits XboardJobs
 
-    Private Shared Function Cfg(ByVal Interface_Name As String, ByVal ParamArray Lines() As String) As String
+    Protected Overrides Function Cfg(ByVal Interface_Name As String, ByVal ParamArray Lines() As String) As String
         Return String.Join(vbLf, {"Milady", "tests", Interface_Name, "NullMove = True", "Debug = False"}.Concat(Lines).Concat({"*****", ""}))
     End Function
 
@@ -56,14 +56,6 @@ Public Class JobTests
     Public Sub PerftPrintsTheLeafCounts()
         Dim Output As String = Engine.Run(Engine.Folder(), Cfg("Console", "Perft"), "", 25, "(?m)^4 1 \d+ 197281 ")
         Engine.Assert_Leaf_Counts(Output)
-    End Sub
-
-    ' NewBook writes Milady.book from Milady.pgn; the engine then opens with the book's move.
-    <Fact>
-    Public Sub NewBookWritesTheBookThatThePlayUses()
-        Dim Output As String = Engine.After_Book(Cfg("Console", "NewBook 20"), Cfg("Winboard"), Xboard & "time 500|otim 500|go|quit|")
-        Assert.Equal("d2d4", Engine.FirstMove(Output))
-        Assert.DoesNotContain("Root_value", Output)
     End Sub
 
 End Class

@@ -61,23 +61,6 @@ Public Class RuleTests
         Return Total
     End Function
 
-    ' The opening book: a position of Milady.book is found after the book's move.
-    <Fact>
-    Public Sub NewReadBookPlaysABookMove()
-        Engine.OnEngine(
-            Sub()
-                Dim c_d, c_a As Integer
-                Initialisation_Milady()
-                ' As go leaves them for white's first move.
-                Comp = 1
-                Comp_Tour = 1
-                i_bouc = 1
-                NewReadBook(c_d, c_a)
-                Assert.True(IsInBook)
-                Assert.Contains(Num2Alpha(c_d) & Num2Alpha(c_a), {"e2e4", "d2d4"})
-            End Sub)
-    End Sub
-
     ' Taking back two plies replays the game: the board of the start, and no en passant square
     ' left from the double steps taken back.
     <Fact>

@@ -8,7 +8,7 @@ Public Class JobTests
     Inherits XboardJobs
 
     ''' <summary>Milady.cfg with all six flags True.</summary>
-    Private Shared Function Cfg(ByVal Interface_Name As String, ByVal ParamArray Lines() As String) As String
+    Protected Overrides Function Cfg(ByVal Interface_Name As String, ByVal ParamArray Lines() As String) As String
         Dim Flags As String() = {"AllowNullMove", "AllowLMR", "AllowFullEval", "AllowExtensions", "AllowHash", "Debug"}
         Return String.Join(vbLf, {"Milady", "tests", Interface_Name}.Concat(Flags.Select(Function(F) F & " = True")).Concat(Lines).Concat({"*****", ""}))
     End Function
@@ -42,14 +42,6 @@ Public Class JobTests
         Dim Output As String = Engine.Run(Cfg("Console", "Manual = TestMats"), "")
         Assert.Contains("Test numero 2", Output)
         Assert.Equal({"d1d8", "d8d1"}, Engine.Moves(Output))
-    End Sub
-
-    ' NewBook writes Milady.book from Milady.pgn; the engine then opens with the book's move.
-    <Fact>
-    Public Sub NewBookWritesTheBookThatThePlayUses()
-        Dim Output As String = Engine.After_Book(Cfg("Console", "NewBook 20"), Cfg("Winboard"), Xboard & "time 500|otim 500|go|quit|")
-        Assert.Equal("d2d4", Engine.FirstMove(Output))
-        Assert.DoesNotContain("Root_value", Output)
     End Sub
 
 End Class

@@ -18,4 +18,21 @@ Public MustInherit Class EngineRules
             End Sub)
     End Sub
 
+    ' The opening book: white's first move is one that Milady.book holds.
+    <Fact>
+    Public Sub NewReadBookPlaysABookMove()
+        Engine.OnEngine(
+            Sub()
+                Dim c_d, c_a As Integer
+                Initialisation_Milady()
+                ' As go leaves them for white's first move.
+                Comp = 1
+                Comp_Tour = 1
+                i_bouc = 1
+                NewReadBook(c_d, c_a)
+                Assert.True(IsInBook)
+                Assert.Contains(Num2Alpha(c_d) & Num2Alpha(c_a), {"e2e4", "d2d4"})
+            End Sub)
+    End Sub
+
 End Class

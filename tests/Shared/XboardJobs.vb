@@ -2,13 +2,17 @@ Imports Xunit
 
 ''' <summary>
 ''' The xboard jobs that 002 and 003 run alike, from their start command: the side to move played
-''' after setboard or force moves, take-backs, analyze. Each part's JobTests inherits them.
+''' after setboard or force moves, take-backs, analyze, NewBook then play. Each part's JobTests
+''' inherits them and gives its Milady.cfg.
 ''' </summary>
 Public MustInherit Class XboardJobs
 
     Protected Const Xboard As String = "xboard|protover 2|new|level 40 1 0|"
     Protected Const Mate_W As String = "6k1/5ppp/8/8/8/8/5PPP/3R2K1 w - - 0 1"
     Protected Const Mate_B As String = "3r2k1/5ppp/8/8/8/8/5PPP/6K1 b - - 0 1"
+
+    ''' <summary>The part's Milady.cfg for that interface, with those keyword lines.</summary>
+    Protected MustOverride Function Cfg(ByVal Interface_Name As String, ByVal ParamArray Lines() As String) As String
 
     ' The engine plays the side to move after setboard, or after moves in force mode.
     <Theory>
@@ -38,6 +42,14 @@ Public MustInherit Class XboardJobs
         Dim Output As String = Engine.Run(Nothing, Xboard & "setboard " & Mate_B & "|analyze|quit|")
         Assert.Matches("(?m)^\d+ 19997 ", Output)
         Assert.Equal("d8d1", Engine.FirstMove(Output))
+    End Sub
+
+    ' NewBook writes Milady.book from Milady.pgn; the engine then opens with the book's move.
+    <Fact>
+    Public Sub NewBookWritesTheBookThatThePlayUses()
+        Dim Output As String = Engine.After_Book(Cfg("Console", "NewBook 20"), Cfg("Winboard"), Xboard & "time 500|otim 500|go|quit|")
+        Assert.Equal("d2d4", Engine.FirstMove(Output))
+        Assert.DoesNotContain("Root_value", Output)
     End Sub
 
 End Class
