@@ -54,13 +54,13 @@ Module Fonctions
             Proq(1) = 0
             Groq(1) = 0
             ' Castling tests run before the king is moved, and only when the target square is
-            ' empty in both position and cp.
-            If position(c_arr) = 0 AndAlso cp(c_arr) = 0 Then
+            ' an empty board square (cp holds 1 on the board).
+            If position(c_arr) = 0 AndAlso cp(c_arr) = 1 Then
                 If TestGRoque(position, c_dep, c_arr, 1) = True Then
                     Groq(1) = 1
                 End If
             End If
-            If position(c_arr) = 0 AndAlso cp(c_arr) = 0 Then
+            If position(c_arr) = 0 AndAlso cp(c_arr) = 1 Then
                 If TestPRoque(position, c_dep, c_arr, 1) = True Then
                     Proq(1) = 1
                 End If
@@ -117,6 +117,13 @@ Module Fonctions
 
         Next
         Comp = C_Comp
+        ' The replay ran with white as the engine: when the engine plays black, its castling flags
+        ' are black's, and the user's are white's.
+        If C_Comp = -1 Then
+            Dim P_roque As Byte = deja_Proq, G_roque As Byte = deja_Groq
+            deja_Proq = deja_P_roque_adver : deja_Groq = deja_G_roque_adver
+            deja_P_roque_adver = P_roque : deja_G_roque_adver = G_roque
+        End If
         ' A double step as the last ply left opens en passant to the reply.
         If i_bouc > 0 Then Alpha2Num(history(i_bouc), c_dep, c_arr)
         If i_bouc > 0 AndAlso Math.Abs(position(c_arr)) = 100 AndAlso Math.Abs(c_arr - c_dep) = 20 Then P_e_P(0) = (c_arr + c_dep) \ 2

@@ -49,4 +49,39 @@ Public Class RuleTests
             End Sub)
     End Sub
 
+    ' Engine black: white 1.e4 e5 2.Nf3 Nc6 3.Bc4 Bc5 4.O-O Nf6 5.d3 d6, then two plies taken back.
+    Private Shared Sub TakeBackAfterWhiteCastles()
+        Initialisation_Milady()
+        i_bouc = 0
+        Comp = -1
+        For Each Move As String In Split("e2e4 e7e5 g1f3 b8c6 f1c4 f8c5 e1g1 g8f6 d2d3 d7d6")
+            i_bouc += 1
+            Think.Coup_Adverse(Move)
+            Comp = -Comp
+        Next
+        Retour_Arriere()
+    End Sub
+
+    ' The replay of white's O-O moves the rook too.
+    <Fact>
+    Public Sub RetourArriereReplaysWhiteCastling()
+        Engine.OnEngine(
+            Sub()
+                TakeBackAfterWhiteCastles()
+                Assert.Equal({0, 500, 10000, 0}, {26, 27, 28, 29}.Select(Function(S) CInt(position(S))).ToArray())
+            End Sub)
+    End Sub
+
+    ' With the engine black, its own flags are black's (still free to castle) and the user's are
+    ' white's (castled).
+    <Fact>
+    Public Sub RetourArriereLeavesTheCastlingFlagsOfEachSide()
+        Engine.OnEngine(
+            Sub()
+                TakeBackAfterWhiteCastles()
+                Assert.Equal(-1, CInt(Comp))
+                Assert.Equal({0, 0, 1, 1}, {CInt(deja_Proq), CInt(deja_Groq), CInt(deja_P_roque_adver), CInt(deja_G_roque_adver)})
+            End Sub)
+    End Sub
+
 End Class
