@@ -123,6 +123,12 @@ Module Module1
                         End_Game = True
                         ' Analysis gets 900000 ms, 15 minutes, per move.
                         Search.TimePerMove = 900000
+                        ' As go: the engine takes the side to move and its ply.
+                        If Search.Comp_Tour = -1 Then
+                            Search.Comp = -Search.Comp
+                            Search.Comp_Tour = -Search.Comp_Tour
+                        End If
+                        Search.i_bouc += 1
 
                         For l1 As Integer = 22 To 99
                             If Search.position(l1) <> 0 Then WriteLine(1, CStr(l1) & " " & CStr(Search.position(l1)))
@@ -144,7 +150,7 @@ Module Module1
                         WriteLine(1, Tempo)
                     Case "edit"
                     Case "undo"
-                        If Search.i_bouc > 1 Then
+                        If Search.i_bouc > 0 Then
                             Search.i_bouc -= 1
                             Search.Comp_Tour = -Search.Comp_Tour
                         Else
@@ -154,7 +160,7 @@ Module Module1
                         Search.Comp = -Search.Comp
                         Search.Comp_Tour = -Search.Comp_Tour
                     Case "remo"
-                        If Search.i_bouc > 2 Then
+                        If Search.i_bouc > 1 Then
                             ' Takes back two plies, one move of each side.
                             Search.i_bouc -= 2
                         Else
@@ -174,8 +180,9 @@ Module Module1
                                 If c > 21 AndAlso c < 100 AndAlso Tmp > 21 AndAlso Tmp < 100 Then
 
                                     Search.i_bouc += 1
-                                    ' Comp is flipped only from the second ply on.
-                                    If Search.i_bouc > 1 Then Search.Comp = -Search.Comp
+                                    ' Comp is flipped when the ply before was the opponent's too
+                                    ' (Comp_Tour 1), so the mover is always the opponent.
+                                    If Search.Comp_Tour = 1 Then Search.Comp = -Search.Comp
                                     Search.Comp_Tour = -1
 
                                     Think.Coup_Adverse(CStr(WriteTmp))

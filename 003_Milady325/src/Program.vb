@@ -192,6 +192,12 @@ Module Program
 
                         ' 2700000 ms is 45 minutes for analysis.
                         Search.TimePerMove = 2700000
+                        ' As go: the engine takes the side to move and its ply.
+                        If Search.Comp_Tour = -1 Then
+                            Search.Comp = - Search.Comp
+                            Search.Comp_Tour = - Search.Comp_Tour
+                        End If
+                        Search.i_bouc = Search.i_bouc + 1
 
                         Dim t As Integer
 
@@ -233,10 +239,10 @@ Module Program
                         ' instruction 'undo' : revient sur le dernier coup
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "undo" Then
 
-                        ' When i_bouc is above 1, Comp_Tour is flipped here and again after
+                        ' When i_bouc is above 0, Comp_Tour is flipped here and again after
                         ' Retour_Arriere, so it ends unchanged; otherwise only the later flip
                         ' applies.
-                        If Search.i_bouc > 1 Then
+                        If Search.i_bouc > 0 Then
                             Search.i_bouc = Search.i_bouc - 1
                             Search.Comp_Tour = - Search.Comp_Tour
                         Else
@@ -249,7 +255,7 @@ Module Program
                         ' instruction 'remove' ++
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "remo" Then
 
-                        If Search.i_bouc > 2 Then
+                        If Search.i_bouc > 1 Then
                             Search.i_bouc = Search.i_bouc - 2
                         Else
                             Console.WriteLine("Error")
@@ -271,9 +277,9 @@ Module Program
                             If i_Case_Arrivee > 21 AndAlso i_Case_Arrivee < 100 AndAlso i_Case_Depart > 21 AndAlso i_Case_Depart < 100 Then
 
                                 Search.i_bouc = Search.i_bouc + 1
-                                ' The first move (i_bouc = 1) leaves Comp as it is; later moves
-                                ' flip it.
-                                If Search.i_bouc > 1 Then
+                                ' Comp is flipped when the ply before was the opponent's too
+                                ' (Comp_Tour 1), so the mover is always the opponent.
+                                If Search.Comp_Tour = 1 Then
                                     Search.Comp = - Search.Comp
                                 End If
                                 Search.Comp_Tour = - 1

@@ -37,6 +37,20 @@ Public MustInherit Class XboardJobs
         Assert.DoesNotContain("Exception", Output)
     End Sub
 
+    ' After these lines the engine moves a piece of the side to move: remove after the first
+    ' exchange and undo of the first ply give the start position back, go after a force move that
+    ' follows the engine's own plays black, analyze searches the start position.
+    <Theory>
+    <InlineData("time 500|otim 500|e2e4|remove|time 490|otim 490|d2d4", "^[a-h][78]")>
+    <InlineData("force|e2e4|undo|a2a3|d7d5|time 500|otim 500|go", "^[a-h][1-3]")>
+    <InlineData("time 500|otim 500|e2e4|force|g1f3|time 490|otim 490|go", "^[a-h][5-8]")>
+    <InlineData("force|analyze", "^[a-h][12]")>
+    Public Sub MovesForTheSideToMove(ByVal Lines As String, ByVal Side As String)
+        Dim Moves As String() = Engine.Moves(Engine.Run(Nothing, Xboard & Lines & "|quit|"))
+        Assert.NotEmpty(Moves)
+        Assert.Matches(Side, Moves.Last())
+    End Sub
+
     <Fact>
     Public Sub AnalyzesThePosition()
         Dim Output As String = Engine.Run(Nothing, Xboard & "setboard " & Mate_B & "|analyze|quit|")
