@@ -217,10 +217,11 @@ Module Generation
     ''' <summary>
     ''' Appends one move. A capture, by a piece worth Attacker, is ordered above every quiet move:
     ''' first by the victim, then by the cheapest attacker. A pawn reaching the last rank comes
-    ''' next.
+    ''' next. A full list takes no more moves: Quiescence hands Gen2_Q lists of 32.
     ''' </summary>
     Private Sub Add_Move(ByRef N As Integer, ByVal T_fr() As Integer, ByVal T_to() As Integer, ByVal Ord() As Integer,
                          ByVal c_d As Integer, ByVal c_a As Integer, ByVal Attacker As Integer)
+        If N = UBound(T_fr) Then Return
         N += 1
         T_fr(N) = c_d
         T_to(N) = c_a
