@@ -125,8 +125,10 @@ Module Fonctions
             deja_P_roque_adver = P_roque : deja_G_roque_adver = G_roque
         End If
         ' A double step as the last ply left opens en passant to the reply.
-        If i_bouc > 0 Then Alpha2Num(history(i_bouc), c_dep, c_arr)
-        If i_bouc > 0 AndAlso Math.Abs(position(c_arr)) = 100 AndAlso Math.Abs(c_arr - c_dep) = 20 Then P_e_P(0) = (c_arr + c_dep) \ 2
+        If i_bouc > 0 Then
+            Alpha2Num(history(i_bouc), c_dep, c_arr)
+            If Math.Abs(position(c_arr)) = 100 AndAlso Math.Abs(c_arr - c_dep) = 20 Then P_e_P(0) = (c_arr + c_dep) \ 2
+        End If
     End Sub
     ''' <summary>
     ''' True when a -100 stands on 22..29 or a 100 stands on 92..99, the first and last ranks in

@@ -123,12 +123,7 @@ Module Module1
                         End_Game = True
                         ' Analysis gets 900000 ms, 15 minutes, per move.
                         Search.TimePerMove = 900000
-                        ' As go: the engine takes the side to move and its ply.
-                        If Search.Comp_Tour = -1 Then
-                            Search.Comp = -Search.Comp
-                            Search.Comp_Tour = -Search.Comp_Tour
-                        End If
-                        Search.i_bouc += 1
+                        Take_Side_To_Move()
 
                         For l1 As Integer = 22 To 99
                             If Search.position(l1) <> 0 Then WriteLine(1, CStr(l1) & " " & CStr(Search.position(l1)))
@@ -228,11 +223,7 @@ Module Module1
             ' moves. Anything else is the opponent's move, followed at once by the engine's reply,
             ' one ply each.
             If WriteTmp = "go" Then
-                If Search.Comp_Tour = -1 Then
-                    Search.Comp = -Search.Comp
-                    Search.Comp_Tour = -Search.Comp_Tour
-                End If
-                Search.i_bouc += 1
+                Take_Side_To_Move()
                 Think.Think1()
             Else
                 Search.i_bouc += 1
@@ -326,6 +317,18 @@ Module Module1
 
         Search.i_bouc = 0
 
+    End Sub
+
+    ''' <summary>
+    ''' For go and analyze: the engine takes the side to move, changing sides when the turn is not
+    ''' its own (Comp_Tour -1), and its ply.
+    ''' </summary>
+    Sub Take_Side_To_Move()
+        If Search.Comp_Tour = -1 Then
+            Search.Comp = -Search.Comp
+            Search.Comp_Tour = -Search.Comp_Tour
+        End If
+        Search.i_bouc += 1
     End Sub
 
     Sub Init_Connection()

@@ -192,12 +192,7 @@ Module Program
 
                         ' 2700000 ms is 45 minutes for analysis.
                         Search.TimePerMove = 2700000
-                        ' As go: the engine takes the side to move and its ply.
-                        If Search.Comp_Tour = -1 Then
-                            Search.Comp = - Search.Comp
-                            Search.Comp_Tour = - Search.Comp_Tour
-                        End If
-                        Search.i_bouc = Search.i_bouc + 1
+                        Take_Side_To_Move()
 
                         Dim t As Integer
 
@@ -345,11 +340,7 @@ Module Program
                 ' go makes the engine play the side to move: it changes sides only when the turn is
                 ' not its own (after new or its own move), not after setboard or force moves.
                 If Console_Line = "go" Then
-                    If Search.Comp_Tour = -1 Then
-                        Search.Comp = - Search.Comp
-                        Search.Comp_Tour = - Search.Comp_Tour
-                    End If
-                    Search.i_bouc = Search.i_bouc + 1
+                    Take_Side_To_Move()
 
                     Think.Think1()
                 Else
@@ -404,6 +395,18 @@ Module Program
             Search.i_bouc = 0
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' For go and analyze: the engine takes the side to move, changing sides when the turn is not
+    ''' its own (Comp_Tour -1), and its ply.
+    ''' </summary>
+    Private Sub Take_Side_To_Move()
+        If Search.Comp_Tour = -1 Then
+            Search.Comp = - Search.Comp
+            Search.Comp_Tour = - Search.Comp_Tour
+        End If
+        Search.i_bouc = Search.i_bouc + 1
     End Sub
 
     Private Sub Init_Connection()

@@ -34,13 +34,9 @@ Public Class RuleTests
             Sub()
                 Initialisation_Milady()
                 i_bouc = 0
-                Dim After As Integer() = Nothing
-                For Each Move As String In {"e2e4", "c7c5", "g1f3", "d7d5"}
-                    i_bouc += 1
-                    Think.Coup_Adverse(Move)
-                    Comp = -Comp
-                    If i_bouc = 2 Then After = position.Select(Function(P) CInt(P)).ToArray()
-                Next
+                Play("e2e4 c7c5")
+                Dim After As Integer() = position.Select(Function(P) CInt(P)).ToArray()
+                Play("g1f3 d7d5")
                 Retour_Arriere()
                 Assert.Equal(2, i_bouc)
                 Assert.Equal(After, position.Select(Function(P) CInt(P)).ToArray())
@@ -54,11 +50,7 @@ Public Class RuleTests
         Initialisation_Milady()
         i_bouc = 0
         Comp = -1
-        For Each Move As String In Split("e2e4 e7e5 g1f3 b8c6 f1c4 f8c5 e1g1 g8f6 d2d3 d7d6")
-            i_bouc += 1
-            Think.Coup_Adverse(Move)
-            Comp = -Comp
-        Next
+        Play("e2e4 e7e5 g1f3 b8c6 f1c4 f8c5 e1g1 g8f6 d2d3 d7d6")
         Retour_Arriere()
     End Sub
 

@@ -70,11 +70,7 @@ Public Class RuleTests
                 Initialisation_Milady()
                 i_bouc = 0
                 Dim Start As Integer() = CType(position.Clone(), Integer())
-                For Each Move As String In {"e2e4", "c7c5", "g1f3", "d7d5"}
-                    i_bouc += 1
-                    Think.Coup_Adverse(Move)
-                    Comp = -Comp
-                Next
+                Play("e2e4 c7c5 g1f3 d7d5")
                 Assert.NotEqual(0, CInt(P_e_P(0)))
                 i_bouc -= 4
                 Retour_Arriere()

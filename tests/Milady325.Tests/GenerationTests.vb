@@ -7,7 +7,7 @@ Imports Xunit
 Public Class GenerationTests
 
     ''' <summary>Places the board field of a FEN on position, the engine playing white.</summary>
-    Private Sub Setup(ByVal Board As String)
+    Friend Shared Sub Setup(ByVal Board As String)
         Dim Row, Col As Integer
         Dim Values As New Dictionary(Of Char, Integer) From {
             {"P"c, 100}, {"N"c, 300}, {"B"c, 310}, {"R"c, 500}, {"Q"c, 1000}, {"K"c, 10000}}

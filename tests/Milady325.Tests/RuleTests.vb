@@ -43,13 +43,9 @@ Public Class RuleTests
             Sub()
                 Initialisation_Milady()
                 i_bouc = 0
-                Dim After As Integer() = Nothing
-                For Each Move As String In {"e2e4", "c7c5", "g1f3", "d7d5"}
-                    i_bouc += 1
-                    Think.Coup_Adverse(Move)
-                    Comp = -Comp
-                    If i_bouc = 2 Then After = CType(position.Clone(), Integer())
-                Next
+                Play("e2e4 c7c5")
+                Dim After As Integer() = CType(position.Clone(), Integer())
+                Play("g1f3 d7d5")
                 i_bouc -= 2
                 Retour_Arriere()
                 Assert.Equal(After, position)
@@ -64,26 +60,9 @@ Public Class RuleTests
         Engine.OnEngine(
             Sub()
                 Initialisation_Milady()
-                ' The board of the FEN: a1 is 22 and h8 is 99, white positive, border squares 1.
-                For Square As Integer = 22 To 99
-                    If position(Square) <> 1 Then position(Square) = 0
-                Next
-                Dim At As Integer = 92
-                For Each C As Char In "7k/8/8/2Bq4/1r1R2r1/KQQRNQ1B/1nQnQbb1/2QNQQQ1"
-                    If C = "/"c Then
-                        At -= 18
-                    ElseIf Char.IsDigit(C) Then
-                        At += Val(C)
-                    Else
-                        position(At) = {100, 300, 310, 500, 1000, 10000}("PNBRQK".IndexOf(Char.ToUpper(C))) * If(Char.IsUpper(C), 1, -1)
-                        At += 1
-                    End If
-                Next
-                Comp = 1
+                GenerationTests.Setup("7k/8/8/2Bq4/1r1R2r1/KQQRNQ1B/1nQnQbb1/2QNQQQ1")
                 depth_term = 32
                 Clear_Tables()
-                Pos_Roi_Ini()
-                position.CopyTo(fils, 0)
                 max_d = 12
                 Assert.InRange(Quiescence(1, 1, -20000, 20000, 0, 0, True), -20000, 20000)
             End Sub)

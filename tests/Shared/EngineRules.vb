@@ -6,6 +6,18 @@ Imports Xunit
 ''' </summary>
 Public MustInherit Class EngineRules
 
+    ''' <summary>
+    ''' Plays the moves through Coup_Adverse, each as the opponent's move, as force moves are
+    ''' played: i_bouc counts them and Comp changes sides after each.
+    ''' </summary>
+    Protected Shared Sub Play(ByVal Moves As String)
+        For Each Move As String In Split(Moves)
+            i_bouc += 1
+            Think.Coup_Adverse(Move)
+            Comp = -Comp
+        Next
+    End Sub
+
     ' The record of Personnalites.txt named from column 16, or Default for an unknown name.
     <Theory>
     <InlineData("Personnalite : Attaque", 2, 3, 1, 1)>
