@@ -126,6 +126,10 @@ Module Book
                                 Mybook2.Add(Bitboard_ini, 1)
                             End If
 
+                            ' A line that ends with white's move, or with a space after it, ends
+                            ' here: black's token is not on this line.
+                            If 2 * (nb_coups - k) + 1 = fin_p.Length OrElse fin_p(2 * (nb_coups - k) + 1) = "" Then Exit Do
+
                             'Black move
                             coup = fin_p(2 * (nb_coups - k) + 1)
                             Decode_Move(coup, lacase_d, lacase_a, -1)

@@ -833,7 +833,6 @@ Module Evaluation
                 Coup_en_Prise = 15
             End If
 
-            Mob_Pieces_Piece_Mineure *= Comp
             ' Bishop term: 15 for each bishop more than the other side has.
             Bonus += 15 * mauvais_fous
 

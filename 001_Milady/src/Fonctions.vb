@@ -28,7 +28,8 @@ Module Fonctions
     Public Function Calc_MilliSecondes() As Integer
         ' Milliseconds since midnight, at most 86,399,999. The value restarts at 0 at
         ' midnight, so a difference taken across midnight comes out negative.
-        Return (Date.Now.Hour * 3600000) + (Date.Now.Minute * 60000) + (Date.Now.Second * 1000) + Date.Now.Millisecond
+        Dim Instant As Date = Date.Now
+        Return (Instant.Hour * 3600000) + (Instant.Minute * 60000) + (Instant.Second * 1000) + Instant.Millisecond
     End Function
 
     Sub Retour_Arriere()

@@ -407,9 +407,9 @@ Module Generation
         Dim cl, ci As Byte
         Dim C_Q_Jt As Short
         Dim cly, k, N As Byte
-        ' Room for 18 captures (indices 1 to 18); a 19th throws.
-        Dim T_fr(18) As Byte
-        Dim T_to(18) As Byte
+        ' Room for 32 captures (indices 1 to 32), as many as the lists Quiescence hands in hold.
+        Dim T_fr(32) As Byte
+        Dim T_to(32) As Byte
         NbPr = 0
         C_Q_Jt = Comp * C_Q_J
         For cly = 22 To 99
@@ -567,7 +567,7 @@ Module Generation
     Sub Clear_HH()
         For i As Byte = 1 To 64
             For j As Byte = 1 To 64
-                For k As Byte = 1 To 16
+                For k As Byte = 1 To UBound(HHs, 3)
                     HHs(i, j, k) = 0
                     HHn(i, j, k) = 0
                 Next

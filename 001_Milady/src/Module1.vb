@@ -436,6 +436,8 @@ CommanceBlancs:
         While Inwhile
             ' Empty lines are skipped, so callers never receive "".
             Console_a_lire = [Console].ReadLine
+            ' The end of standard input ends the engine, as quit does.
+            If Console_a_lire Is Nothing Then End
             If Console_a_lire <> "" Then
                 Inwhile = False
             End If

@@ -898,15 +898,14 @@ Module Module2
             UnMakeMoveQS2(c_arr, c_dep, t_piece_dep, T_piece_arr)
             ' TEST BETA CUTOFF
             If Note_Stand_Pat > Alpha Then
-                If Note_Stand_Pat >= Beta Then Exit For
+                If Note_Stand_Pat >= Beta Then Return Note_Stand_Pat
                 Rcapture2 = True : Alpha = Note_Stand_Pat
             End If
 
         Next
 
-        ' This holds the cutting score after a cutoff, the score of the last move searched
-        ' otherwise, or the stand-pat score when no move was generated.
-        Quiescence = Note_Stand_Pat
+        ' Without a cutoff, Alpha holds the best of the stand-pat score and the captures searched.
+        Quiescence = Alpha
 
     End Function
 

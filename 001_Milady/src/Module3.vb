@@ -1,8 +1,8 @@
 Module Module3
 
-    Dim Scd(16, 75) As Integer      ' Score de la liste tactique de coup 
-    Dim Ld_fr(16, 75) As Integer    ' case de départ de la liste tactique de coup 
-    Dim Ld_to(16, 75) As Integer    ' case d'arrivéée de la liste tactique de coup 
+    Dim Scd(19, 75) As Integer      ' Score de la liste tactique de coup 
+    Dim Ld_fr(19, 75) As Integer    ' case de départ de la liste tactique de coup 
+    Dim Ld_to(19, 75) As Integer    ' case d'arrivéée de la liste tactique de coup 
     Dim L1_fr(75) As Integer        ' liste tactique case de départ
     Dim L1_to(75) As Integer        ' liste tactique case d"arrivée 
     Dim Sc1(75) As Integer          ' liste tactique score
@@ -235,8 +235,8 @@ Module Module3
                         ' Beyond ±19900 the window shrinks to one point outside each of the last
                         ' two scores.
                         If Scd(depth_max - 1, 1) > 19900 Or Scd(depth_max - 1, 1) < -19900 Then
-                            ValA = Scd(depth_max - 2, 1) - 1
-                            ValB = Scd(depth_max - 1, 1) + 1
+                            ValA = Math.Min(Scd(depth_max - 2, 1), Scd(depth_max - 1, 1)) - 1
+                            ValB = Math.Max(Scd(depth_max - 2, 1), Scd(depth_max - 1, 1)) + 1
                         End If
                     Else
                         ' After the first iteration the window is ±320 around its score.

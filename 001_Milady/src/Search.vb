@@ -9,7 +9,7 @@ Module Search
     Public min_bouc As Byte
     Public depth_max As Byte
     Public max_d As Byte
-    Public B_F_G As Byte
+    Public B_F_G As Integer
     Public depth_term As Byte
     Public deja_Groq As Byte
     Public deja_G_roque_adver As Byte
@@ -642,7 +642,8 @@ Module Search
                 Alpha = alphabeta
             End If
         Next i
-        Return alphabeta
+        ' Alpha holds the best of the stand-pat score and the captures searched.
+        Return Alpha
     End Function
 
     ''' <summary>
@@ -689,7 +690,8 @@ Module Search
     End Class
 
     ''' <summary>
-    ''' Counts set bits of Tactic picked by Mask(depth - i), stopping at the first clear one.
+    ''' Counts set bits of Tactic picked by Mask(depth - i), from the last ply back, stopping at
+    ''' the first clear one.
     ''' Alpha_Beta delays quiescence when the count is 3 or more and allows reductions only at 0.
     ''' </summary>
     Public Function Test_Tactic(ByVal Tactic As Integer, ByVal depth As Byte) As Integer
@@ -698,7 +700,7 @@ Module Search
         Dim n1 As Integer
 
         n1 = 0
-        For i = depth - 1 To 1
+        For i = 1 To depth - 1
             Bit = (Tactic And Mask(depth - i)) >> (depth - i - 1)
             If Bit = 1 Then n1 += 1 Else Exit For
         Next i

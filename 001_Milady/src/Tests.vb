@@ -397,17 +397,18 @@ Module Tests
    Search.UnMakeMove(ic, Sc, captured_piece, casque, en_passant, prom, promotion, depth_local)
    If score > Alpha_Beta_Perft Then
     Alpha_Beta_Perft = score
-   End If
 
-   ' This ply's row of the triangular table takes the move plus the child's row.
-   If Alpha_Beta_Perft > Alpha Then
-    Search.tab_best_variante1_from(depth_local, depth_local) = ic
-    Search.tab_best_variante1_to(depth_local, depth_local) = Sc
+    ' This ply's row of the triangular table takes the move plus the child's row, only for a
+    ' move that scores better than every earlier one.
+    If Alpha_Beta_Perft > Alpha Then
+     Search.tab_best_variante1_from(depth_local, depth_local) = ic
+     Search.tab_best_variante1_to(depth_local, depth_local) = Sc
 
-    For y = depth_local + 1 To Search.depth_max - 1
-     Search.tab_best_variante1_from(depth_local, y) = Search.tab_best_variante1_from(depth_local + 1, y)
-     Search.tab_best_variante1_to(depth_local, y) = Search.tab_best_variante1_to(depth_local + 1, y)
-    Next
+     For y = depth_local + 1 To Search.depth_max - 1
+      Search.tab_best_variante1_from(depth_local, y) = Search.tab_best_variante1_from(depth_local + 1, y)
+      Search.tab_best_variante1_to(depth_local, y) = Search.tab_best_variante1_to(depth_local + 1, y)
+     Next
+    End If
    End If
   Next
 

@@ -259,8 +259,8 @@ Module Think
                         End If
                         ' Past ±19900 the window narrows to one point beyond the two scores.
                         If Scd(depth_max - 1) > 19900 OrElse Scd(depth_max - 1) < -19900 Then
-                            Alpha = Scd(depth_max - 2) - 1
-                            Beta = Scd(depth_max - 1) + 1
+                            Alpha = Math.Min(Scd(depth_max - 2), Scd(depth_max - 1)) - 1
+                            Beta = Math.Max(Scd(depth_max - 2), Scd(depth_max - 1)) + 1
                         End If
                     Else
                         Alpha = Score_future - 320
@@ -278,11 +278,11 @@ Module Think
                     Coup_Txt = ""
 
                     ' Effective branching factor is this iteration's new nodes raised to
-                    ' 1/(depth_max-1). For example, 8000 nodes at depth_max 4 gives 20. CByte
-                    ' rounds it, and a value over 255 raises an overflow.
+                    ' 1/(depth_max-1). For example, 8000 nodes at depth_max 4 gives 20. CInt
+                    ' rounds it; at depth_max 2 it is the node count itself.
                     TempsPerMoveReel = (ComptA - Last_ComptA) ^ (1 / (depth_max - 1))
 
-                    B_F_G = CByte(TempsPerMoveReel)
+                    B_F_G = CInt(TempsPerMoveReel)
 
                     For i = 1 To depth_max - 1
                         old_best_move_from(i) = tab_best_move_from(i)

@@ -99,6 +99,9 @@ Module Book
                             End If
 
                             op = 2 * (IndiceMove - Nb_coups_lus) + 1
+                            ' A line that ends with white's move, or with a space after it, ends
+                            ' here: black's token is not on this line.
+                            If op = Coups.Length OrElse Coups(op) = "" Then Exit While
                             Decode_Move(Coups(op), m_d, m_a, -1)
 
                             Add_Move(m_d, m_a, -1)
@@ -178,11 +181,10 @@ Module Book
         n = Chaine.Length
         n = Chaine.Length
 
-        ' A trailing "+" is removed first and then "=Q", so "e8=Q+" becomes "e8".
-        If Right(Chaine, 1) = "+" Then
-            Chaine = Left(Chaine, n - 1)
-            n = Chaine.Length
-        End If
+        ' Trailing check and mate signs and annotations are removed first and then "=Q", so
+        ' "e8=Q+" becomes "e8".
+        Chaine = Chaine.TrimEnd("+"c, "#"c, "!"c, "?"c)
+        n = Chaine.Length
 
         If Right(Chaine, 2) = "=Q" Then
             Chaine = Left(Chaine, n - 2)
@@ -429,7 +431,7 @@ Module Book
                             If l_d = 2 Then
                                 MsgBox("deux coups possibles et on ne trouve aucun pion !")
                             End If
-                            If c = 2 Then
+                            If c = 5 Then
                                 MsgBox("prise par pion non trouvée !")
                             End If
                     End Select

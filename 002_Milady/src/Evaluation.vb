@@ -225,20 +225,14 @@ Module Evaluation
     ''' </summary>
     Public Function Eval_Phase(ByRef TestPosRoi1 As Integer, ByRef TestPosRoi2 As Integer, ByRef Devel1 As Integer, ByRef Devel2 As Integer, ByRef Pieces_Compu As Integer, ByRef Pieces_Adver As Integer, ByRef Nb_Dames As Integer) As Integer
 
+        ' Until the swap at the end, flag and count 1 are the positive side's, 2 the negative
+        ' side's, here as in the square tests below.
         If deja_Proque_Blanc = 1 OrElse deja_Groque_Blanc = 1 Then
-            If Comp = 1 Then
-                TestPosRoi1 = 1
-            Else
-                TestPosRoi2 = 1
-            End If
+            TestPosRoi1 = 1
         End If
 
         If deja_Proque_Noir = 1 OrElse deja_Groque_Noir = 1 Then
-            If Comp = 1 Then
-                TestPosRoi2 = 1
-            Else
-                TestPosRoi1 = 1
-            End If
+            TestPosRoi2 = 1
         End If
 
         ' Square numbers are 10 * rank + file + 11, so 22 is rank 1 file 1 and 29 is rank 1 file
@@ -253,7 +247,7 @@ Module Evaluation
         ' Mirror on rank 8 (92..99) for the negative king.
         If (fils(98) = -10000 AndAlso fils(99) = 0) OrElse fils(99) = -10000 Then
             TestPosRoi2 = 1
-        ElseIf (fils(93) = -10000 AndAlso fils(94) = 0) OrElse (fils(94) = -10000 AndAlso fils(93) <> -500 AndAlso fils(92) = 0) Then
+        ElseIf (fils(93) = -10000 AndAlso fils(92) = 0) OrElse (fils(94) = -10000 AndAlso fils(93) <> -500 AndAlso fils(92) = 0) Then
             TestPosRoi2 = 1
         End If
 
@@ -1817,7 +1811,7 @@ Module Evaluation
                                     'recherche  de pieces devant le pion d'appui
                                     pc = 0
                                     For jx = ranger + 1 To 8
-                                        If fils(jx) < 0 Then
+                                        If fils(jx * 10 + 11 + i) < 0 Then
                                             pc = 1
                                             Exit For
                                         End If
@@ -1825,7 +1819,7 @@ Module Evaluation
 
                                     temp = 0
                                     For jx = ranger - 1 To 1 Step -1
-                                        If fils(jx) < 0 OrElse fils(jx) <> 500 AndAlso fils(jx) <> 1000 Then
+                                        If fils(jx * 10 + 11 + i) < 0 OrElse fils(jx * 10 + 11 + i) <> 500 AndAlso fils(jx * 10 + 11 + i) <> 1000 Then
                                             Exit For
                                         End If
                                         temp += 1
@@ -1838,7 +1832,7 @@ Module Evaluation
                                             List_Passed_Pawns(List_Passed_Pawns(0)) = col
                                         End If
 
-                                        If ccc(ranger + 1) + temp >= cca(ranger + 1) Then
+                                        If ccc(col + 10) + temp >= cca(col + 10) Then
                                             ' A passed pawn scores the cube of its rank: rank 6
                                             ' adds 216. The other branch uses the rank below, 125.
                                             score_pion_n_personnalise += ranger * ranger * ranger
@@ -1885,7 +1879,7 @@ Module Evaluation
                                     'recherche  de pieces devant le pion d'appui
                                     pc = 0
                                     For jx = ranger - 1 To 1 Step -1
-                                        If fils(jx) > 0 Then
+                                        If fils(jx * 10 + 11 + i) > 0 Then
                                             pc = 1
                                             Exit For
                                         End If
@@ -1893,7 +1887,7 @@ Module Evaluation
 
                                     temp = 0
                                     For jx = ranger + 1 To 8
-                                        If fils(jx) > 0 OrElse fils(jx) <> -500 AndAlso fils(jx) <> -1000 Then
+                                        If fils(jx * 10 + 11 + i) > 0 OrElse fils(jx * 10 + 11 + i) <> -500 AndAlso fils(jx * 10 + 11 + i) <> -1000 Then
                                             Exit For
                                         End If
                                         temp += 1
@@ -1906,7 +1900,7 @@ Module Evaluation
                                             List_Passed_Pawns(List_Passed_Pawns(0)) = col
                                         End If
 
-                                        If ccc(ranger - 1) + temp >= cca(ranger - 1) Then
+                                        If ccc(col - 10) + temp >= cca(col - 10) Then
                                             score_pion_n_personnalise += (cpn - ranger) * (cpn - ranger) * (cpn - ranger)
                                         Else
                                             score_pion_n_personnalise += (cpb - ranger) * (cpb - ranger) * (cpb - ranger)
@@ -1953,7 +1947,7 @@ Module Evaluation
                                 'recherche  de pieces devant le pion d'appui
                                 pc = 0
                                 For jx = ranger + 1 To 8
-                                    If fils(jx) < 0 Then
+                                    If fils(jx * 10 + 11 + i) < 0 Then
                                         pc = 1
                                         Exit For
                                     End If
@@ -1961,7 +1955,7 @@ Module Evaluation
 
                                 temp = 0
                                 For jx = ranger - 1 To 1 Step -1
-                                    If fils(jx) < 0 OrElse fils(jx) <> 500 AndAlso fils(jx) <> 1000 Then
+                                    If fils(jx * 10 + 11 + i) < 0 OrElse fils(jx * 10 + 11 + i) <> 500 AndAlso fils(jx * 10 + 11 + i) <> 1000 Then
                                         Exit For
                                     End If
                                     temp += 1
@@ -1974,7 +1968,7 @@ Module Evaluation
                                         List_Passed_Pawns(List_Passed_Pawns(0)) = col
                                     End If
 
-                                    If ccc(ranger + 1) + temp >= cca(ranger + 1) Then
+                                    If ccc(col + 10) + temp >= cca(col + 10) Then
                                         score_pion_n_personnalise += ranger * ranger * ranger
                                     Else
                                         score_pion_n_personnalise += (ranger - 1) * (ranger - 1) * (ranger - 1)
@@ -2005,7 +1999,7 @@ Module Evaluation
                                 'recherche  de pieces devant le pion d'appui
                                 pc = 0
                                 For jx = ranger - 1 To 1 Step -1
-                                    If fils(jx) > 0 Then
+                                    If fils(jx * 10 + 11 + i) > 0 Then
                                         pc = 1
                                         Exit For
                                     End If
@@ -2013,7 +2007,7 @@ Module Evaluation
 
                                 temp = 0
                                 For jx = ranger + 1 To 8
-                                    If fils(jx) > 0 OrElse fils(jx) <> -500 AndAlso fils(jx) <> -1000 Then
+                                    If fils(jx * 10 + 11 + i) > 0 OrElse fils(jx * 10 + 11 + i) <> -500 AndAlso fils(jx * 10 + 11 + i) <> -1000 Then
                                         Exit For
                                     End If
                                     temp += 1
@@ -2026,7 +2020,7 @@ Module Evaluation
                                         List_Passed_Pawns(List_Passed_Pawns(0)) = col
                                     End If
 
-                                    If ccc(ranger - 1) + temp >= cca(ranger - 1) Then
+                                    If ccc(col - 10) + temp >= cca(col - 10) Then
                                         score_pion_n_personnalise += (cpn - ranger) * (cpn - ranger) * (cpn - ranger)
                                     Else
                                         score_pion_n_personnalise += (cpb - ranger) * (cpb - ranger) * (cpb - ranger)
@@ -2085,7 +2079,7 @@ Module Evaluation
                             'recherche  de pieces devant le pion d'appui
                             pc = 0
                             For jx = ranger + 1 To 8
-                                If fils(jx) < 0 Then
+                                If fils(jx * 10 + 11 + i) < 0 Then
                                     pc = 1
                                     Exit For
                                 End If
@@ -2093,7 +2087,7 @@ Module Evaluation
 
                             temp = 0
                             For jx = ranger - 1 To 1 Step -1
-                                If fils(jx) < 0 OrElse fils(jx) <> 500 AndAlso fils(jx) <> 1000 Then
+                                If fils(jx * 10 + 11 + i) < 0 OrElse fils(jx * 10 + 11 + i) <> 500 AndAlso fils(jx * 10 + 11 + i) <> 1000 Then
                                     Exit For
                                 End If
                                 temp += 1
@@ -2106,7 +2100,7 @@ Module Evaluation
                                     List_Passed_Pawns(List_Passed_Pawns(0)) = col
                                 End If
 
-                                If ccc(ranger + 1) + temp >= cca(ranger + 1) Then
+                                If ccc(col + 10) + temp >= cca(col + 10) Then
                                     score_pion_n_personnalise += ranger * ranger * ranger
                                 Else
                                     score_pion_n_personnalise += (ranger - 1) * (ranger - 1) * (ranger - 1)
@@ -2137,7 +2131,7 @@ Module Evaluation
                             'recherche  de pieces devant le pion d'appui
                             pc = 0
                             For jx = ranger - 1 To 1 Step -1
-                                If fils(jx) > 0 Then
+                                If fils(jx * 10 + 11 + i) > 0 Then
                                     pc = 1
                                     Exit For
                                 End If
@@ -2145,7 +2139,7 @@ Module Evaluation
 
                             temp = 0
                             For jx = ranger + 1 To 8
-                                If fils(jx) > 0 OrElse fils(jx) <> -500 AndAlso fils(jx) <> -1000 Then
+                                If fils(jx * 10 + 11 + i) > 0 OrElse fils(jx * 10 + 11 + i) <> -500 AndAlso fils(jx * 10 + 11 + i) <> -1000 Then
                                     Exit For
                                 End If
                                 temp += 1
@@ -2158,7 +2152,7 @@ Module Evaluation
                                     List_Passed_Pawns(List_Passed_Pawns(0)) = col
                                 End If
 
-                                If ccc(ranger - 1) + temp >= cca(ranger - 1) Then
+                                If ccc(col - 10) + temp >= cca(col - 10) Then
                                     score_pion_n_personnalise += (cpn - ranger) * (cpn - ranger) * (cpn - ranger)
                                 Else
                                     score_pion_n_personnalise += (cpb - ranger) * (cpb - ranger) * (cpb - ranger)
@@ -2276,7 +2270,7 @@ Module Evaluation
                                     'recherche  de pieces devant le pion d'appui
                                     pc = 0
                                     For jx = ranger + 1 To 8
-                                        If fils(jx) < 0 Then
+                                        If fils(jx * 10 + 11 + i) < 0 Then
                                             pc = 1
                                             Exit For
                                         End If
@@ -2284,7 +2278,7 @@ Module Evaluation
 
                                     temp = 0
                                     For jx = ranger - 1 To 1 Step -1
-                                        If fils(jx) < 0 OrElse fils(jx) <> 500 AndAlso fils(jx) <> 1000 Then
+                                        If fils(jx * 10 + 11 + i) < 0 OrElse fils(jx * 10 + 11 + i) <> 500 AndAlso fils(jx * 10 + 11 + i) <> 1000 Then
                                             Exit For
                                         End If
                                         temp += 1
@@ -2297,7 +2291,7 @@ Module Evaluation
                                             List_Passed_Pawns(List_Passed_Pawns(0)) = col
                                         End If
 
-                                        If cca(ranger + 1) + temp >= ccc(ranger + 1) Then
+                                        If cca(col + 10) + temp >= ccc(col + 10) Then
                                             score_pion_n_personnalise -= ranger * ranger * ranger
                                         Else
                                             score_pion_n_personnalise -= (ranger - 1) * (ranger - 1) * (ranger - 1)
@@ -2335,7 +2329,7 @@ Module Evaluation
                                     'recherche  de pieces devant le pion d'appui
                                     pc = 0
                                     For jx = ranger - 1 To 1 Step -1
-                                        If fils(jx) > 0 Then
+                                        If fils(jx * 10 + 11 + i) > 0 Then
                                             pc = 1
                                             Exit For
                                         End If
@@ -2343,7 +2337,7 @@ Module Evaluation
 
                                     temp = 0
                                     For jx = ranger + 1 To 8
-                                        If fils(jx) > 0 OrElse fils(jx) <> -500 AndAlso fils(jx) <> -1000 Then
+                                        If fils(jx * 10 + 11 + i) > 0 OrElse fils(jx * 10 + 11 + i) <> -500 AndAlso fils(jx * 10 + 11 + i) <> -1000 Then
                                             Exit For
                                         End If
                                         temp += 1
@@ -2356,7 +2350,7 @@ Module Evaluation
                                             List_Passed_Pawns(List_Passed_Pawns(0)) = col
                                         End If
 
-                                        If cca(ranger - 1) + temp >= ccc(ranger - 1) Then
+                                        If cca(col - 10) + temp >= ccc(col - 10) Then
                                             score_pion_n_personnalise -= (cpn - ranger) * (cpn - ranger) * (cpn - ranger)
                                         Else
                                             score_pion_n_personnalise -= (cpb - ranger) * (cpb - ranger) * (cpb - ranger)
@@ -2400,7 +2394,7 @@ Module Evaluation
                                 'recherche  de pieces devant le pion d'appui
                                 pc = 0
                                 For jx = ranger + 1 To 8
-                                    If fils(jx) < 0 Then
+                                    If fils(jx * 10 + 11 + i) < 0 Then
                                         pc = 1
                                         Exit For
                                     End If
@@ -2408,7 +2402,7 @@ Module Evaluation
 
                                 temp = 0
                                 For jx = ranger - 1 To 1 Step -1
-                                    If fils(jx) < 0 OrElse fils(jx) <> 500 AndAlso fils(jx) <> 1000 Then
+                                    If fils(jx * 10 + 11 + i) < 0 OrElse fils(jx * 10 + 11 + i) <> 500 AndAlso fils(jx * 10 + 11 + i) <> 1000 Then
                                         Exit For
                                     End If
                                     temp += 1
@@ -2421,7 +2415,7 @@ Module Evaluation
                                         List_Passed_Pawns(List_Passed_Pawns(0)) = col
                                     End If
 
-                                    If cca(ranger + 1) + temp >= ccc(ranger + 1) Then
+                                    If cca(col + 10) + temp >= ccc(col + 10) Then
                                         score_pion_n_personnalise -= ranger * ranger * ranger
                                     Else
                                         score_pion_n_personnalise -= (ranger - 1) * (ranger - 1) * (ranger - 1)
@@ -2452,7 +2446,7 @@ Module Evaluation
                                 'recherche  de pieces devant le pion d'appui
                                 pc = 0
                                 For jx = ranger - 1 To 1 Step -1
-                                    If fils(jx) > 0 Then
+                                    If fils(jx * 10 + 11 + i) > 0 Then
                                         pc = 1
                                         Exit For
                                     End If
@@ -2460,7 +2454,7 @@ Module Evaluation
 
                                 temp = 0
                                 For jx = ranger + 1 To 8
-                                    If fils(jx) > 0 OrElse fils(jx) <> -500 AndAlso fils(jx) <> -1000 Then
+                                    If fils(jx * 10 + 11 + i) > 0 OrElse fils(jx * 10 + 11 + i) <> -500 AndAlso fils(jx * 10 + 11 + i) <> -1000 Then
                                         Exit For
                                     End If
                                     temp += 1
@@ -2473,7 +2467,7 @@ Module Evaluation
                                         List_Passed_Pawns(List_Passed_Pawns(0)) = col
                                     End If
 
-                                    If cca(ranger - 1) + temp >= ccc(ranger - 1) Then
+                                    If cca(col - 10) + temp >= ccc(col - 10) Then
                                         score_pion_n_personnalise -= (cpn - ranger) * (cpn - ranger) * (cpn - ranger)
                                     Else
                                         score_pion_n_personnalise -= (cpb - ranger) * (cpb - ranger) * (cpb - ranger)
@@ -2529,7 +2523,7 @@ Module Evaluation
                             'recherche  de pieces devant le pion d'appui
                             pc = 0
                             For jx = ranger + 1 To 8
-                                If fils(jx) < 0 Then
+                                If fils(jx * 10 + 11 + i) < 0 Then
                                     pc = 1
                                     Exit For
                                 End If
@@ -2537,7 +2531,7 @@ Module Evaluation
 
                             temp = 0
                             For jx = ranger - 1 To 1 Step -1
-                                If fils(jx) < 0 OrElse fils(jx) <> 500 AndAlso fils(jx) <> 1000 Then
+                                If fils(jx * 10 + 11 + i) < 0 OrElse fils(jx * 10 + 11 + i) <> 500 AndAlso fils(jx * 10 + 11 + i) <> 1000 Then
                                     Exit For
                                 End If
                                 temp += 1
@@ -2550,7 +2544,7 @@ Module Evaluation
                                     List_Passed_Pawns(List_Passed_Pawns(0)) = col
                                 End If
 
-                                If cca(ranger + 1) + temp >= ccc(ranger + 1) Then
+                                If cca(col + 10) + temp >= ccc(col + 10) Then
                                     score_pion_n_personnalise -= ranger * ranger * ranger
                                 Else
                                     score_pion_n_personnalise -= (ranger - 1) * (ranger - 1) * (ranger - 1)
@@ -2581,7 +2575,7 @@ Module Evaluation
                             'recherche  de pieces devant le pion d'appui
                             pc = 0
                             For jx = ranger - 1 To 1 Step -1
-                                If fils(jx) > 0 Then
+                                If fils(jx * 10 + 11 + i) > 0 Then
                                     pc = 1
                                     Exit For
                                 End If
@@ -2589,7 +2583,7 @@ Module Evaluation
 
                             temp = 0
                             For jx = ranger + 1 To 8
-                                If fils(jx) > 0 OrElse fils(jx) <> -500 AndAlso fils(jx) <> -1000 Then
+                                If fils(jx * 10 + 11 + i) > 0 OrElse fils(jx * 10 + 11 + i) <> -500 AndAlso fils(jx * 10 + 11 + i) <> -1000 Then
                                     Exit For
                                 End If
                                 temp += 1
@@ -2602,7 +2596,7 @@ Module Evaluation
                                     List_Passed_Pawns(List_Passed_Pawns(0)) = col
                                 End If
 
-                                If cca(ranger - 1) + temp >= ccc(ranger - 1) Then
+                                If cca(col - 10) + temp >= ccc(col - 10) Then
                                     score_pion_n_personnalise -= (cpn - ranger) * (cpn - ranger) * (cpn - ranger)
                                 Else
                                     score_pion_n_personnalise -= (cpb - ranger) * (cpb - ranger) * (cpb - ranger)
@@ -2716,7 +2710,7 @@ Module Evaluation
             If Pieces_Noires = 500 AndAlso Materiel_Noir = 500 Then
                 If Materiel_Blanc = 310 AndAlso Pieces_Blanches = 310 OrElse Materiel_Blanc = 300 AndAlso Pieces_Blanches = 300 Then
                     Materiel_Blanc = 0
-                    Materiel_Noir = 100
+                    Materiel_Noir = 50
                     New_eval = (Materiel_Noir - Materiel_Blanc) * QuiJoue
                     Exit Function
                 End If

@@ -869,11 +869,11 @@ Module Generation
     End Sub
     Public Sub Clear_HH()
         Dim k, d, t As Integer
-        ' Only indices 1..64 and depth slots 1..16 are zeroed. Index 0 and any slots added by
-        ' Increase_HH keep their values.
+        ' Indices 1..64 and every depth slot from 1, those added by Increase_HH too, are zeroed.
+        ' Index 0 keeps its values.
         For d = 1 To 64
             For k = 1 To 64
-                For t = 1 To 16
+                For t = 1 To UBound(HHs, 3)
                     HHs(d, k, t) = 0
                     HHn(d, k, t) = 0
                 Next

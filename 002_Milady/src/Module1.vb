@@ -25,7 +25,8 @@ Module Module1
         Dim WriteTmp As String
         Dim TempsCoup As Int32
         Dim TempsRest As Int32
-        Dim Leve, Opp_Time, My_Time As Int32
+        Dim Leve As Int32 = 60
+        Dim Opp_Time, My_Time As Int32
         Dim temps_moins As Int32
 
         GC.Collect()
@@ -75,6 +76,8 @@ Module Module1
             [Continue] = True
 
             Do While [Continue]
+                ' The end of standard input ends the engine, as quit does.
+                If WriteTmp Is Nothing Then WriteTmp = "quit"
                 WriteLine(1, WriteTmp)
                 Tempo = Left(WriteTmp, 4)
                 Select Case Tempo
@@ -89,11 +92,8 @@ Module Module1
                     Case "exit"
                         End_Game = False
                     Case "forc"
-                        If New_game Then
-                            New_game = False
-                        Else
-                            New_game = True
-                        End If
+                        ' force sets force mode, however often it comes; new ends it.
+                        New_game = True
                     Case "go  "
                     Case "."
                     Case "leve"
@@ -104,9 +104,11 @@ Module Module1
                         Else
                             Leve = CInt(Ligne(1))
                         End If
-                        ' The second argument is base minutes, kept in ms: "level 40 5 0" gives
-                        ' 300000.
-                        Temps_total = CInt(Ligne(2)) * 60 * 1000
+                        ' The second argument is base minutes, or minutes:seconds, kept in ms:
+                        ' "level 40 5 0" gives 300000 and "level 40 0:30 0" 30000.
+                        Ligne = Split(Ligne(2), ":")
+                        Temps_total = CInt(Ligne(0)) * 60 * 1000
+                        If Ligne.Length > 1 Then Temps_total += CInt(Ligne(1)) * 1000
                     Case "time"
                         TexteTmp = Split(WriteTmp)
                         ' Clocks arrive in centiseconds and are kept in ms.
@@ -145,15 +147,16 @@ Module Module1
                         WriteLine(1, Tempo)
                     Case "edit"
                     Case "undo"
+                        ' With nothing played the game is left as it is.
                         If Search.i_bouc > 0 Then
                             Search.i_bouc -= 1
+                            Search.Comp_Tour = -Search.Comp_Tour
+                            Retour_Arriere()
+                            Search.Comp = -Search.Comp
                             Search.Comp_Tour = -Search.Comp_Tour
                         Else
                             System.Console.WriteLine("Error")
                         End If
-                        Retour_Arriere()
-                        Search.Comp = -Search.Comp
-                        Search.Comp_Tour = -Search.Comp_Tour
                     Case "remo"
                         If Search.i_bouc > 1 Then
                             ' Takes back two plies, one move of each side.
@@ -212,8 +215,8 @@ Module Module1
             If Tmp < 180000 Then Temps_total = 300000
             If Tmp < 60000 Then Temps_total = 90000
             If Tmp < 10000 Then Temps_total = 20000
-            ' Needs a level command first: Leve starts at 0, and integer division by zero throws.
-            ' With Leve 40 and Temps_total 300000 ms, each move gets 7500 ms.
+            ' Without a level command Leve is 60, as for a move count of 0. With Leve 40 and
+            ' Temps_total 300000 ms, each move gets 7500 ms.
             Search.TimePerMove = Temps_total \ Leve
 
             WriteTmp = System.Console.ReadLine()

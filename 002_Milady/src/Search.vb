@@ -457,7 +457,7 @@ Module Search
         If Echecs(-CQJ) <> 0 Then Return Infini - depth
 
         'Evaluation post NullMove
-        Score = Evaluation.New_eval(CQJ, Alpha, Beta, qa1) \ C5 * C5
+        Score = (Evaluation.New_eval(CQJ, Alpha, Beta, qa1) \ C5) * C5
 
         'we stop at max_d so the time control is not deregliated. or just treat the null move if already in check
         in_check = Echecs(CQJ)
@@ -524,6 +524,6 @@ Module Search
         Else
             hist_bitboard(i_bouc - C1 + depth) = (Board Xor HashPos2(Table.trc(c_a) + C10 * Pi_to) Xor HashPos2(Table.trc(c_d) + C10 * Pi_fr) Xor HashPos2(Table.trc(c_a) + C10 * Pi_fr) Xor HashPos2(65) Xor HashPos2(66))
         End If
-        If TestPromotion_fils(c_a) = True Then hist_bitboard(i_bouc - C1 + depth) = hist_bitboard(i_bouc - C1 + depth) Xor HashPos2(Table.trc(c_a) + Roi * Coul) Xor HashPos2(Table.trc(c_a) + Dam * Coul)
+        If Math.Abs(Pi_fr) = Pio AndAlso (c_a <= Cmin + C7 OrElse c_a >= Cmax - C7) Then hist_bitboard(i_bouc - C1 + depth) = hist_bitboard(i_bouc - C1 + depth) Xor HashPos2(Table.trc(c_a) + Roi * Coul) Xor HashPos2(Table.trc(c_a) + Dam * Coul)
     End Sub
 End Module

@@ -195,8 +195,8 @@ Module Think
             ' Promotion always produces a queen of the opponent's colour.
             position(End_Move) = (-1000 * Comp)
             hist_bitboard(i_bouc) = hist_bitboard(i_bouc) Xor _
-                                HashPos2((-test_bouc * 1000 * 10) + trc(End_Move)) Xor _
-                                HashPos2((-test_bouc * 100 * 10) + trc(End_Move))
+                                HashPos2((test_bouc * 1000 * 10) + trc(End_Move)) Xor _
+                                HashPos2((test_bouc * 100 * 10) + trc(End_Move))
         End If
         history(i_bouc) = Num2Alpha(Start_Move) & Num2Alpha(End_Move)
         Comp_Tour = 1

@@ -113,6 +113,9 @@ Module Book
                                     Mybook2.Add(Bitboard_ini, 1)
                                 End If
                                 k = 2 * (Nb_Move - nb_coup_fin) + 1
+                                ' A line that ends with White's move, or with a space after it,
+                                ' ends here: Black's token is not on this line.
+                                If k = stockstr.Length OrElse stockstr(k) = "" Then Exit While
                                 'nouveau livre de Milady
                                 Decode_Move(stockstr(k), C_dep, C_arr, -1)
                                 Add_Move(C_dep, C_arr, -1)
@@ -360,7 +363,7 @@ Module Book
                         If tempo_bloc = 2 Then
                             MsgBox("deux coups possibles et on ne trouve aucun pion !")
                         End If
-                        If i = 2 Then
+                        If i = 5 Then
                             MsgBox("prise par pion non trouvée !")
                         End If
                 End Select

@@ -478,19 +478,13 @@ Public Module Evaluation
 
 
         ' Est-ce que les rois ont deja roque ?
+        ' Until the exchange below, flag 1 is white's and flag 2 black's, here as in the square
+        ' tests.
         If deja_Proque_Blanc = 1 OrElse deja_Groque_Blanc = 1 Then
-            If Comp = 1 Then
-                TestPosRoi1 = 1
-            Else
-                TestPosRoi2 = 1
-            End If
+            TestPosRoi1 = 1
         End If
         If deja_Proque_Noir = 1 OrElse deja_Groque_Noir = 1 Then
-            If Comp = 1 Then
-                TestPosRoi2 = 1
-            Else
-                TestPosRoi1 = 1
-            End If
+            TestPosRoi2 = 1
         End If
 
         ' Est-ce que les rois se sont deplaces sur une case de roque
@@ -501,7 +495,7 @@ Public Module Evaluation
         End If
         If (fils(98) = -10000 AndAlso fils(99) = 0) OrElse fils(99) = -10000 Then
             TestPosRoi2 = 1
-        ElseIf (fils(93) = -10000 AndAlso fils(94) = 0) OrElse (fils(94) = -10000 AndAlso fils(93) <> -500 AndAlso fils(92) = 0) Then
+        ElseIf (fils(93) = -10000 AndAlso fils(92) = 0) OrElse (fils(94) = -10000 AndAlso fils(93) <> -500 AndAlso fils(92) = 0) Then
             TestPosRoi2 = 1
         End If
 
@@ -2533,14 +2527,14 @@ Public Module Evaluation
                                 If Comp = 1 Then
                                     SSUMM1 = 0
                                     For k = Lig1 + 1 To 8
-                                        If fils(k) < 0 AndAlso ccc(k) > cca(k) Then
+                                        If fils(k * 10 + 11 + Ncoll) < 0 AndAlso ccc(k * 10 + 11 + Ncoll) > cca(k * 10 + 11 + Ncoll) Then
                                             SSUMM1 = 1
                                             Exit For
                                         End If
                                     Next
                                     SSUMM2 = 0
                                     For k = Lig1 - 1 To 1 Step -1
-                                        If fils(k) < 0 OrElse (fils(k) <> 500 AndAlso fils(k) <> 1000) Then Exit For
+                                        If fils(k * 10 + 11 + Ncoll) < 0 OrElse (fils(k * 10 + 11 + Ncoll) <> 500 AndAlso fils(k * 10 + 11 + Ncoll) <> 1000) Then Exit For
                                         SSUMM2 += 1
                                     Next
                                     P1 = 0
@@ -2550,7 +2544,7 @@ Public Module Evaluation
                                             List_Passed_Pawns(0) += 1
                                             List_Passed_Pawns(List_Passed_Pawns(0)) = Col1
                                         End If
-                                        If ccc(Lig1 + 1) + SSUMM2 >= cca(Lig1 + 1) Then
+                                        If ccc(Col1 + 10) + SSUMM2 >= cca(Col1 + 10) Then
                                             ' The promotion score grows with the cube of the row:
                                             ' row 6 gives 216 and one row less 125. With SSUMM1
                                             ' set, only the square is used: 36.
@@ -2615,14 +2609,14 @@ Public Module Evaluation
                                     P1 = 0
                                     SSUMM1 = 0
                                     For k = Lig1 - 1 To 1 Step -1
-                                        If fils(k) > 0 AndAlso ccc(k) > cca(k) Then
+                                        If fils(k * 10 + 11 + Ncoll) > 0 AndAlso ccc(k * 10 + 11 + Ncoll) > cca(k * 10 + 11 + Ncoll) Then
                                             SSUMM1 = 1
                                             Exit For
                                         End If
                                     Next
                                     SSUMM2 = 0
                                     For k = Lig1 + 1 To 8
-                                        If fils(k) > 0 OrElse (fils(k) <> -500 AndAlso fils(k) <> -1000) Then Exit For
+                                        If fils(k * 10 + 11 + Ncoll) > 0 OrElse (fils(k * 10 + 11 + Ncoll) <> -500 AndAlso fils(k * 10 + 11 + Ncoll) <> -1000) Then Exit For
                                         SSUMM2 += 1
                                     Next
                                     If SSUMM1 = 0 Then
@@ -2631,7 +2625,7 @@ Public Module Evaluation
                                             List_Passed_Pawns(0) += 1
                                             List_Passed_Pawns(List_Passed_Pawns(0)) = Col1
                                         End If
-                                        If ccc(Lig1 - 1) + SSUMM2 >= cca(Lig1 - 1) Then
+                                        If ccc(Col1 - 10) + SSUMM2 >= cca(Col1 - 10) Then
                                             ' For a black computer pawn the row is counted as 9 -
                                             ' Lig1: a pawn on row 3 gives 6³ = 216.
                                             P1 = (9 - Lig1) * (9 - Lig1) * (9 - Lig1)
@@ -2694,14 +2688,14 @@ Public Module Evaluation
                             ' Column 8 version: only the left file supports the pawn, so only Col1
                             ' - 11 and Col1 - 1 are checked.
                             For k = Lig1 + 1 To 8
-                                If fils(k) < 0 AndAlso ccc(k) > cca(k) Then
+                                If fils(k * 10 + 11 + Ncoll) < 0 AndAlso ccc(k * 10 + 11 + Ncoll) > cca(k * 10 + 11 + Ncoll) Then
                                     SSUMM1 = 1
                                     Exit For
                                 End If
                             Next
                             SSUMM2 = 0
                             For k = Lig1 - 1 To 1 Step -1
-                                If fils(k) < 0 OrElse (fils(k) <> 500 AndAlso fils(k) <> 1000) Then Exit For
+                                If fils(k * 10 + 11 + Ncoll) < 0 OrElse (fils(k * 10 + 11 + Ncoll) <> 500 AndAlso fils(k * 10 + 11 + Ncoll) <> 1000) Then Exit For
                                 SSUMM2 += 1
                             Next
                             P1 = 0
@@ -2710,7 +2704,7 @@ Public Module Evaluation
                                     List_Passed_Pawns(0) += 1
                                     List_Passed_Pawns(List_Passed_Pawns(0)) = Col1
                                 End If
-                                If ccc(Lig1 + 1) + SSUMM2 >= cca(Lig1 + 1) Then
+                                If ccc(Col1 + 10) + SSUMM2 >= cca(Col1 + 10) Then
                                     P1 = Lig1 * Lig1 * Lig1
                                 Else
                                     P1 = (Lig1 - 1) * (Lig1 - 1) * (Lig1 - 1)
@@ -2750,14 +2744,14 @@ Public Module Evaluation
                             P1 = 0
                             SSUMM1 = 0
                             For k = Lig1 - 1 To 1 Step -1
-                                If fils(k) > 0 AndAlso ccc(k) > cca(k) Then
+                                If fils(k * 10 + 11 + Ncoll) > 0 AndAlso ccc(k * 10 + 11 + Ncoll) > cca(k * 10 + 11 + Ncoll) Then
                                     SSUMM1 = 1
                                     Exit For
                                 End If
                             Next
                             SSUMM2 = 0
                             For k = Lig1 + 1 To 8
-                                If fils(k) > 0 OrElse (fils(k) <> -500 AndAlso fils(k) <> -1000) Then Exit For
+                                If fils(k * 10 + 11 + Ncoll) > 0 OrElse (fils(k * 10 + 11 + Ncoll) <> -500 AndAlso fils(k * 10 + 11 + Ncoll) <> -1000) Then Exit For
                                 SSUMM2 += 1
                             Next
                             If SSUMM1 = 0 Then
@@ -2765,7 +2759,7 @@ Public Module Evaluation
                                     List_Passed_Pawns(0) += 1
                                     List_Passed_Pawns(List_Passed_Pawns(0)) = Col1
                                 End If
-                                If ccc(Lig1 - 1) + SSUMM2 >= cca(Lig1 - 1) Then
+                                If ccc(Col1 - 10) + SSUMM2 >= cca(Col1 - 10) Then
                                     P1 = (9 - Lig1) * (9 - Lig1) * (9 - Lig1)
                                 Else
                                     P1 = (8 - Lig1) * (8 - Lig1) * (8 - Lig1)
@@ -2831,14 +2825,14 @@ Public Module Evaluation
                         If Comp = 1 Then
                             SSUMM1 = 0
                             For k = Lig1 + 1 To 8
-                                If fils(k) < 0 AndAlso ccc(k) > cca(k) Then
+                                If fils(k * 10 + 11 + Ncoll) < 0 AndAlso ccc(k * 10 + 11 + Ncoll) > cca(k * 10 + 11 + Ncoll) Then
                                     SSUMM1 = 1
                                     Exit For
                                 End If
                             Next
                             SSUMM2 = 0
                             For k = Lig1 - 1 To 1 Step -1
-                                If fils(k) < 0 OrElse (fils(k) <> 500 AndAlso fils(k) <> 1000) Then Exit For
+                                If fils(k * 10 + 11 + Ncoll) < 0 OrElse (fils(k * 10 + 11 + Ncoll) <> 500 AndAlso fils(k * 10 + 11 + Ncoll) <> 1000) Then Exit For
                                 SSUMM2 += 1
                             Next
                             P1 = 0
@@ -2847,7 +2841,7 @@ Public Module Evaluation
                                     List_Passed_Pawns(0) += 1
                                     List_Passed_Pawns(List_Passed_Pawns(0)) = Col1
                                 End If
-                                If ccc(Lig1 + 1) + SSUMM2 >= cca(Lig1 + 1) Then
+                                If ccc(Col1 + 10) + SSUMM2 >= cca(Col1 + 10) Then
                                     P1 = Lig1 * Lig1 * Lig1
                                 Else
                                     P1 = (Lig1 - 1) * (Lig1 - 1) * (Lig1 - 1)
@@ -2882,14 +2876,14 @@ Public Module Evaluation
                             P1 = 0
                             SSUMM1 = 0
                             For k = Lig1 - 1 To 1 Step -1
-                                If fils(k) > 0 AndAlso ccc(k) > cca(k) Then
+                                If fils(k * 10 + 11 + Ncoll) > 0 AndAlso ccc(k * 10 + 11 + Ncoll) > cca(k * 10 + 11 + Ncoll) Then
                                     SSUMM1 = 1
                                     Exit For
                                 End If
                             Next
                             SSUMM2 = 0
                             For k = Lig1 + 1 To 8
-                                If fils(k) > 0 OrElse (fils(k) <> -500 AndAlso fils(k) <> -1000) Then Exit For
+                                If fils(k * 10 + 11 + Ncoll) > 0 OrElse (fils(k * 10 + 11 + Ncoll) <> -500 AndAlso fils(k * 10 + 11 + Ncoll) <> -1000) Then Exit For
                                 SSUMM2 += 1
                             Next
                             If SSUMM1 = 0 Then
@@ -2897,7 +2891,7 @@ Public Module Evaluation
                                     List_Passed_Pawns(0) += 1
                                     List_Passed_Pawns(List_Passed_Pawns(0)) = Col1
                                 End If
-                                If ccc(Lig1 - 1) + SSUMM2 >= cca(Lig1 - 1) Then
+                                If ccc(Col1 - 10) + SSUMM2 >= cca(Col1 - 10) Then
                                     P1 = (9 - Lig1) * (9 - Lig1) * (9 - Lig1)
                                 Else
                                     P1 = (8 - Lig1) * (8 - Lig1) * (8 - Lig1)
@@ -3043,14 +3037,14 @@ Public Module Evaluation
                                 If Comp = -1 Then
                                     SSUMM1 = 0
                                     For k = Lig1 + 1 To 8
-                                        If fils(k) < 0 AndAlso cca(k) > ccc(k) Then
+                                        If fils(k * 10 + 11 + Ncoll) < 0 AndAlso cca(k * 10 + 11 + Ncoll) > ccc(k * 10 + 11 + Ncoll) Then
                                             SSUMM1 = 1
                                             Exit For
                                         End If
                                     Next
                                     SSUMM2 = 0
                                     For k = Lig1 - 1 To 1 Step -1
-                                        If fils(k) < 0 OrElse (fils(k) <> 500 AndAlso fils(k) <> 1000) Then Exit For
+                                        If fils(k * 10 + 11 + Ncoll) < 0 OrElse (fils(k * 10 + 11 + Ncoll) <> 500 AndAlso fils(k * 10 + 11 + Ncoll) <> 1000) Then Exit For
                                         SSUMM2 += 1
                                     Next
                                     P1 = 0
@@ -3062,7 +3056,7 @@ Public Module Evaluation
                                         End If
                                         ' A square counts as held here when the opponent's control
                                         ' plus SSUMM2 is at least the computer's.
-                                        If cca(Lig1 + 1) + SSUMM2 >= ccc(Lig1 + 1) Then
+                                        If cca(Col1 + 10) + SSUMM2 >= ccc(Col1 + 10) Then
                                             P1 = Lig1 * Lig1 * Lig1
                                         Else
                                             P1 = (Lig1 - 1) * (Lig1 - 1) * (Lig1 - 1)
@@ -3120,14 +3114,14 @@ Public Module Evaluation
                                 Else
                                     SSUMM1 = 0
                                     For k = Lig1 - 1 To 1 Step -1
-                                        If fils(k) > 0 AndAlso cca(k) > ccc(k) Then
+                                        If fils(k * 10 + 11 + Ncoll) > 0 AndAlso cca(k * 10 + 11 + Ncoll) > ccc(k * 10 + 11 + Ncoll) Then
                                             SSUMM1 = 1
                                             Exit For
                                         End If
                                     Next
                                     SSUMM2 = 0
                                     For k = Lig1 + 1 To 8
-                                        If fils(k) > 0 OrElse (fils(k) <> -500 AndAlso fils(k) <> -1000) Then Exit For
+                                        If fils(k * 10 + 11 + Ncoll) > 0 OrElse (fils(k * 10 + 11 + Ncoll) <> -500 AndAlso fils(k * 10 + 11 + Ncoll) <> -1000) Then Exit For
                                         SSUMM2 += 1
                                     Next
                                     P1 = 0
@@ -3137,7 +3131,7 @@ Public Module Evaluation
                                             List_Passed_Pawns(0) += 1
                                             List_Passed_Pawns(List_Passed_Pawns(0)) = Col1
                                         End If
-                                        If cca(Lig1 - 1) + SSUMM2 >= ccc(Lig1 - 1) Then
+                                        If cca(Col1 - 10) + SSUMM2 >= ccc(Col1 - 10) Then
                                             P1 = (9 - Lig1) * (9 - Lig1) * (9 - Lig1)
                                         Else
                                             P1 = (8 - Lig1) * (8 - Lig1) * (8 - Lig1)
@@ -3197,14 +3191,14 @@ Public Module Evaluation
                             SSUMM1 = 0
                             ' Column 8 version for the opponent's pawns, left file only.
                             For k = Lig1 + 1 To 8
-                                If fils(k) < 0 AndAlso cca(k) > ccc(k) Then
+                                If fils(k * 10 + 11 + Ncoll) < 0 AndAlso cca(k * 10 + 11 + Ncoll) > ccc(k * 10 + 11 + Ncoll) Then
                                     SSUMM1 = 1
                                     Exit For
                                 End If
                             Next
                             SSUMM2 = 0
                             For k = Lig1 - 1 To 1 Step -1
-                                If fils(k) < 0 OrElse (fils(k) <> 500 AndAlso fils(k) <> 1000) Then Exit For
+                                If fils(k * 10 + 11 + Ncoll) < 0 OrElse (fils(k * 10 + 11 + Ncoll) <> 500 AndAlso fils(k * 10 + 11 + Ncoll) <> 1000) Then Exit For
                                 SSUMM2 += 1
                             Next
                             P1 = 0
@@ -3213,7 +3207,7 @@ Public Module Evaluation
                                     List_Passed_Pawns(0) += 1
                                     List_Passed_Pawns(List_Passed_Pawns(0)) = Col1
                                 End If
-                                If cca(Lig1 + 1) + SSUMM2 >= ccc(Lig1 + 1) Then
+                                If cca(Col1 + 10) + SSUMM2 >= ccc(Col1 + 10) Then
                                     P1 = Lig1 * Lig1 * Lig1
                                 Else
                                     P1 = (Lig1 - 1) * (Lig1 - 1) * (Lig1 - 1)
@@ -3253,14 +3247,14 @@ Public Module Evaluation
                         Else
                             SSUMM1 = 0
                             For k = Lig1 - 1 To 1 Step -1
-                                If fils(k) > 0 AndAlso cca(k) > ccc(k) Then
+                                If fils(k * 10 + 11 + Ncoll) > 0 AndAlso cca(k * 10 + 11 + Ncoll) > ccc(k * 10 + 11 + Ncoll) Then
                                     SSUMM1 = 1
                                     Exit For
                                 End If
                             Next
                             SSUMM2 = 0
                             For k = Lig1 + 1 To 8
-                                If fils(k) > 0 OrElse (fils(k) <> -500 AndAlso fils(k) <> -1000) Then Exit For
+                                If fils(k * 10 + 11 + Ncoll) > 0 OrElse (fils(k * 10 + 11 + Ncoll) <> -500 AndAlso fils(k * 10 + 11 + Ncoll) <> -1000) Then Exit For
                                 SSUMM2 += 1
                             Next
                             P1 = 0
@@ -3269,7 +3263,7 @@ Public Module Evaluation
                                     List_Passed_Pawns(0) += 1
                                     List_Passed_Pawns(List_Passed_Pawns(0)) = Col1
                                 End If
-                                If cca(Lig1 - 1) + SSUMM2 >= ccc(Lig1 - 1) Then
+                                If cca(Col1 - 10) + SSUMM2 >= ccc(Col1 - 10) Then
                                     P1 = (9 - Lig1) * (9 - Lig1) * (9 - Lig1)
                                 Else
                                     P1 = (8 - Lig1) * (8 - Lig1) * (8 - Lig1)
@@ -3297,7 +3291,7 @@ Public Module Evaluation
                                 P1 = (9 - Lig1) * 5
                             End If
                             Dist_Roi = Dist_Roi - P1
-                            If fils(Col1 + 9) = 100 AndAlso cca(Col1 + 9) > ccc(Col1 + 9) Then
+                            If fils(Col1 + 9) = -100 AndAlso cca(Col1 + 9) > ccc(Col1 + 9) Then
                                 Dist_Roi = Dist_Roi - (P1 >> 2)
                             End If
                         End If
@@ -3328,14 +3322,14 @@ Public Module Evaluation
                         If Comp = -1 Then
                             SSUMM1 = 0
                             For k = Lig1 + 1 To 8
-                                If fils(k) < 0 AndAlso cca(k) > ccc(k) Then
+                                If fils(k * 10 + 11 + Ncoll) < 0 AndAlso cca(k * 10 + 11 + Ncoll) > ccc(k * 10 + 11 + Ncoll) Then
                                     SSUMM1 = 1
                                     Exit For
                                 End If
                             Next
                             SSUMM2 = 0
                             For k = Lig1 - 1 To 1 Step -1
-                                If fils(k) < 0 OrElse (fils(k) <> 500 AndAlso fils(k) <> 1000) Then Exit For
+                                If fils(k * 10 + 11 + Ncoll) < 0 OrElse (fils(k * 10 + 11 + Ncoll) <> 500 AndAlso fils(k * 10 + 11 + Ncoll) <> 1000) Then Exit For
                                 SSUMM2 += 1
                             Next
                             P1 = 0
@@ -3344,7 +3338,7 @@ Public Module Evaluation
                                     List_Passed_Pawns(0) += 1
                                     List_Passed_Pawns(List_Passed_Pawns(0)) = Col1
                                 End If
-                                If cca(Lig1 + 1) + SSUMM2 >= ccc(Lig1 + 1) Then
+                                If cca(Col1 + 10) + SSUMM2 >= ccc(Col1 + 10) Then
                                     P1 = Lig1 * Lig1 * Lig1
                                 Else
                                     P1 = (Lig1 - 1) * (Lig1 - 1) * (Lig1 - 1)
@@ -3378,14 +3372,14 @@ Public Module Evaluation
                         Else
                             SSUMM1 = 0
                             For k = Lig1 - 1 To 1 Step -1
-                                If fils(k) > 0 AndAlso cca(k) > ccc(k) Then
+                                If fils(k * 10 + 11 + Ncoll) > 0 AndAlso cca(k * 10 + 11 + Ncoll) > ccc(k * 10 + 11 + Ncoll) Then
                                     SSUMM1 = 1
                                     Exit For
                                 End If
                             Next
                             SSUMM2 = 0
                             For k = Lig1 + 1 To 8
-                                If fils(k) > 0 OrElse (fils(k) <> -500 AndAlso fils(k) <> -1000) Then Exit For
+                                If fils(k * 10 + 11 + Ncoll) > 0 OrElse (fils(k * 10 + 11 + Ncoll) <> -500 AndAlso fils(k * 10 + 11 + Ncoll) <> -1000) Then Exit For
                                 SSUMM2 += 1
                             Next
                             P1 = 0
@@ -3394,7 +3388,7 @@ Public Module Evaluation
                                     List_Passed_Pawns(0) += 1
                                     List_Passed_Pawns(List_Passed_Pawns(0)) = Col1
                                 End If
-                                If cca(Lig1 - 1) + SSUMM2 >= ccc(Lig1 - 1) Then
+                                If cca(Col1 - 10) + SSUMM2 >= ccc(Col1 - 10) Then
                                     P1 = (9 - Lig1) * (9 - Lig1) * (9 - Lig1)
                                 Else
                                     P1 = (8 - Lig1) * (8 - Lig1) * (8 - Lig1)
@@ -3425,10 +3419,10 @@ Public Module Evaluation
                                 P1 = (9 - Lig1) * 5
                             End If
                             Dist_Roi = Dist_Roi - P1
-                            If fils(Col1 + 11) = 100 AndAlso cca(Col1 + 11) > ccc(Col1 + 11) Then
+                            If fils(Col1 + 11) = -100 AndAlso cca(Col1 + 11) > ccc(Col1 + 11) Then
                                 Dist_Roi = Dist_Roi - (P1 >> 2)
                             End If
-                            If fils(Col1 + 1) = 100 AndAlso cca(Col1 + 1) > ccc(Col1 + 1) Then
+                            If fils(Col1 + 1) = -100 AndAlso cca(Col1 + 1) > ccc(Col1 + 1) Then
                                 Dist_Roi = Dist_Roi - (P1 >> 2)
                             End If
                         End If

@@ -15,7 +15,7 @@ Module Program
         Dim T_adv As Integer
         Dim i_Progr_Verbose As Boolean
         Dim P_End_Game As Boolean
-        Dim TCoups As Integer
+        Dim TCoups As Integer = 60
         Dim TMoyen As Integer
 
         Thread.CurrentThread.Priority = ThreadPriority.Highest
@@ -93,6 +93,8 @@ Module Program
                 Console_Line = Console.ReadLine()
                 Continu = True
                 While Continu
+                    ' The end of standard input ends the engine, as quit does.
+                    If Console_Line Is Nothing Then Console_Line = "quit"
                     ' Below, comparing Left(...,4) with a shorter literal only matches when the
                     ' whole line equals it, so new and . must arrive alone, while go and ? need
                     ' their trailing spaces.
@@ -130,15 +132,8 @@ Module Program
                         ' instruction 'forc' : passage en mode console
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "forc" Then
 
-                        If i_Progr_Verbose = True Then
-
-                            i_Progr_Verbose = False
-
-                        Else
-
-                            i_Progr_Verbose = True
-
-                        End If
+                        ' force sets force mode, however often it comes; new ends it.
+                        i_Progr_Verbose = True
 
                         ' instruction 'go' : passage en mode console + calcul coup suivant
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "go  " Then
@@ -160,9 +155,11 @@ Module Program
 
                         End If
 
-                        ' level gives minutes in its third field; multiplying by 60000 turns them
-                        ' into milliseconds.
-                        Temps_total = 60000 * CType(Temps(2), Integer)
+                        ' level gives minutes, or minutes:seconds, in its third field; multiplying
+                        ' by 60000 turns minutes into milliseconds.
+                        Temps = Split(Temps(2), ":")
+                        Temps_total = 60000 * CType(Temps(0), Integer)
+                        If Temps.Length > 1 Then Temps_total += 1000 * CType(Temps(1), Integer)
 
                         ' instruction 'time' : gestion du temps en calcul
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "time" Then
@@ -234,18 +231,17 @@ Module Program
                         ' instruction 'undo' : revient sur le dernier coup
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "undo" Then
 
-                        ' When i_bouc is above 0, Comp_Tour is flipped here and again after
-                        ' Retour_Arriere, so it ends unchanged; otherwise only the later flip
-                        ' applies.
+                        ' Comp_Tour is flipped here and again after Retour_Arriere, so it ends
+                        ' unchanged. With nothing played the game is left as it is.
                         If Search.i_bouc > 0 Then
                             Search.i_bouc = Search.i_bouc - 1
+                            Search.Comp_Tour = - Search.Comp_Tour
+                            Fonctions.Retour_Arriere()
+                            Search.Comp = - Search.Comp
                             Search.Comp_Tour = - Search.Comp_Tour
                         Else
                             Console.WriteLine("Error")
                         End If
-                        Fonctions.Retour_Arriere()
-                        Search.Comp = - Search.Comp
-                        Search.Comp_Tour = - Search.Comp_Tour
 
                         ' instruction 'remove' ++
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "remo" Then
@@ -329,8 +325,8 @@ Module Program
 
                 End If
 
-                ' TCoups comes from level, where 0 becomes 60. For example, 300000 ms over 40
-                ' moves gives 7500 ms per move.
+                ' TCoups comes from level, where 0 becomes 60, and is 60 without one. For example,
+                ' 300000 ms over 40 moves gives 7500 ms per move.
                 Search.TimePerMove = Temps_total \ TCoups
 
                 ' A reply other than go is taken as the opponent's move; i_bouc then counts both

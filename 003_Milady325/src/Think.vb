@@ -170,8 +170,8 @@ Public Module Think
         If TestPromotion_pere() Then
             position(case_to1) = -1000 * Comp
             hist_bitboard(i_bouc) = hist_bitboard(i_bouc) Xor _
-                   HashPos2((-(Ordi)) * 1000 * 10 + trc(case_to1)) Xor _
-                   HashPos2(-Ordi * 100 * 10 + trc(case_to1))
+                   HashPos2(Ordi * 1000 * 10 + trc(case_to1)) Xor _
+                   HashPos2(Ordi * 100 * 10 + trc(case_to1))
         End If
 
         history(i_bouc) = Num2Alpha(case_from1) & Num2Alpha(case_to1)
@@ -186,7 +186,9 @@ Public Module Think
         Dim Min_Score As Integer
         Dim B_F As Double
 
-        Dim mo1, mov1, Score1, Score_old As Integer
+        Dim mo1, mov1, Score1 As Integer
+        ' The root score of the engine's previous move, for the stability cutoff.
+        Static Score_old As Integer
         Dim Tim2, i_best_from, i_best_to, i As Integer
 
         Dim Max_Score As Integer
@@ -230,7 +232,6 @@ Public Module Think
                 Tim2 = 1
                 B_F_G = 1
                 OK = False
-                Score_old = 0
 
                 ' ToBinary ticks are 100 ns, so dividing by 100000 gives units of 10 ms. Only the
                 ' difference of two readings is used.

@@ -532,9 +532,9 @@ Public Module Search
 
             Alpha_Beta = Quiescence(CQJ, depth, Alpha, Beta, Total_Depth_reduced, TotalNullMove, True)
             ' Hash stores here and below are limited to depth < 12 and kept out of null-move
-            ' lines.
+            ' lines. The score is this node's, a bound when it falls outside the window.
             If AllowHash AndAlso depth < C12 AndAlso TotalNullMove = 0 Then _
-                AddMoveToHash(CQJ, Board, depth, Adepth - Total_Depth_reduced, -Alpha_Beta, 0, tab_actuelle_variante_from(depth - C1), tab_actuelle_variante_to(depth - C1))
+                AddMoveToHash(CQJ, Board, depth, Adepth - Total_Depth_reduced, Alpha_Beta, If(Alpha_Beta <= Alpha, C1, If(Alpha_Beta >= Beta, R, 0)), tab_actuelle_variante_from(depth - C1), tab_actuelle_variante_to(depth - C1))
             Return Alpha_Beta
 
         End If
@@ -1007,8 +1007,8 @@ Public Module Search
         ' A child that finds our king en prise returns Infini - (depth + 1). This value therefore
         ' means every move here was illegal. Without check that is stalemate, which scores 0.
         If Val_Stored = -(Infini - (depth + C1)) AndAlso Check_In = 0 Then Val_Stored = 0
-        ' Add Move To hash Table
-        If AllowHash AndAlso depth < C12 AndAlso TotalNullMove = 0 Then
+        ' Add Move To hash Table, unless a cutoff stored its lower bound above.
+        If AllowHash AndAlso depth < C12 AndAlso TotalNullMove = 0 AndAlso bestscore < Beta Then
             ' If Alpha never rose, every move failed low and the score is an upper bound (type 1).
             ' Otherwise it is exact (type 0).
             If nb_moves_not_reduced = 0 Then
@@ -1326,7 +1326,8 @@ Public Module Search
             hist_bitboard(i_bouc - C1 + depth) = Board Xor HashPos2(trc(c_a) + C10 * Pi_to) Xor HashPos2(trc(c_d) + C10 * Pi_fr) Xor HashPos2(trc(c_a) + C10 * Pi_fr) Xor HashPos2(65) Xor HashPos2(66)
         End If
 
-        If TestPromotion_fils(c_a) Then
+        ' fils still holds the board before the move, so the mover tells a promotion.
+        If Math.Abs(Pi_fr) = Pio AndAlso (c_a <= Cmin + C7 OrElse c_a >= Cmax - C7) Then
             hist_bitboard(i_bouc - C1 + depth) = hist_bitboard(i_bouc - C1 + depth) Xor HashPos2(trc(c_a) + Roi * Coul) Xor HashPos2(trc(c_a) + Dam * Coul)
         End If
     End Sub

@@ -31,10 +31,12 @@ Public Class JobTests
         Assert.Contains(Moves(0), {"e2e4", "d2d4"})
     End Sub
 
-    ' force, setboard and the four lines of Start_engine: the engine plays the side to move.
+    ' force, setboard and the four lines of Start_engine: the engine plays the side to move, also
+    ' where white has 19 captures.
     <Theory>
     <InlineData(Mate_W, "d1d8")>
     <InlineData(Mate_B, "d8d1")>
+    <InlineData("7k/6pp/8/1nnrq3/1pQQp3/1bQQn3/2rnb3/K4R2 w - -", "f1f8")>
     Public Sub PlaysFromTheSetPosition(ByVal Fen As String, ByVal Expected As String)
         Dim Output As String = Engine.Run(Nothing, Xboard & "force|setboard " & Fen & "|x|level 40 1 0|x|x|quit|")
         Assert.Equal(Expected, Engine.FirstMove(Output))
@@ -87,10 +89,13 @@ Public Class JobTests
         Engine.Assert_Leaf_Counts(Output)
     End Sub
 
-    ' Book writes Milady.book from Milady.pgn; the engine then opens with the book's move.
-    <Fact>
-    Public Sub BookWritesTheBookThatThePlayUses()
-        Dim Output As String = Engine.After_Book(Cfg("Winboard", "Book"), Cfg("Winboard"), Xboard & "white|time 500|otim 500|computer|go|quit|")
+    ' Book writes Milady.book from Milady.pgn, whose lines may end after white's move; the engine
+    ' then opens with the book's move.
+    <Theory>
+    <InlineData("1.d4 d5 2.c4 e6")>
+    <InlineData("1.d4 d5 2.c4|e6 3.Nc3 Nf6")>
+    Public Sub BookWritesTheBookThatThePlayUses(ByVal Moves As String)
+        Dim Output As String = Engine.After_Book(Cfg("Winboard", "Book"), Cfg("Winboard"), Xboard & "white|time 500|otim 500|computer|go|quit|", Moves)
         Assert.Equal("d2d4", Engine.FirstMove(Output))
     End Sub
 

@@ -26,6 +26,13 @@ Public Class RuleTests
             End Sub)
     End Sub
 
+    ' At ply 4, after a quiet ply 1 and captures at plies 2 and 3, the captures just played
+    ' count 2.
+    <Fact>
+    Public Sub TestTacticCountsTheLastCaptures()
+        Engine.OnEngine(Sub() Assert.Equal(2, Test_Tactic(Mask(2) Or Mask(3), 4)))
+    End Sub
+
     ' remove takes back two plies: the board of the two plies before, with the en passant square
     ' of the last double step left.
     <Fact>

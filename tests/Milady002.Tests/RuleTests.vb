@@ -61,6 +61,43 @@ Public Class RuleTests
         Return Total
     End Function
 
+    ' White castled, its king since gone to h2, with the engine black: the castled flag is the
+    ' adversary's (2), not the engine's (1).
+    <Fact>
+    Public Sub EvalPhaseCreditsCastlingToTheSideThatCastled()
+        Engine.OnEngine(
+            Sub()
+                Dim Sym As String = ""
+                Dim Roi1, Roi2, Devel1, Devel2 As Integer
+                Initialisation_Milady()
+                Set_Position("rnbqkbnr/pppppppp/8/8/8/8/PPPPPPPK/RNBQ1BNR b kq - 0 1", Sym)
+                position.CopyTo(fils, 0)
+                Comp = -1
+                deja_Groque_Blanc = 1
+                Eval_Phase(Roi1, Roi2, Devel1, Devel2, 4000, 4000, 2)
+                Assert.Equal({0, 1}, {Roi1, Roi2})
+            End Sub)
+    End Sub
+
+    ' A pawn with no adversary pawn ahead on its file or the next is listed as passed, unless an
+    ' adversary piece stands in front of it.
+    <Theory>
+    <InlineData("k7/8/8/4P3/8/8/8/4K3 w - - 0 1", 1)>
+    <InlineData("k7/8/4n3/4P3/8/8/8/4K3 w - - 0 1", 0)>
+    Public Sub NewEvalListsThePassedPawns(ByVal Fen As String, ByVal Count As Integer)
+        Engine.OnEngine(
+            Sub()
+                Dim Sym As String = ""
+                Dim Passed(8) As Integer
+                Initialisation_Milady()
+                Set_Position(Fen, Sym)
+                Pos_Roi_Ini()
+                position.CopyTo(fils, 0)
+                New_eval(1, -20000, 20000, Passed)
+                Assert.Equal(Count, Passed(0))
+            End Sub)
+    End Sub
+
     ' Taking back two plies replays the game: the board of the start, and no en passant square
     ' left from the double steps taken back.
     <Fact>

@@ -53,6 +53,22 @@ Public Class RuleTests
             End Sub)
     End Sub
 
+    ' A passed pawn with an adversary piece in front of it scores less than with that piece aside.
+    <Fact>
+    Public Sub NewEvalScoresABlockedPassedPawnLower()
+        Engine.OnEngine(
+            Sub()
+                Dim Scores As New List(Of Integer)
+                For Each Board As String In {"k6r/4n3/4P3/2B5/8/8/8/4K2R", "k6r/n7/4P3/2B5/8/8/8/4K2R"}
+                    Initialisation_Milady()
+                    GenerationTests.Setup(Board)
+                    MAJ_cases_controlees()
+                    Scores.Add(New_eval(1, -20000, 20000))
+                Next
+                Assert.True(Scores(0) < Scores(1) - 50, String.Join(" ", Scores))
+            End Sub)
+    End Sub
+
     ' The quiescence search in a position where white has 36 captures, more than the 32 that its
     ' capture lists hold.
     <Fact>

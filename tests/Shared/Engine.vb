@@ -76,12 +76,13 @@ Friend Module Engine
     End Function
 
     ''' <summary>
-    ''' The book job (Book_Cfg) in a fresh folder whose Milady.pgn holds two games of 1.d4, with no
-    ''' Milady.book, then play there (Play_Cfg, Play_Input); returns what the play printed.
+    ''' The book job (Book_Cfg) in a fresh folder whose Milady.pgn holds two games of 1.d4 with the
+    ''' move lines Moves ("|" between lines), with no Milady.book, then play there (Play_Cfg,
+    ''' Play_Input); returns what the play printed.
     ''' </summary>
-    Function After_Book(ByVal Book_Cfg As String, ByVal Play_Cfg As String, ByVal Play_Input As String) As String
+    Function After_Book(ByVal Book_Cfg As String, ByVal Play_Cfg As String, ByVal Play_Input As String, ByVal Moves As String) As String
         Dim Dir As String = Folder()
-        Dim Game As String = "[Event ""x""]" & vbLf & vbLf & "1.d4 d5 2.c4 e6" & vbLf & "1-0" & vbLf
+        Dim Game As String = "[Event ""x""]" & vbLf & vbLf & Moves.Replace("|", vbLf) & vbLf & "1-0" & vbLf
         File.WriteAllText(Path.Combine(Dir, "Milady.pgn"), Game & Game)
         File.Delete(Path.Combine(Dir, "Milady.book"))
         Run(Dir, Book_Cfg, "", 60)

@@ -28,6 +28,15 @@ Public MustInherit Class XboardJobs
         End If
     End Sub
 
+    ' Without a level command, or with its base time in minutes:seconds, the engine answers.
+    <Theory>
+    <InlineData("")>
+    <InlineData("level 40 0:30 0|")>
+    Public Sub AnswersWhateverTheLevel(ByVal Level As String)
+        Dim Output As String = Engine.Run(Nothing, "xboard|protover 2|new|" & Level & "time 500|otim 500|e2e4|quit|")
+        Assert.Contains(Engine.FirstMove(Output), Engine.RepliesToE4)
+    End Sub
+
     ' After a take-back the game goes on: the engine answers every move.
     <Fact>
     Public Sub GoesOnAfterUndoAndRemove()
@@ -39,12 +48,14 @@ Public MustInherit Class XboardJobs
 
     ' After these lines the engine moves a piece of the side to move: remove after the first
     ' exchange and undo of the first ply give the start position back, go after a force move that
-    ' follows the engine's own plays black, analyze searches the start position.
+    ' follows the engine's own plays black, analyze searches the start position, force sent twice
+    ' keeps force mode.
     <Theory>
     <InlineData("time 500|otim 500|e2e4|remove|time 490|otim 490|d2d4", "^[a-h][78]")>
     <InlineData("force|e2e4|undo|a2a3|d7d5|time 500|otim 500|go", "^[a-h][1-3]")>
     <InlineData("time 500|otim 500|e2e4|force|g1f3|time 490|otim 490|go", "^[a-h][5-8]")>
     <InlineData("force|analyze", "^[a-h][12]")>
+    <InlineData("force|force|e2e4|time 500|otim 500|go", "^[a-h][5-8]")>
     Public Sub MovesForTheSideToMove(ByVal Lines As String, ByVal Side As String)
         Dim Moves As String() = Engine.Moves(Engine.Run(Nothing, Xboard & Lines & "|quit|"))
         Assert.NotEmpty(Moves)
@@ -58,10 +69,13 @@ Public MustInherit Class XboardJobs
         Assert.Equal("d8d1", Engine.FirstMove(Output))
     End Sub
 
-    ' NewBook writes Milady.book from Milady.pgn; the engine then opens with the book's move.
-    <Fact>
-    Public Sub NewBookWritesTheBookThatThePlayUses()
-        Dim Output As String = Engine.After_Book(Cfg("Console", "NewBook 20"), Cfg("Winboard"), Xboard & "time 500|otim 500|go|quit|")
+    ' NewBook writes Milady.book from Milady.pgn, whose lines may end after white's move; the
+    ' engine then opens with the book's move.
+    <Theory>
+    <InlineData("1.d4 d5 2.c4 e6")>
+    <InlineData("1.d4 d5 2.c4|e6 3.Nc3 Nf6")>
+    Public Sub NewBookWritesTheBookThatThePlayUses(ByVal Moves As String)
+        Dim Output As String = Engine.After_Book(Cfg("Console", "NewBook 20"), Cfg("Winboard"), Xboard & "time 500|otim 500|go|quit|", Moves)
         Assert.Equal("d2d4", Engine.FirstMove(Output))
         Assert.DoesNotContain("Root_value", Output)
     End Sub
