@@ -2,7 +2,7 @@ Imports Xunit
 
 ''' <summary>
 ''' Each job of 001, run from its start command as a GUI or a user runs it: the fixed sequence of
-''' lines that Innit_Connection, Main and Start_engine read, Milady.cfg set as the job needs.
+''' lines that Init_Connection, Main and Start_engine read, Milady.cfg set as the job needs.
 ''' </summary>
 Public Class JobTests
 

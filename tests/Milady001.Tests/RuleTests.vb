@@ -9,7 +9,7 @@ Public Class RuleTests
     Inherits EngineRules
 
     Public Sub New()
-        Engine.InProcess("Milady|tests|Console|*****|", AddressOf Module1.Main)
+        Engine.InProcess("Milady|tests|Console|*****|", AddressOf Program.Main)
     End Sub
 
     ' Pieces, side to move, castling rights (1 means none) and the en passant square.

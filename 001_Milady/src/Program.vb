@@ -1,4 +1,4 @@
-Module Module1
+Module Program
     Dim Nom_interface As String
     Dim Temps_total As Integer
 
@@ -79,7 +79,7 @@ Module Module1
 
             ' The handshake must come before the first read of a game command, since it consumes a
             ' fixed number of lines.
-            Innit_Connection()
+            Init_Connection()
 
             Inter = Lecture_board()
             WriteLine(1, Inter)
@@ -360,7 +360,7 @@ CommanceBlancs:
     End Sub
 
 
-    Sub Innit_Connection()
+    Sub Init_Connection()
         Dim Chaine As String
         WriteLine(1, "**** initialisation connection ****")
         WriteLine(1, "Lecture")
