@@ -8,17 +8,17 @@ Module Fonctions
     ''' Reads a four-character move such as "e2e4"; a fifth character is dropped. Example:
     ''' "e2e4" gives c_dep = (101-95) + 3*10 = 36 and c_arr = 6 + 5*10 = 56.
     ''' </summary>
-    Sub Alpha2Num(ByVal num_case As String, ByRef c_dep As Integer, ByRef c_arr As Integer)
+    Sub Alpha2Num(ByVal Chaine_move As String, ByRef c_dep As Integer, ByRef c_arr As Integer)
         'Convertit le n° de case en notation alpha (a1...)à la notation numérique ( exemple a1=22;h1=29;a8=92;h8=99)
         Dim chaine As String
         Dim car As String
-        If num_case.Length = 5 Then num_case = Left(num_case, 4)
-        chaine = Left(num_case, 2)
+        If Chaine_move.Length = 5 Then Chaine_move = Left(Chaine_move, 4)
+        chaine = Left(Chaine_move, 2)
         car = Left(chaine, 1)
         c_dep = AscW(car) - 95
         car = Right(chaine, 1)
         c_dep = c_dep + (CInt(car) + 1) * 10
-        chaine = Right(num_case, 2)
+        chaine = Right(Chaine_move, 2)
         car = Left(chaine, 1)
         c_arr = AscW(car) - 95
         car = Right(chaine, 1)

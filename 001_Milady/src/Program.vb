@@ -28,17 +28,17 @@ Module Program
         WriteLine(1, "Nom interface " & Nom_interface)
 
         If Nom_interface <> "Console" Then
-            Dim Fichiers As String
-            Dim Inter As String
-            Dim Test1 As String
+            Dim Ligne_cfg As String
+            Dim Commande As String
+            Dim Mot_cle As String
             'lecture du fichier de config pour savoir si mode ouvertue choisi'
             While Not EOF(3)
-                Fichiers = LineInput(3)
-                Test1 = Left(Fichiers, 5)
+                Ligne_cfg = LineInput(3)
+                Mot_cle = Left(Ligne_cfg, 5)
                 ' Left takes five characters, so "WAC" and "ECM" match only a line that is exactly
                 ' that word. Test modes end the program without closing the files, and "*****"
                 ' ends the list.
-                Select Case Test1
+                Select Case Mot_cle
                     Case "Combi"
                         TestCombi()
                         MsgBox("Test Combinaisons")
@@ -68,7 +68,7 @@ Module Program
                         MsgBox("Create_Book")
                         End
                     Case "Perso"
-                        SetPerso(Fichiers)
+                        SetPerso(Ligne_cfg)
                     Case "*****"
                         Exit While
                 End Select
@@ -81,11 +81,11 @@ Module Program
             ' fixed number of lines.
             Init_Connection()
 
-            Inter = Lecture_board()
-            WriteLine(1, Inter)
+            Commande = Lecture_board()
+            WriteLine(1, Commande)
             'si nouveau jeu on initialise Milady et on start le board'
 
-            If Inter = "new" Then
+            If Commande = "new" Then
                 Initialisation_Milady()
             End If
             'lecture des 3 premieres lignes de l'echecs'
