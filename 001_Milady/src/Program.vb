@@ -450,11 +450,10 @@ CommanceBlancs:
     Sub NewReadBook(ByRef c_d As Byte, ByRef c_a As Byte)
         'routine qui choisit un coup'
         'a partir du livre d'ouverture'
-        Dim i, Number As Integer
         Dim ZK1 As Long
         Dim k, Original_Color As Short
         Dim ScoreBook, ScoreMoveFrom(20) As Integer
-        Dim x_a, x_d, Countdone, CountBook As Byte
+        Dim x_d, Countdone, CountBook As Byte
         Dim Scores As Integer
         Dim MoveChosen As String
 
@@ -473,9 +472,7 @@ CommanceBlancs:
         ' window. k keeps the score of the last pass only.
         Do
             position.CopyTo(fils, 0)
-            i = -500
-            Number = 500
-            x_a = depth_max - 1 : k = Alpha_Beta(x_a, i, Number, 0) : depth_max += 1
+            k = Alpha_Beta(depth_max - 1, -500, 500, 0) : depth_max += 1
         Loop While depth_max <= 5
         'boucle de un a deux tours de profondeur suivante'
         'si le score est trop mauvais on va dans le livre, ligne suivante'
