@@ -393,7 +393,7 @@ Module Search
         ' A nonzero result means the move that led here left its mover's king attacked, so the
         ' node returns 20000 minus the ply. The parent negates that, and nearer mates get larger
         ' magnitudes.
-        If legaux <> 0 Then Return 20000 - depth
+        If legaux <> 0 Then Return Infini - depth
         ComptA += 1
 
         Dim legal As Integer = Echecs(depth)
@@ -503,7 +503,7 @@ Module Search
                     score = -Alpha_Beta(Adepth - 1, -Beta, -Alpha, TacTic Xor (Is_it_a_capture * Mask(depth)))
                 End If
 
-            ElseIf Adepth > 2 AndAlso Is_it_a_capture = 0 AndAlso value = 0 AndAlso k > B_F_G \ 2 AndAlso alphabeta > -20000 + depth + 1 AndAlso Echecs(depth - 1) = 0 Then
+            ElseIf Adepth > 2 AndAlso Is_it_a_capture = 0 AndAlso value = 0 AndAlso k > B_F_G \ 2 AndAlso alphabeta > -Infini + depth + 1 AndAlso Echecs(depth - 1) = 0 Then
                 ' Late quiet moves, made while not in check, are searched 2 plies shallower. This
                 ' only happens once a legal move has been scored, with alphabeta above the
                 ' illegal-move score. Echecs(depth - 1) runs after MakeMove here, so moves that
@@ -568,7 +568,7 @@ Module Search
         ' at exactly -(20000 - (depth + 1)). Without check that is stalemate and scores 0; in
         ' check it stays a mate score. Example: at ply 3 every child gives 19996, so alphabeta is
         ' -19996.
-        If score = -(20000 - (depth + 1)) AndAlso legal = 0 Then Return 0
+        If score = -(Infini - (depth + 1)) AndAlso legal = 0 Then Return 0
         Return score
     End Function
 
@@ -592,7 +592,7 @@ Module Search
         depth = depth_max - Adepth
 
         legaux = Echecs(depth - 1)                              'permet de savoir s'il le coup précédent met en échecs
-        If legaux <> 0 Then Return (20000 - depth)                   'tester si on est pas en échecs
+        If legaux <> 0 Then Return (Infini - depth)                   'tester si on est pas en échecs
 
         cp_roi = CQJ(depth)
 

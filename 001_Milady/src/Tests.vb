@@ -151,8 +151,8 @@ Module Tests
 
     Dim y As Byte
     Dim depth_max_pro As Byte
-    Dim a As Int32 = -20000
-    Dim b As Int32 = 20000
+    Dim a As Int32 = -Search.Infini
+    Dim b As Int32 = Search.Infini
     Dim temp_mat As Int32
     Dim old_nbnodes As Int32 = 1
     Dim temps As Int32 = 0
@@ -229,12 +229,11 @@ Module Tests
       Best_Variante += " " & Num2Alpha(move_from) & Num2Alpha(move_to)
      Next
 
-     Ecriture_board(CStr(CStr(depth_max_pro) & " " & CStr(temp_mat) & " " & CStr(temps) & " " & CStr(Search.ComptA) & " " & CStr( _
-             Best_Variante)))
+     Ecriture_board(depth_max_pro & " " & temp_mat & " " & temps & " " & Search.ComptA & " " & Best_Variante)
 
      WriteLine(1, "depth " & depth_max_pro & " score " & temp_mat & " temps " & temps & " nbnod " & Search.ComptA & " B_F :" & temps_calcul & " : " & Best_Variante & " : Alpha futur " & a & " , Beta futur " & b)
 
-     temps *= CInt(10)
+     temps *= 10
 
      old_nbnodes = Search.ComptA
     End While
@@ -336,7 +335,7 @@ Module Tests
 
   ' Subtracting depth makes shorter lines score higher, e.g. 19997 at ply 3.
   If Not Search.Echecs(depth_local - 1) = 0 Then
-   Return 20000 - depth_local
+   Return Search.Infini - depth_local
   End If
 
   ' Ply 17 is a hard stop whatever Adepth is left; every leaf is counted in ComptA.
@@ -353,7 +352,7 @@ Module Tests
 
   ' Alpha is never raised and nothing is cut off, so every move is searched and ComptA counts all
   ' leaves.
-  Alpha_Beta_Perft = -20000
+  Alpha_Beta_Perft = -Search.Infini
   Dim nb_coups As Byte
   Dim y As Int32
   Dim en_passant As Byte
@@ -415,7 +414,7 @@ Module Tests
   x = Alpha_Beta_Perft
   ' If every move got the child's terminal score and Echecs here is zero, the node scores 0; with
   ' no moves it stays -20000.
-  If x = -(20000 - (depth_local + 1)) AndAlso roi = 0 Then x = 0
+  If x = -(Search.Infini - (depth_local + 1)) AndAlso roi = 0 Then x = 0
 
   Return x
 

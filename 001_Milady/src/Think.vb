@@ -162,8 +162,8 @@ Module Think
 
                 ComptA = 0
                 Last_ComptA = 1
-                Alpha = -20000
-                Beta = 20000
+                Alpha = -Infini
+                Beta = Infini
 
                 depth_term = 20
                 depth_max = 1
@@ -238,8 +238,8 @@ Module Think
                             If Score_future <= Alpha Then WriteLine(1, "Fail_Low, Score " & Score_future & " Alpha depart " & Alpha)
                             If Score_future >= Beta Then WriteLine(1, "Fail_High, Score " & Score_future & " Beta depart " & Beta)
 
-                            Alpha = -20000
-                            Beta = 20000
+                            Alpha = -Infini
+                            Beta = Infini
 
                             position.CopyTo(fils, 0)
                             Score_future = Alpha_Beta(Iteration, Alpha, Beta, 0)
@@ -687,19 +687,19 @@ Module Think
     Public Sub MajdejaGRoque(ByVal c_dep As Integer)
 
         If Comp_Tour = 1 Then
-            If c_dep = (61 - CShort(Comp * Comp_Tour) * 35) Then
+            If c_dep = (61 - Comp * Comp_Tour * 35) Then
                 deja_Groq = 1
                 deja_Proq = 1
             End If
-            If c_dep = (57 - CShort(Comp * Comp_Tour) * 35) Then
+            If c_dep = (57 - Comp * Comp_Tour * 35) Then
                 deja_Groq = 1
             End If
         Else
-            If c_dep = (61 - CShort(Comp * Comp_Tour) * 35) Then
+            If c_dep = (61 - Comp * Comp_Tour * 35) Then
                 deja_G_roque_adver = 1
                 deja_P_roque_adver = 1
             End If
-            If c_dep = (57 - CShort(Comp * Comp_Tour) * 35) Then
+            If c_dep = (57 - Comp * Comp_Tour * 35) Then
                 deja_G_roque_adver = 1
             End If
         End If
@@ -710,19 +710,19 @@ Module Think
     ''' </summary>
     Public Sub MajdejaPRoque(ByVal c_dep As Integer)
         If Comp_Tour = 1 Then
-            If c_dep = (61 - CShort(Comp * Comp_Tour) * 35) Then ''Déroquage
+            If c_dep = (61 - Comp * Comp_Tour * 35) Then ''Déroquage
                 deja_Groq = 1
                 deja_Proq = 1
             End If
-            If c_dep = (64 - CShort(Comp * Comp_Tour) * 35) Then
+            If c_dep = (64 - Comp * Comp_Tour * 35) Then
                 deja_Proq = 1
             End If
         Else
-            If c_dep = (61 - CShort(Comp * Comp_Tour) * 35) Then ''Déroquage
+            If c_dep = (61 - Comp * Comp_Tour * 35) Then ''Déroquage
                 deja_G_roque_adver = 1
                 deja_P_roque_adver = 1
             End If
-            If c_dep = (64 - CShort(Comp * Comp_Tour) * 35) Then
+            If c_dep = (64 - Comp * Comp_Tour * 35) Then
                 deja_P_roque_adver = 1
             End If
         End If
