@@ -8,7 +8,7 @@ Public Class RuleTests
     Inherits EngineRules
 
     Public Sub New()
-        Engine.InProcess("Milady|tests|Console|NullMove = True|Debug = False|*****|", AddressOf Module1.Main)
+        Engine.InProcess("Milady|tests|Console|NullMove = True|Debug = False|*****|", AddressOf Program.Main)
     End Sub
 
     ' Pieces, side to move, castling rights, en passant square and the mirrored FEN.

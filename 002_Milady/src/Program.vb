@@ -1,7 +1,7 @@
 Imports System.Math
 Imports System.IO
 
-Module Module1
+Module Program
 
     ''' <summary>
     ''' Total budget in ms, set by level and by the bands after each otim, and split across Leve
