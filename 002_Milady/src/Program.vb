@@ -15,19 +15,16 @@ Module Program
     Sub Main()
 
 
-        Dim tempo As String
         Dim [Continue] As Boolean = True
         Dim TexteTmp(2) As String
-        Dim End_Game, New_game As Boolean
-        Dim Position_F, Sym_FEN As String
+        Dim Analyse_Mode, Force_Mode As Boolean
+        Dim Ligne_cfg, Sym_FEN As String
         Dim Ligne(4) As String
-        Dim l, c, Tmp, Tmp2, Nl_bouc As Integer
-        Dim WriteTmp As String
-        Dim TempsCoup As Int32
+        Dim c_dep, c_arr As Integer
+        Dim Mot_cle, Console_Line As String
         Dim TempsRest As Int32
         Dim Leve As Int32 = 60
         Dim Opp_Time, My_Time As Int32
-        Dim temps_moins As Int32
 
         GC.Collect()
 
@@ -39,9 +36,9 @@ Module Program
         ' The first two lines are skipped. The third names the interface, or "Console" for batch
         ' mode.
         FileOpen(3, "Milady.cfg", OpenMode.Input)
-        Tempo = LineInput(3)
-        Tempo = LineInput(3)
-        Position_F = LineInput(3)
+        LineInput(3)
+        LineInput(3)
+        Ligne_cfg = LineInput(3)
 
         ' The value is the third space-separated word of the line.
         TexteTmp = Split(LineInput(3))
@@ -50,20 +47,20 @@ Module Program
         TexteTmp = Split(LineInput(3))
         Search.Debug = CBool(TexteTmp(2))
 
-        WriteLine(1, "Nom interface " & Position_F)
+        WriteLine(1, "Nom interface " & Ligne_cfg)
         WriteLine(1, "Debug = " & Search.Debug & " NullMove " & Search.AllowNullMove)
 
         ' Console mode skips the interface handshake and runs one batch test named later in the
         ' config file.
-        If Position_F = "Console" Then GoTo 100
+        If Ligne_cfg = "Console" Then GoTo 100
 
         Init_Connection()
         Do Until EOF(3)
-            Position_F = LineInput(3)
-            Tempo = Left(Position_F, 5)
-            Select Case Tempo
+            Ligne_cfg = LineInput(3)
+            Mot_cle = Left(Ligne_cfg, 5)
+            Select Case Mot_cle
                 Case "Perso"
-                    SetPerso(Position_F)
+                    SetPerso(Ligne_cfg)
                 Case "*****"
                     Exit Do
             End Select
@@ -72,32 +69,32 @@ Module Program
 
         ' The session stops once the ply counter reaches 500.
         Do While Search.i_bouc < 500
-            WriteTmp = System.Console.ReadLine()
+            Console_Line = System.Console.ReadLine()
             [Continue] = True
 
             Do While [Continue]
                 ' The end of standard input ends the engine, as quit does.
-                If WriteTmp Is Nothing Then WriteTmp = "quit"
-                WriteLine(1, WriteTmp)
-                Tempo = Left(WriteTmp, 4)
-                Select Case Tempo
+                If Console_Line Is Nothing Then Console_Line = "quit"
+                WriteLine(1, Console_Line)
+                Mot_cle = Left(Console_Line, 4)
+                Select Case Mot_cle
                     Case "acce"
                     Case "new"
-                        If New_game Then New_game = False
+                        If Force_Mode Then Force_Mode = False
                         Search.i_bouc = 0
                         Initialisation_Milady()
                     Case "quit"
                         FileClose(1)
                         End
                     Case "exit"
-                        End_Game = False
+                        Analyse_Mode = False
                     Case "forc"
                         ' force sets force mode, however often it comes; new ends it.
-                        New_game = True
+                        Force_Mode = True
                     Case "go  "
                     Case "."
                     Case "leve"
-                        Ligne = Split(WriteTmp)
+                        Ligne = Split(Console_Line)
                         If CInt(Ligne(1)) = 0 Then
                             ' A move count of 0 is treated as 60 moves per budget.
                             Leve = 60
@@ -110,19 +107,19 @@ Module Program
                         Temps_total = CInt(Ligne(0)) * 60 * 1000
                         If Ligne.Length > 1 Then Temps_total += CInt(Ligne(1)) * 1000
                     Case "time"
-                        TexteTmp = Split(WriteTmp)
+                        TexteTmp = Split(Console_Line)
                         ' Clocks arrive in centiseconds and are kept in ms.
                         My_Time = CInt(TexteTmp(1)) * 10
                     Case "otim"
                         ' otim ends the command batch. The budget is then computed, and the next
                         ' line decides who moves.
                         [Continue] = False
-                        TexteTmp = Split(WriteTmp)
+                        TexteTmp = Split(Console_Line)
                         Opp_Time = CInt(TexteTmp(1)) * 10
                         Exit Do
                     Case "?   "
                     Case "anal"
-                        End_Game = True
+                        Analyse_Mode = True
                         ' Analysis gets 900000 ms, 15 minutes, per move.
                         Search.TimePerMove = 900000
                         Take_Side_To_Move()
@@ -136,15 +133,12 @@ Module Program
                     Case "setb"
                         Initialisation_Milady()
 
-                        Tmp2 = WriteTmp.Length
                         ' "setboard " is 9 characters, and the rest of the line is the FEN.
-                        Tempo = Right(WriteTmp, (Tmp2 - 9))
                         Sym_FEN = ""
-                        Set_Position(Tempo, Sym_FEN)
+                        Set_Position(Right(Console_Line, Console_Line.Length - 9), Sym_FEN)
 
-                        Tempo = "********** Analyse  **********"
-                        Ecriture_board(Tempo)
-                        WriteLine(1, Tempo)
+                        Ecriture_board("********** Analyse  **********")
+                        WriteLine(1, "********** Analyse  **********")
                     Case "edit"
                     Case "undo"
                         ' With nothing played the game is left as it is.
@@ -167,15 +161,15 @@ Module Program
                         Retour_Arriere()
 
                     Case Else '"e2e4"
-                        If New_game OrElse End_Game Then
-                            ' Only four-character moves are applied, and only while New_game or
-                            ' End_Game is set.
-                            If WriteTmp.Length = 4 Then
+                        If Force_Mode OrElse Analyse_Mode Then
+                            ' Only four-character moves are applied, and only while Force_Mode or
+                            ' Analyse_Mode is set.
+                            If Console_Line.Length = 4 Then
 
-                                Alpha2Num(CStr(WriteTmp), c, Tmp)
+                                Alpha2Num(Console_Line, c_dep, c_arr)
 
                                 ' Both squares must lie within 22 (a1) to 99 (h8).
-                                If c > 21 AndAlso c < 100 AndAlso Tmp > 21 AndAlso Tmp < 100 Then
+                                If c_dep > 21 AndAlso c_dep < 100 AndAlso c_arr > 21 AndAlso c_arr < 100 Then
 
                                     Search.i_bouc += 1
                                     ' Comp is flipped when the ply before was the opponent's too
@@ -183,7 +177,7 @@ Module Program
                                     If Search.Comp_Tour = 1 Then Search.Comp = -Search.Comp
                                     Search.Comp_Tour = -1
 
-                                    Think.Coup_Adverse(CStr(WriteTmp))
+                                    Think.Coup_Adverse(Console_Line)
                                 End If
 
 
@@ -192,45 +186,45 @@ Module Program
                         End If
 
                 End Select
-                WriteTmp = System.Console.ReadLine
+                Console_Line = System.Console.ReadLine
             Loop
             ' Projected clock in ms. When ahead, the lead counts twice; when behind, only half the
             ' deficit is taken off. My 120000 and Opp 100000 give 140000; My 100000 and Opp 120000
             ' give 90000.
             If My_Time > Opp_Time Then
-                Tmp = 2 * My_Time - Opp_Time
+                TempsRest = 2 * My_Time - Opp_Time
             Else
-                Tmp = My_Time + (My_Time - Opp_Time) \ 2
+                TempsRest = My_Time + (My_Time - Opp_Time) \ 2
             End If
 
-            If Tmp > 180000 AndAlso Search.Num_coup > 3 Then Temps_total = 1200000
+            If TempsRest > 180000 AndAlso Search.Num_coup > 3 Then Temps_total = 1200000
 
-            If Tmp > 1800000 AndAlso Search.Num_coup > 3 Then Temps_total = 3600000
+            If TempsRest > 1800000 AndAlso Search.Num_coup > 3 Then Temps_total = 3600000
 
-            If Tmp > 3600000 AndAlso Search.Num_coup > 3 Then Temps_total = 14000000
+            If TempsRest > 3600000 AndAlso Search.Num_coup > 3 Then Temps_total = 14000000
 
             ' These lower bands run last, so the smallest matching band overrides the larger
             ' budgets above. Unlike those, they also apply before move 4.
-            If Tmp < 300000 Then Temps_total = 900000
-            If Tmp < 180000 Then Temps_total = 300000
-            If Tmp < 60000 Then Temps_total = 90000
-            If Tmp < 10000 Then Temps_total = 20000
+            If TempsRest < 300000 Then Temps_total = 900000
+            If TempsRest < 180000 Then Temps_total = 300000
+            If TempsRest < 60000 Then Temps_total = 90000
+            If TempsRest < 10000 Then Temps_total = 20000
             ' Without a level command Leve is 60, as for a move count of 0. With Leve 40 and
             ' Temps_total 300000 ms, each move gets 7500 ms.
             Search.TimePerMove = Temps_total \ Leve
 
-            WriteTmp = System.Console.ReadLine()
+            Console_Line = System.Console.ReadLine()
 
             ' "go" means the engine moves now, playing the side to move: it changes sides only when
             ' the turn is not its own (after new or its own move), not after setboard or force
             ' moves. Anything else is the opponent's move, followed at once by the engine's reply,
             ' one ply each.
-            If WriteTmp = "go" Then
+            If Console_Line = "go" Then
                 Take_Side_To_Move()
                 Think.Think1()
             Else
                 Search.i_bouc += 1
-                Think.Coup_Adverse(CStr(WriteTmp))
+                Think.Coup_Adverse(Console_Line)
                 Search.i_bouc += 1
                 Think.Think1()
             End If
@@ -240,16 +234,15 @@ Module Program
 
 100:
         Do Until EOF(3)
-            Position_F = LineInput(3)
-            tempo = Left(Position_F, 5)
+            Ligne_cfg = LineInput(3)
+            Mot_cle = Left(Ligne_cfg, 5)
 
             ' Each test ends the program after its message box. Only Perso lines let the loop go
             ' on.
-            Select Case tempo
+            Select Case Mot_cle
                 Case "Manua"
-                    TexteTmp = Split(Position_F)
-                    WriteTmp = TexteTmp(2) & ".fen"
-                    TestManual(CStr(WriteTmp))
+                    TexteTmp = Split(Ligne_cfg)
+                    TestManual(TexteTmp(2) & ".fen")
                     MsgBox("Test Manual")
                     End
                 Case "Combi"
@@ -306,12 +299,11 @@ Module Program
                     End
                 Case "NewBo"
                     ' The last two characters of the line are the integer passed to Create_Book.
-                    c = CInt(Right(Position_F, 2))
-                    Create_Book(c)
+                    Create_Book(CInt(Right(Ligne_cfg, 2)))
                     MsgBox("Create_Book")
                     End
                 Case "Perso"
-                    SetPerso(Position_F)
+                    SetPerso(Ligne_cfg)
                 Case "*****"
                     Exit Do
             End Select
