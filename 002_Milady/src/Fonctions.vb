@@ -4,16 +4,16 @@ Module Fonctions
         Return ChrW(96 + Ncol(num_case)) & Nlig(num_case)
     End Function
 'Convert an Algebraic notion in a Numerical one
-Sub Alpha2Num(ByVal num_case As String, ByRef c_dep As Integer, ByRef c_arr As Integer)
+Sub Alpha2Num(ByVal Chaine_move As String, ByRef c_dep As Integer, ByRef c_arr As Integer)
 'Algebraic Notion like "g2g3" or "e2g4"
     Dim prov As String
     ' Only the first four characters are read, so any suffix after the two squares is ignored.
-    num_case = Left(num_case, 4)
-    prov = Left(num_case, 2)
+    Chaine_move = Left(Chaine_move, 4)
+    prov = Left(Chaine_move, 2)
     ' Squares use a 10-wide numbering where a1 = 22 and h8 = 99; "e2" gives 101 - 95 + (2 + 1) *
     ' 10 = 36.
     c_dep = AscW(Left(prov, 1)) - 95 + (CInt(Right(prov, 1)) + 1) * 10
-    prov = Right(num_case, 2)
+    prov = Right(Chaine_move, 2)
     c_arr = AscW(Left(prov, 1)) - 95 + (CInt(Right(prov, 1)) + 1) * 10
 End Sub
 'Return a game position to the previous step
