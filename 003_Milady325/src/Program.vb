@@ -13,10 +13,10 @@ Module Program
 
         Dim Temps_Restant As Integer
         Dim T_adv As Integer
-        Dim i_Progr_Verbose As Boolean
-        Dim P_End_Game As Boolean
+        Dim Force_Mode As Boolean
+        Dim Analyse_Mode As Boolean
         Dim TCoups As Integer = 60
-        Dim TMoyen As Integer
+        Dim T_Ordi As Integer
 
         Thread.CurrentThread.Priority = ThreadPriority.Highest
 
@@ -28,9 +28,9 @@ Module Program
         Dim Linet(2) As String
         Dim Temps(4) As String
         Dim Console_Line As String
-        Dim StrTmp As String
+        Dim Ligne_cfg As String
 
-        Dim mess As String
+        Dim Mot_cle As String
 
         'open output for writting (debug messages)
         FileOpen(1, "Logfile.log", OpenMode.Output)
@@ -49,7 +49,7 @@ Module Program
         ' mode.
         LineInput(3)
         LineInput(3)
-        mess = LineInput(3)
+        Ligne_cfg = LineInput(3)
 
         ' Each flag line must have its value as the third space-separated word, and that word must
         ' convert to Boolean.
@@ -66,20 +66,20 @@ Module Program
         Linet = Split(LineInput(3), " ")
         Search.Debug = CType(Linet(2), Boolean)
 
-        WriteLine(1, "Nom interface " + mess)
+        WriteLine(1, "Nom interface " + Ligne_cfg)
 
-        If mess <> "Console" Then
+        If Ligne_cfg <> "Console" Then
 
             Init_Connection()
 
             ' Lecture d'une ligne du fichier
             While Not EOF(3)
 
-                StrTmp = LineInput(3)
-                mess = Left(StrTmp, 5)
-                If mess = "Perso" Then
-                    SetPerso(StrTmp)
-                ElseIf mess = "*****" Then
+                Ligne_cfg = LineInput(3)
+                Mot_cle = Left(Ligne_cfg, 5)
+                If Mot_cle = "Perso" Then
+                    SetPerso(Ligne_cfg)
+                ElseIf Mot_cle = "*****" Then
                     Exit While
                 End If
             End While
@@ -107,9 +107,9 @@ Module Program
                         ' instruction 'new' : reinitialisation du programme
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "new" Then
 
-                        If i_Progr_Verbose = True Then
+                        If Force_Mode = True Then
 
-                            i_Progr_Verbose = False
+                            Force_Mode = False
 
                         End If
 
@@ -126,14 +126,14 @@ Module Program
                         ' instruction 'exit' : passage en mode console (analyse)
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "exit" Then
 
-                        P_End_Game = False
+                        Analyse_Mode = False
 
 
                         ' instruction 'forc' : passage en mode console
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "forc" Then
 
                         ' force sets force mode, however often it comes; new ends it.
-                        i_Progr_Verbose = True
+                        Force_Mode = True
 
                         ' instruction 'go' : passage en mode console + calcul coup suivant
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "go  " Then
@@ -167,7 +167,7 @@ Module Program
                         Linet = Split(Console_Line, " ")
                         ' xboard sends clocks in centiseconds; multiplying by 10 gives
                         ' milliseconds.
-                        TMoyen = 10 * CType(Linet(1), Integer)
+                        T_Ordi = 10 * CType(Linet(1), Integer)
 
                         ' instruction 'otim' : gestion du temps de l'adversaire
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "otim" Then
@@ -185,7 +185,7 @@ Module Program
                         ' instruction 'analyse' : lance l'analyse de la position
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "anal" Then
 
-                        P_End_Game = True
+                        Analyse_Mode = True
 
                         ' 2700000 ms is 45 minutes for analysis.
                         Search.TimePerMove = 2700000
@@ -209,21 +209,15 @@ Module Program
                         ' instruction 'setboard', charge un ensemble de donnees
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "setb" Then
 
-                        Dim Long_Chaine As Integer
-
                         ' State is reset before the FEN is read, so the move number restarts as
                         ' well.
                         Initialisation_Milady()
 
-                        Long_Chaine = Console_Line.Length
-
                         ' This drops the nine characters of "setboard " to leave the FEN.
-                        StrTmp = Right(Console_Line, Long_Chaine - 9)
-                        Set_Position(StrTmp, "")
+                        Set_Position(Right(Console_Line, Console_Line.Length - 9), "")
 
-                        StrTmp = "********** Analyse  **********"
-                        Ecriture_board(StrTmp)
-                        WriteLine(1, StrTmp)
+                        Ecriture_board("********** Analyse  **********")
+                        WriteLine(1, "********** Analyse  **********")
 
                         ' instruction 'edit' ++
                     ElseIf Microsoft.VisualBasic.Left(Console_Line, 4) = "edit" Then
@@ -254,7 +248,7 @@ Module Program
                         Fonctions.Retour_Arriere()
 
                         ' Dans tous les autres cas, tester si Move normal (ex: b2b1 b8c6)
-                    ElseIf (i_Progr_Verbose = True) Or (P_End_Game = True) Then
+                    ElseIf (Force_Mode = True) Or (Analyse_Mode = True) Then
 
                         Dim i_Case_Depart As Integer
                         Dim i_Case_Arrivee As Integer
@@ -263,9 +257,9 @@ Module Program
                         ' 22..99.
                         If Console_Line.Length = 4 Then
 
-                            Fonctions.Alpha2Num(Console_Line, i_Case_Arrivee, i_Case_Depart)
+                            Fonctions.Alpha2Num(Console_Line, i_Case_Depart, i_Case_Arrivee)
 
-                            If i_Case_Arrivee > 21 AndAlso i_Case_Arrivee < 100 AndAlso i_Case_Depart > 21 AndAlso i_Case_Depart < 100 Then
+                            If i_Case_Depart > 21 AndAlso i_Case_Depart < 100 AndAlso i_Case_Arrivee > 21 AndAlso i_Case_Arrivee < 100 Then
 
                                 Search.i_bouc = Search.i_bouc + 1
                                 ' Comp is flipped when the ply before was the opponent's too
@@ -286,11 +280,11 @@ Module Program
 
                 ' If our clock is ahead, the result is 2 * T - T_adv: 60000 and 40000 ms give
                 ' 80000. Otherwise it is T + (T - T_adv) \ 2: 40000 and 60000 give 30000.
-                If TMoyen > T_adv Then
-                    Temps_Restant = 2 * TMoyen - T_adv
+                If T_Ordi > T_adv Then
+                    Temps_Restant = 2 * T_Ordi - T_adv
 
                 Else
-                    Temps_Restant = TMoyen + (TMoyen - T_adv) \ 2
+                    Temps_Restant = T_Ordi + (T_Ordi - T_adv) \ 2
 
 
                 End If
@@ -354,32 +348,30 @@ Module Program
             ' Lecture d'une ligne du fichier
             While Not EOF(3)
 
-                StrTmp = LineInput(3)
+                Ligne_cfg = LineInput(3)
 
-                mess = Left(StrTmp, 5)
-                If mess = "Manua" Then
+                Mot_cle = Left(Ligne_cfg, 5)
+                If Mot_cle = "Manua" Then
 
                     ' Split with no delimiter splits on spaces; the third word is the test file
                     ' name without .fen.
-                    Linet = Split(StrTmp)
-                    Console_Line = CStr(Linet(2)) + ".fen"
-                    TestManual(Console_Line)
+                    Linet = Split(Ligne_cfg)
+                    TestManual(Linet(2) + ".fen")
                     MsgBox("Test Manual")
                     End
 
-                ElseIf mess = "NewBo" Then
+                ElseIf Mot_cle = "NewBo" Then
 
                     ' The last two characters of the line give the number passed to Create_Book.
-                    TCoups = CType(Microsoft.VisualBasic.Right(StrTmp, 2), Integer)
-                    Create_Book(TCoups)
+                    Create_Book(CType(Microsoft.VisualBasic.Right(Ligne_cfg, 2), Integer))
                     MsgBox("Create_Book")
                     End
 
-                ElseIf mess = "Perso" Then
+                ElseIf Mot_cle = "Perso" Then
 
-                    SetPerso(StrTmp)
+                    SetPerso(Ligne_cfg)
 
-                ElseIf mess = "*****" Then
+                ElseIf Mot_cle = "*****" Then
 
                     Exit While
 
