@@ -656,7 +656,7 @@ Module Book
         End If
 
         ' This search only feeds the log line. c_d and c_a are overwritten by the loop below.
-        Dim val As Integer = Alpha_Beta(1, 1, -20000, 20000, 0, 0, 0, True, 0, 0, 0, Bitboard)
+        Dim val As Integer = Alpha_Beta(1, 1, -Infini, Infini, 0, 0, 0, True, 0, 0, 0, Bitboard)
 
         c_d = tab_best_variante1_from(1, 1)
         c_a = tab_best_variante1_to(1, 1)
@@ -703,7 +703,7 @@ Module Book
 
                 ' The score is negated back to the mover's side. The next test drops moves that
                 ' lose a pawn's value (100) or more.
-                val = -Quiescence(-1, 0, -20000, 20000, 0, 0, 0) ' 1 ply search pour evaluer le resultat du coup
+                val = -Quiescence(-1, 0, -Infini, Infini, 0, 0, 0) ' 1 ply search pour evaluer le resultat du coup
 
                 UnMakeMove(c_d, c_a, d, g, ep, prom, Coul, 1)
 

@@ -504,8 +504,8 @@ Module Tests
                 numero_branche = 1
                 ' The window stays at (-20000, 20000) on every iteration. The "Alpha futur / Beta
                 ' futur" log fields therefore always show these values.
-                vaA = -20000
-                vainit = 20000
+                vaA = -Infini
+                vainit = Infini
 
                 depth_term = 20
                 depth_max = 1
@@ -715,7 +715,7 @@ Module Tests
         ' This check runs before the leaf test, so such a node is never counted in ComptA. The
         ' score is larger the closer the node is to the root. Example: nepth = 3 gives 19997.
         If Echecs(-CQJ) Then
-            Return 20000 - nepth
+            Return Infini - nepth
         End If
 
         'Profondeur maxi atteinte
@@ -729,7 +729,7 @@ Module Tests
         'Recherche a profondeur > 0
 
         'Initialisation
-        best_val = -20000
+        best_val = -Infini
 
         Gen2(CQJ, nepth, nb_g, inter2_gen, inter1_gen, liste_mouv, pan, nbestman, T_pck, 0, White_Best_move_from_local_2)
         'Boucle de recherche

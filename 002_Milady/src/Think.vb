@@ -242,8 +242,8 @@ Module Think
             If (IsInBook = False) Then
                 ComptA = 0
                 IterNew = 1
-                Score_min = -20000
-                Score_max = 20000
+                Score_min = -Infini
+                Score_max = Infini
                 depth_term = 20
 
                 depth_max = 1
@@ -262,7 +262,7 @@ Module Think
                 'MAJ tables des coups blancs et noirs controlant les 64 cases jeu
                 MAJ_cases_controlees()
                 position.CopyTo(fils, 0) ' copie plateau en lecture
-                Score_AB = Quiescence(1, 1, -20000, 20000, 0, 0, 0)
+                Score_AB = Quiescence(1, 1, -Infini, Infini, 0, 0, 0)
                 WriteLine(1, "Root_value: " & Score_AB)
                 Console.WriteLine("Root_value: " & Score_AB)
 

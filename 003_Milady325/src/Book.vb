@@ -556,7 +556,7 @@ Module Book
             Exit Sub
         End If
         Dim bufval, tmp As Integer
-        bufval = Alpha_Beta(1, 1, -20000, +20000, 0, 0, 0, 0, Bitboard_tempo, 0)
+        bufval = Alpha_Beta(1, 1, -Infini, +Infini, 0, 0, 0, 0, Bitboard_tempo, 0)
         c_d = tab_best_variante1_from(1, 1)
         c_a = tab_best_variante1_to(1, 1)
         ' This search result is only logged; c_d and c_a are overwritten below.
@@ -567,7 +567,7 @@ Module Book
         Bitboard_tempo = hist_bitboard(i_bouc - 1)
         depth_max = 1
 
-        Gen2(-20000, 1, 1, nb_depart, Best_C_Dep, Best_C_Arr, Killer_val_tempo, mating_val, done_pos, tmp, 0)
+        Gen2(-Infini, 1, 1, nb_depart, Best_C_Dep, Best_C_Arr, Killer_val_tempo, mating_val, done_pos, tmp, 0)
         For r = 1 To nb_depart
             c_d = Best_C_Dep(r)
             c_a = Best_C_Arr(r)
@@ -595,7 +595,7 @@ Module Book
             If Mybook2.ContainsKey(hist_bitboard(i_bouc)) Then
                 Dim num_cap As Integer = 0
                 MakeMove(c_d, c_a, typo_tempo, flagprisepassant, movex, Coul_IA, 1, num_cap)
-                bufval = -Quiescence(-1, 2, -20000, +20000, 0, 0, False)
+                bufval = -Quiescence(-1, 2, -Infini, +Infini, 0, 0, False)
                 UnMakeMove(c_d, c_a, typo_tempo, type_dep, flagprisepassant, movex, Coul_IA, 1)
                 ' A move is kept only if the opponent's quiescence score, negated, is above -100,
                 ' the code of a pawn.

@@ -225,8 +225,8 @@ Public Module Think
 
                 ComptA = 0
                 mo1 = 1
-                Min_Score = -20000 'le meilleur pour Comp
-                Max_Score = 20000
+                Min_Score = -Infini 'le meilleur pour Comp
+                Max_Score = Infini
                 depth_term = 32
                 depth_max = 1
                 Tim2 = 1
@@ -242,7 +242,7 @@ Public Module Think
                 Pos_Roi_Ini()
                 MAJ_cases_controlees()
                 position.CopyTo(fils, 0)
-                Score1 = Quiescence(1, 1, -20000, 20000, 0, 0, False)
+                Score1 = Quiescence(1, 1, -Infini, Infini, 0, 0, False)
                 Root_Value = Score1
 
                 WriteLine(1, vbLf)
