@@ -43,14 +43,14 @@ Module Evaluation
                 ' cases then need Comp again to know which way they capture.
                 Select Case Piece2
 
-                    Case 100 ' Pion
+                    Case Pio ' Pion
 
                         For direction As Byte = 3 To 4
                             Position2 = Case1 + (Comp * Dep(direction))
                             ccc(Position2) += cp(Position2)
                         Next
 
-                    Case 310 ' Cavalier
+                    Case Cav ' Cavalier
 
                         For direction As Byte = 13 To 20
                             Position2 = Case1 + Dep(direction)
@@ -58,7 +58,7 @@ Module Evaluation
                         Next
 
 
-                    Case 320 ' Fou
+                    Case Fou ' Fou
 
                         For direction As Byte = 3 To 6
 
@@ -114,7 +114,7 @@ Module Evaluation
                         Next
 
 
-                    Case 500 ' Tour
+                    Case Tou ' Tour
 
                         For direction As Byte = 7 To 10
 
@@ -184,7 +184,7 @@ Module Evaluation
                         Next
 
 
-                    Case 1000 ' Dame
+                    Case Dam ' Dame
 
                         For direction As Byte = 3 To 10
 
@@ -204,7 +204,7 @@ Module Evaluation
                         Next
 
 
-                    Case 10000 ' Roi
+                    Case Roi ' Roi
 
                         ' One step in each of the eight directions: the king hits only adjacent
                         ' squares.
@@ -216,7 +216,7 @@ Module Evaluation
                         Next
 
 
-                    Case -100 ' Pion
+                    Case -Pio ' Pion
 
                         For direction As Byte = 3 To 4
 
@@ -228,7 +228,7 @@ Module Evaluation
                         Next
 
 
-                    Case -310 ' Cavalier
+                    Case -Cav ' Cavalier
 
                         For direction As Byte = 13 To 20
 
@@ -238,7 +238,7 @@ Module Evaluation
                         Next
 
 
-                    Case -320 ' Fou
+                    Case -Fou ' Fou
 
                         For direction As Byte = 3 To 6
 
@@ -285,7 +285,7 @@ Module Evaluation
                         Next
 
 
-                    Case -500 ' Tour
+                    Case -Tou ' Tour
 
                         For direction As Byte = 7 To 10
 
@@ -352,7 +352,7 @@ Module Evaluation
                         Next
 
 
-                    Case -1000 ' Dame
+                    Case -Dam ' Dame
                         For direction As Byte = 3 To 10
 
                             Position2 = Case1 + Dep(direction)
@@ -369,7 +369,7 @@ Module Evaluation
                         Next
 
 
-                    Case -10000 ' Roi
+                    Case -Roi ' Roi
 
                         For direction As Byte = 3 To 10
 
@@ -671,7 +671,7 @@ Module Evaluation
                         'Piece mobile
                         Case Is < 0
                             Select Case TypePiece * Comp
-                                Case -100
+                                Case -Pio
                                     nbre_cases -= cc(Case1)
                                     pdb(Ncol(Case1)) += 1
                                     ' Each same-colour pawn on one of the three neighbouring
@@ -680,109 +680,109 @@ Module Evaluation
                                     If fils(Case1 - 1) = -100 Then PB -= 5
                                     If fils(Case1 + 9) = -100 Then PB -= 5
 
-                                Case -310
+                                Case -Cav
                                     nbre_cases -= cc(Case1)
                                     Mob_Pieces_Piece_Mineure -= Cav_n(Case1)
 
-                                Case -320
+                                Case -Fou
                                     Mob_Pieces_Piece_Mineure -= Fou_n(Case1)
                                     mauvais_fous -= 1
 
-                                Case -500
+                                Case -Tou
                                     Mob_Pieces_Piece_Mineure -= Tou_n(Case1)
                                     ' A rook on squares 32 to 39, the row in front of the 22-29
                                     ' back row, is worth 15 to its owner.
                                     If Case1 > 31 AndAlso Case1 < 40 Then Bonus -= 15
 
-                                Case -1000
+                                Case -Dam
                                     Mob_Pieces_Piece_Mineure -= Dam_n(Case1)
                                     ' Pion_F1 and Pion_F2 stay True only while that side has no
                                     ' queen.
                                     Pion_F1 = False
 
-                                Case -10000
+                                Case -Roi
                                     Mob_Pieces_Piece_Mineure -= Roi_n(Case1)
 
-                                Case 100
+                                Case Pio
                                     nbre_cases += cc(Case1)
                                     pdn(Ncol(Case1)) += 1
                                     If fils(Case1 - 11) = -100 Then PB += 5
                                     If fils(Case1 - 1) = -100 Then PB += 5
                                     If fils(Case1 + 9) = -100 Then PB += 5
 
-                                Case 310
+                                Case Cav
                                     nbre_cases += cc(Case1)
                                     Mob_Pieces_Piece_Mineure += Cav_n(Case1)
 
-                                Case 320
+                                Case Fou
                                     Mob_Pieces_Piece_Mineure += Fou_n(Case1)
                                     mauvais_fous += 1
 
-                                Case 500
+                                Case Tou
                                     Mob_Pieces_Piece_Mineure += Tou_n(Case1)
                                     ' Squares 82 to 89 are the row in front of the 92-99 back row.
                                     If Case1 > 81 AndAlso Case1 < 90 Then Bonus += 15
 
-                                Case 1000
+                                Case Dam
                                     Mob_Pieces_Piece_Mineure += Dam_n(Case1)
                                     Pion_F2 = False
 
-                                Case 10000
+                                Case Roi
                                     Mob_Pieces_Piece_Mineure += Roi_n(Case1)
                             End Select
                         Case Is > 0
                             Select Case TypePiece * Comp
 
-                                Case -100
+                                Case -Pio
                                     nbre_cases -= cc(Case1)
                                     pdb(Ncol(Case1)) += 1
                                     If fils(Case1 + 11) = 100 Then PB -= 5
                                     If fils(Case1 + 1) = 100 Then PB -= 5
                                     If fils(Case1 - 9) = 100 Then PB -= 5
 
-                                Case -310
+                                Case -Cav
                                     Mob_Pieces_Piece_Mineure -= Cav_b(Case1)
                                     nbre_cases -= cc(Case1)
 
-                                Case -320
+                                Case -Fou
                                     Mob_Pieces_Piece_Mineure -= Fou_b(Case1)
                                     mauvais_fous -= 1
 
-                                Case -500
+                                Case -Tou
                                     Mob_Pieces_Piece_Mineure -= Tou_b(Case1)
                                     If Case1 > 31 AndAlso Case1 < 40 Then Bonus -= 15
 
-                                Case -1000
+                                Case -Dam
                                     Mob_Pieces_Piece_Mineure -= Dam_b(Case1)
                                     Pion_F1 = False
 
-                                Case -10000
+                                Case -Roi
                                     Mob_Pieces_Piece_Mineure -= Roi_b(Case1)
 
-                                Case 100
+                                Case Pio
                                     nbre_cases += cc(Case1)
                                     pdn(Ncol(Case1)) += 1
                                     If fils(Case1 + 11) = 100 Then PB += 5
                                     If fils(Case1 + 1) = 100 Then PB += 5
                                     If fils(Case1 - 9) = 100 Then PB += 5
 
-                                Case 310
+                                Case Cav
                                     nbre_cases += cc(Case1)
                                     Mob_Pieces_Piece_Mineure += Cav_b(Case1)
 
-                                Case 320
+                                Case Fou
                                     Mob_Pieces_Piece_Mineure += Fou_b(Case1)
                                     mauvais_fous += 1
 
-                                Case 500
+                                Case Tou
                                     Mob_Pieces_Piece_Mineure += Tou_b(Case1)
                                     If Case1 > 81 AndAlso Case1 < 90 Then Bonus += 15
 
-                                Case 1000
+                                Case Dam
                                     Mob_Pieces_Piece_Mineure += Dam_b(Case1)
                                     Pion_F2 = False
 
-                                Case 10000
+                                Case Roi
                                     Mob_Pieces_Piece_Mineure += Roi_b(Case1)
                             End Select
                     End Select
@@ -849,23 +849,23 @@ Module Evaluation
                         Select Case TypePiece
                             Case Is > 0
                                 Select Case TypePiece * Comp
-                                    Case 100
+                                    Case Pio
                                         ' Pieces still on their start squares (central pawns on
                                         ' 34-36, knights on 23/28, bishops on 24/27) each add
                                         ' developpement of their square, with the owner's sign.
                                         If Case1 = 34 OrElse Case1 = 35 OrElse Case1 = 36 Then Avance_Developpement += developpement(Case1)
-                                    Case 310
+                                    Case Cav
                                         If Case1 = 23 OrElse Case1 = 28 Then Avance_Developpement += developpement(Case1)
-                                    Case 320
+                                    Case Fou
                                         ' Each of these bishop-and-pawn patterns applies the
                                         ' developpement value twice.
                                         If Case1 = 38 AndAlso fils(48) = 100 Then Avance_Developpement -= developpement(27) : Avance_Developpement -= developpement(27)
                                         If Case1 = 45 AndAlso fils(35) = 100 Then Avance_Developpement += developpement(27) : Avance_Developpement += developpement(27)
                                         If Case1 = 46 AndAlso fils(36) = 100 Then Avance_Developpement += developpement(24) : Avance_Developpement += developpement(24)
                                         If Case1 = 24 OrElse Case1 = 27 Then Avance_Developpement += developpement(Case1)
-                                    Case 1000
+                                    Case Dam
                                         If Case1 = 25 AndAlso (fils(23) = 310 OrElse fils(24) = 320 OrElse fils(27) = 320 OrElse fils(28) = 310) Then Avance_Developpement += developpement(25)
-                                    Case 10000
+                                    Case Roi
                                         ' Flag_roque marks a king on a square a castled king would
                                         ' reach (28, 24 or 23) with the squares beside it arranged
                                         ' as the tests require. A king off 26 without that
@@ -875,18 +875,18 @@ Module Evaluation
                                         If Case1 = 24 AndAlso fils(23) = 0 AndAlso fils(22) = 0 AndAlso fils(25) = 500 Then Flag_roque = 1
                                         If Case1 = 23 AndAlso fils(22) = 0 Then Flag_roque = 1
                                         If Flag_roque = 0 AndAlso Case1 <> 26 Then Avance_Developpement -= developpement(26)
-                                    Case -100
+                                    Case -Pio
                                         If Case1 = 34 OrElse Case1 = 35 OrElse Case1 = 36 Then Avance_Developpement -= developpement(Case1)
-                                    Case -310
+                                    Case -Cav
                                         If Case1 = 23 OrElse Case1 = 28 Then Avance_Developpement -= developpement(Case1)
-                                    Case -320
+                                    Case -Fou
                                         If Case1 = 38 AndAlso fils(48) = 100 Then Avance_Developpement += developpement(27) : Avance_Developpement += developpement(27)
                                         If Case1 = 45 AndAlso fils(35) = 100 Then Avance_Developpement -= developpement(27) : Avance_Developpement -= developpement(27)
                                         If Case1 = 46 AndAlso fils(36) = 100 Then Avance_Developpement -= developpement(24) : Avance_Developpement -= developpement(24)
                                         If Case1 = 24 OrElse Case1 = 27 Then Avance_Developpement -= developpement(Case1)
-                                    Case -1000
+                                    Case -Dam
                                         If Case1 = 25 AndAlso (fils(23) = 310 OrElse fils(24) = 320 OrElse fils(27) = 320 OrElse fils(28) = 310) Then Avance_Developpement -= developpement(Case1)
-                                    Case -10000
+                                    Case -Roi
                                         Flag_roque = 0
                                         If Case1 = 28 AndAlso fils(29) = 0 AndAlso fils(27) = 500 Then Flag_roque = 1
                                         If Case1 = 24 AndAlso fils(23) = 0 AndAlso fils(22) = 0 AndAlso fils(25) = 500 Then Flag_roque = 1
@@ -895,35 +895,35 @@ Module Evaluation
                                 End Select
                             Case Is < 0
                                 Select Case TypePiece * Comp
-                                    Case 100
+                                    Case Pio
                                         If Case1 = 84 OrElse Case1 = 85 OrElse Case1 = 86 Then Avance_Developpement += developpement(Case1)
-                                    Case 310
+                                    Case Cav
                                         If Case1 = 93 OrElse Case1 = 98 Then Avance_Developpement += developpement(Case1)
-                                    Case 320
+                                    Case Fou
                                         If Case1 = 88 AndAlso fils(78) = -100 Then Avance_Developpement -= developpement(97) : Avance_Developpement -= developpement(97)
                                         If Case1 = 75 AndAlso fils(85) = -100 Then Avance_Developpement += developpement(97) : Avance_Developpement += developpement(97)
                                         If Case1 = 76 AndAlso fils(86) = -100 Then Avance_Developpement += developpement(94) : Avance_Developpement += developpement(94)
                                         If Case1 = 94 OrElse Case1 = 97 Then Avance_Developpement += developpement(Case1)
-                                    Case 1000
+                                    Case Dam
                                         If Case1 = 95 AndAlso (fils(93) = -310 OrElse fils(94) = -320 OrElse fils(97) = -320 OrElse fils(98) = -310) Then Avance_Developpement += developpement(Case1)
-                                    Case 10000
+                                    Case Roi
                                         Flag_roque = 0
                                         If Case1 = 98 AndAlso fils(99) = 0 AndAlso fils(97) = -500 Then Flag_roque = 1
                                         If Case1 = 94 AndAlso fils(93) = 0 AndAlso fils(92) = 0 AndAlso fils(95) = -500 Then Flag_roque = 1
                                         If Case1 = 93 AndAlso fils(92) = 0 Then Flag_roque = 1
                                         If Flag_roque = 0 AndAlso Case1 <> 96 Then Avance_Developpement -= developpement(96)
-                                    Case -100
+                                    Case -Pio
                                         If Case1 = 84 OrElse Case1 = 85 OrElse Case1 = 86 Then Avance_Developpement -= developpement(Case1)
-                                    Case -310
+                                    Case -Cav
                                         If Case1 = 93 OrElse Case1 = 98 Then Avance_Developpement -= developpement(Case1)
-                                    Case -320
+                                    Case -Fou
                                         If Case1 = 88 AndAlso fils(78) = -100 Then Avance_Developpement += developpement(97) : Avance_Developpement += developpement(97)
                                         If Case1 = 75 AndAlso fils(85) = -100 Then Avance_Developpement -= developpement(97) : Avance_Developpement -= developpement(97)
                                         If Case1 = 76 AndAlso fils(86) = -100 Then Avance_Developpement -= developpement(94) : Avance_Developpement -= developpement(94)
                                         If Case1 = 94 OrElse Case1 = 97 Then Avance_Developpement -= developpement(Case1)
-                                    Case -1000
+                                    Case -Dam
                                         If Case1 = 95 AndAlso (fils(93) = -310 OrElse fils(94) = -320 OrElse fils(97) = -320 OrElse fils(98) = -310) Then Avance_Developpement -= developpement(Case1)
-                                    Case -10000
+                                    Case -Roi
                                         Flag_roque = 0
                                         If Case1 = 98 AndAlso fils(99) = 0 AndAlso fils(97) = -500 Then Flag_roque = 1
                                         If Case1 = 94 AndAlso fils(93) = 0 AndAlso fils(92) = 0 AndAlso fils(95) = -500 Then Flag_roque = 1

@@ -31,7 +31,7 @@ Module Generation
                         ' A double push is allowed for i from 32 to 39 when Comp_Tour is 1,
                         ' and from 82 to 89 when it is -1. Both the step square and the target
                         ' must be free.
-                        Case 100
+                        Case Pio
                             'Pr Avancée Initiale
                             j = i + Dep(1) * Comp_Tour
                             If cp(j) + fils(j) = 1 Then
@@ -68,7 +68,7 @@ Module Generation
                                     T_to(N) = j
                                 End If
                             Next
-                        Case 310
+                        Case Cav
                             For q = 13 To 20
                                 j = i + Dep(q)
                                 If cp(j) = 1 AndAlso fils(j) * Comp_Tour <= 0 Then
@@ -77,7 +77,7 @@ Module Generation
                                     T_to(N) = j
                                 End If
                             Next
-                        Case 320
+                        Case Fou
                             For q = 3 To 6
                                 j = i + Dep(q)
                                 ' Slides while the square is free (fils+cp = 1). The square
@@ -95,7 +95,7 @@ Module Generation
                                     T_to(N) = j
                                 End If
                             Next
-                        Case 500
+                        Case Tou
                             For q = 7 To 10
                                 j = i + Dep(q)
                                 While fils(j) + cp(j) = 1
@@ -110,7 +110,7 @@ Module Generation
                                     T_to(N) = j
                                 End If
                             Next
-                        Case 1000
+                        Case Dam
                             'Deplacements
                             For q = 3 To 10
                                 j = i + Dep(q)
@@ -126,7 +126,7 @@ Module Generation
                                     T_to(N) = j
                                 End If
                             Next
-                        Case 10000
+                        Case Roi
                             For q = 3 To 10
                                 j = i + Dep(q)
                                 If cp(j) = 1 AndAlso fils(j) * Comp_Tour <= 0 Then
@@ -193,17 +193,17 @@ Module Generation
             For i = 1 To N
                 Dim x As Short = fils(T_fr(i))
                 Select Case x
-                    Case 100
+                    Case Pio
                         Ord(i) += Pio_b(T_to(i)) - Pio_b(T_fr(i))
-                    Case 310
+                    Case Cav
                         Ord(i) += Cav_b(T_to(i)) - Cav_b(T_fr(i))
-                    Case 320
+                    Case Fou
                         Ord(i) += Fou_b(T_to(i)) - Fou_b(T_fr(i))
-                    Case 500
+                    Case Tou
                         Ord(i) += Tou_b(T_to(i)) - Tou_b(T_fr(i))
-                    Case 1000
+                    Case Dam
                         Ord(i) += Dam_b(T_to(i)) - Dam_b(T_fr(i))
-                    Case 10000
+                    Case Roi
                         Ord(i) += Roi_b(T_to(i)) - Roi_b(T_fr(i))
                 End Select
             Next
@@ -211,17 +211,17 @@ Module Generation
             For i = 1 To N
                 Dim x As Short = -fils(T_fr(i))
                 Select Case x
-                    Case 100
+                    Case Pio
                         Ord(i) += Pio_n(T_to(i)) - Pio_n(T_fr(i))
-                    Case 310
+                    Case Cav
                         Ord(i) += Cav_n(T_to(i)) - Cav_n(T_fr(i))
-                    Case 320
+                    Case Fou
                         Ord(i) += Fou_n(T_to(i)) - Fou_n(T_fr(i))
-                    Case 500
+                    Case Tou
                         Ord(i) += Tou_n(T_to(i)) - Tou_n(T_fr(i))
-                    Case 1000
+                    Case Dam
                         Ord(i) += Dam_n(T_to(i)) - Dam_n(T_fr(i))
-                    Case 10000
+                    Case Roi
                         Ord(i) += Roi_n(T_to(i)) - Roi_n(T_fr(i))
                 End Select
             Next
@@ -419,7 +419,7 @@ Module Generation
                     Select Case c_prise
                         ' Pawns capture only on Dep(3) and Dep(4); there are no pushes and no
                         ' P_e_P square here.
-                        Case 100
+                        Case Pio
                             'Pr prise Pion
                             ci = cly + Dep(3) * C_Q_Jt
                             If cp(ci) * fils(ci) * C_Q_Jt < 0 Then
@@ -433,7 +433,7 @@ Module Generation
                                 T_fr(N) = cly
                                 T_to(N) = ci
                             End If
-                        Case 310
+                        Case Cav
                             For k = 13 To 20
                                 ci = cly + Dep(k)
                                 If cp(ci) * fils(ci) * C_Q_Jt < 0 Then
@@ -442,7 +442,7 @@ Module Generation
                                     T_to(N) = ci
                                 End If
                             Next
-                        Case 320
+                        Case Fou
                             For k = 3 To 6
                                 ci = cly + Dep(k)
                                 While fils(ci) + cp(ci) = 1
@@ -454,7 +454,7 @@ Module Generation
                                     T_to(N) = ci
                                 End If
                             Next
-                        Case 500
+                        Case Tou
                             For k = 7 To 10
                                 ci = cly + Dep(k)
                                 While fils(ci) + cp(ci) = 1
@@ -466,7 +466,7 @@ Module Generation
                                     T_to(N) = ci
                                 End If
                             Next
-                        Case 1000
+                        Case Dam
                             For k = 3 To 10
                                 ci = cly + Dep(k)
                                 While fils(ci) + cp(ci) = 1
@@ -478,7 +478,7 @@ Module Generation
                                     T_to(N) = ci
                                 End If
                             Next
-                        Case 10000
+                        Case Roi
                             For k = 3 To 10
                                 ci = cly + Dep(k)
                                 If cp(ci) * fils(ci) * C_Q_Jt < 0 Then
