@@ -25,7 +25,7 @@ Module Evaluation
 
                 Select Case temp
 
-                    Case 100
+                    Case Pio
                         For j = 3 To 4
                             ' Pawn directions depend on colour, so Dep(3..4) is turned by Comp.
                             ' Adversary pawns subtract the same offsets.
@@ -34,12 +34,12 @@ Module Evaluation
                             ' stepping past the playing area leaves the counts unchanged.
                             ccc(x) += cp(x)
                         Next
-                    Case 300
+                    Case Cav
                         For j = 13 To 20
                             x = i + Dep(j)
                             ccc(x) += cp(x)
                         Next
-                    Case 310
+                    Case Fou
                         For j = 3 To 6
                             x = i + Dep(j)
                             ' The slide goes on through empty squares (fils 0 on a square with cp
@@ -54,7 +54,7 @@ Module Evaluation
                             ' hit is attacked, or defended if it is the mover's own.
                             ccc(x) += cp(x)
                         Next
-                    Case 500
+                    Case Tou
                         For j = 7 To 10
                             x = i + Dep(j)
                             ' Rooks look through their own rook (501) and queen (1001), so doubled
@@ -65,7 +65,7 @@ Module Evaluation
                             Loop
                             ccc(x) += cp(x)
                         Next
-                    Case 1000
+                    Case Dam
                         For j = 3 To 6
                             x = i + Dep(j)
                             ' On Dep(3..6) the queen looks through her own queen and bishop (311).
@@ -87,24 +87,24 @@ Module Evaluation
                         Next
 
                     ' The king steps once in each of Dep(3..10) with no slide.
-                    Case 10000
+                    Case Roi
                         For j = 3 To 10
                             x = i + Dep(j)
                             ccc(x) += cp(x)
                         Next
 
-                    Case -100
+                    Case -Pio
                         For j = 3 To 4
                             ' Adversary pawns use the opposite pawn offsets: i - Comp * Dep(j).
                             x = i - Comp * Dep(j)
                             cca(x) += cp(x)
                         Next
-                    Case -300
+                    Case -Cav
                         For j = 13 To 20
                             x = i + Dep(j)
                             cca(x) += cp(x)
                         Next
-                    Case -310
+                    Case -Fou
                         For j = 3 To 6
                             x = i + Dep(j)
                             ' -999, -499 and -309 are the adversary's queen, rook and bishop on a
@@ -115,7 +115,7 @@ Module Evaluation
                             Loop
                             cca(x) += cp(x)
                         Next
-                    Case -500
+                    Case -Tou
                         For j = 7 To 10
                             x = i + Dep(j)
                             Do While fils(x) + cp(x) = 1 OrElse (fils(x) * Comp + cp(x) = -499 OrElse fils(x) * Comp + cp(x) = -999)
@@ -124,7 +124,7 @@ Module Evaluation
                             Loop
                             cca(x) += cp(x)
                         Next
-                    Case -1000
+                    Case -Dam
                         For j = 3 To 6
                             x = i + Dep(j)
                             Do While fils(x) + cp(x) = 1 OrElse (fils(x) * Comp + cp(x) = -999 OrElse fils(x) * Comp + cp(x) = -309)
@@ -142,7 +142,7 @@ Module Evaluation
                             cca(x) += cp(x)
                         Next
 
-                    Case -10000
+                    Case -Roi
                         For j = 3 To 10
                             x = i + Dep(j)
                             cca(x) += cp(x)
@@ -385,7 +385,7 @@ Module Evaluation
                     piece = fils(col) * Comp
                     Select Case piece
 
-                        Case 100
+                        Case Pio
                             ' Only pawns on the king's file or a neighbouring file count as shield
                             ' pawns.
                             If Ncol(col) = Col_Roi_Ordi OrElse Ncol(col) = Col_Roi_Ordi - 1 OrElse Ncol(col) = Col_Roi_Ordi + 1 Then
@@ -416,7 +416,7 @@ Module Evaluation
                                 Incr_Protect_Roi -= 10
                             End If
 
-                        Case 300
+                        Case Cav
                             ' Only knights the adversary does not attack (cca = 0) count. dist 13
                             ' reaches three files and two ranks from the adversary king, and dist
                             ' 8 reaches two and two from the computer's own king.
@@ -431,7 +431,7 @@ Module Evaluation
                                 End If
                             End If
 
-                        Case 310
+                        Case Fou
                             ' 38 is rank 2 file 7, and 48 is the square directly ahead of it. A
                             ' bishop there behind its own pawn gains 20. A bishop on 45 or 46
                             ' standing in front of a pawn still on 35 or 36 costs 30.
@@ -487,7 +487,7 @@ Module Evaluation
                                 End If
                             End If
 
-                        Case 500
+                        Case Tou
                             If cca(col) = 0 Then
                                 ' Rooks try the rank first, stepping ±1 toward the king's file.
                                 ' Only if that fails do they try the file below, stepping ±10
@@ -539,7 +539,7 @@ Module Evaluation
                                 End If
                             End If
 
-                        Case 1000
+                        Case Dam
                             If cca(col) = 0 Then
                                 ' Queens try the rank, then the file, then the diagonal toward the
                                 ' adversary king. The first line that gets within dist 5 ends the
@@ -638,7 +638,7 @@ Module Evaluation
                                 Incr_Protect_Roi -= 20 * Devel1
                             End If
 
-                        Case 10000
+                        Case Roi
                             ' 26 is rank 1 file 5. A king elsewhere whose square one rank ahead is
                             ' empty or holds a negative piece is marked exposed. Ran_Expose, the
                             ' number of ranks it has climbed, later enlarges the penalty.
@@ -653,7 +653,7 @@ Module Evaluation
                                 Incr_Protect_Roi -= 40
                             End If
 
-                        Case -100
+                        Case -Pio
                             ' Mirror of the computer pawn case with opposite signs: advanced
                             ' adversary shield pawns add to the score.
                             If Ncol(col) = Col_Roi_Adver OrElse Ncol(col) = Col_Roi_Adver - 1 OrElse Ncol(col) = Col_Roi_Adver + 1 Then
@@ -675,7 +675,7 @@ Module Evaluation
                                 Incr_Protect_Roi += 10
                             End If
 
-                        Case -300
+                        Case -Cav
                             ' Adversary knights count only when the computer does not attack their
                             ' square (ccc = 0).
                             If ccc(col) = 0 Then
@@ -689,7 +689,7 @@ Module Evaluation
                                 End If
                             End If
 
-                        Case -310
+                        Case -Fou
                             If col = 38 AndAlso fils(48) = 100 Then
                                 Incr_Protect_Roi -= 20
                             End If
@@ -727,7 +727,7 @@ Module Evaluation
                                 End If
                             End If
 
-                        Case -500
+                        Case -Tou
                             If ccc(col) = 0 Then
                                 Dir = (((Col_Roi_Ordi - Ncol(col)) >> 15) << 1) + 1
                                 pos = col + Dir
@@ -778,7 +778,7 @@ Module Evaluation
 
                         ' Adversary queens mirror the computer queen case. Bonus_Dame_Adver is
                         ' later added to Attaque_Roi.
-                        Case -1000
+                        Case -Dam
                             If ccc(col) = 0 Then
                                 Dir = (((Col_Roi_Ordi - Ncol(col)) >> 15) << 1) + 1
                                 pos = col + Dir
@@ -860,7 +860,7 @@ Module Evaluation
                                 Incr_Protect_Roi += 20 * Devel2
                             End If
 
-                        Case -10000
+                        Case -Roi
                             ' Mirror of the computer king test. An exposed adversary king adds 20
                             ' and sets Ran_Expose_Adver.
                             If col <> 26 AndAlso fils(col + 10) <= 0 Then
@@ -878,7 +878,7 @@ Module Evaluation
                     piece = fils(col) * Comp
                     Select Case piece
 
-                        Case 100
+                        Case Pio
                             If Ncol(col) = Col_Roi_Ordi OrElse Ncol(col) = Col_Roi_Ordi - 1 OrElse Ncol(col) = Col_Roi_Ordi + 1 Then
                                 ' Ranks count down for negative pawns, so a shield pawn on rank 5
                                 ' costs 20, the same as a positive one on rank 4.
@@ -901,7 +901,7 @@ Module Evaluation
                                 Incr_Protect_Roi -= 10
                             End If
 
-                        Case 300
+                        Case Cav
                             If cca(col) = 0 Then
                                 dist = (Ncol(col) - Col_Roi_Adver) * (Ncol(col) - Col_Roi_Adver) + (Nlig(col) - Ran_Roi_Adver) * (Nlig(col) - Ran_Roi_Adver)
                                 If dist <= 13 Then
@@ -913,7 +913,7 @@ Module Evaluation
                                 End If
                             End If
 
-                        Case 310
+                        Case Fou
                             ' 88 with 78, 75 with 85, and 76 with 86 mirror the bishop squares 38
                             ' with 48, 45 with 35, and 46 with 36 across the board.
                             If col = 88 AndAlso fils(78) = -100 Then
@@ -952,7 +952,7 @@ Module Evaluation
                                 End If
                             End If
 
-                        Case 500
+                        Case Tou
                             If cca(col) = 0 Then
                                 Dir = (((Col_Roi_Adver - Ncol(col)) >> 15) << 1) + 1
                                 pos = col + Dir
@@ -1001,7 +1001,7 @@ Module Evaluation
                                 End If
                             End If
 
-                        Case 1000
+                        Case Dam
                             If cca(col) = 0 Then
                                 Dir = (((Col_Roi_Adver - Ncol(col)) >> 15) << 1) + 1
                                 pos = col + Dir
@@ -1084,7 +1084,7 @@ Module Evaluation
                                 Incr_Protect_Roi -= 20 * Devel1
                             End If
 
-                        Case 10000
+                        Case Roi
                             ' 96 is rank 8 file 5, the mirror of 26. The square tested is col -
                             ' 10, and exposure is counted as 8 - rank.
                             If col <> 96 AndAlso fils(col - 10) >= 0 Then
@@ -1096,7 +1096,7 @@ Module Evaluation
                                 Incr_Protect_Roi -= 40
                             End If
 
-                        Case -100
+                        Case -Pio
                             If Ncol(col) = Col_Roi_Adver OrElse Ncol(col) = Col_Roi_Adver - 1 OrElse Ncol(col) = Col_Roi_Adver + 1 Then
                                 Eval_Secu_Roi += (7 - Nlig(col)) * 10
                                 If Nlig(col) < Ran_Roi_Adver Then
@@ -1116,7 +1116,7 @@ Module Evaluation
                                 Incr_Protect_Roi += 10
                             End If
 
-                        Case -300
+                        Case -Cav
                             If ccc(col) = 0 Then
                                 dist = (Ncol(col) - Col_Roi_Ordi) * (Ncol(col) - Col_Roi_Ordi) + (Nlig(col) - Ran_Roi_Ordi) * (Nlig(col) - Ran_Roi_Ordi)
                                 If dist <= 13 Then
@@ -1128,7 +1128,7 @@ Module Evaluation
                                 End If
                             End If
 
-                        Case -310
+                        Case -Fou
                             If col = 88 AndAlso fils(78) = -100 Then
                                 Incr_Protect_Roi -= 20
                             End If
@@ -1165,7 +1165,7 @@ Module Evaluation
                                 End If
                             End If
 
-                        Case -500
+                        Case -Tou
                             If ccc(col) = 0 Then
                                 Dir = (((Col_Roi_Ordi - Ncol(col)) >> 15) << 1) + 1
                                 pos = col + Dir
@@ -1214,7 +1214,7 @@ Module Evaluation
                                 End If
                             End If
 
-                        Case -1000
+                        Case -Dam
                             If ccc(col) = 0 Then
                                 Dir = (((Col_Roi_Ordi - Ncol(col)) >> 15) << 1) + 1
                                 pos = col + Dir
@@ -1296,7 +1296,7 @@ Module Evaluation
                                 Incr_Protect_Roi += 20 * Devel2
                             End If
 
-                        Case -10000
+                        Case -Roi
                             If col <> 96 AndAlso fils(col - 10) >= 0 Then
                                 Eval_Secu_Roi += 20
                                 Ran_Expose_Adver = 8 - Ran_Roi_Adver
@@ -1478,51 +1478,51 @@ Module Evaluation
 
                     Select Case fils(col) * Comp
 
-                        Case -100
+                        Case -Pio
                             ' Pawns and knights also add the cc weight of the square they stand
                             ' on, on top of control.
                             Comp_Con_Centre -= cc(col)
                             Eval_pion_Noir_passé(Ncol(col)) += 1
                             nb_pions_Adver += 1
                             source_Adver(nb_pions_Adver) = col
-                        Case -300
+                        Case -Cav
                             Comp_Con_Centre -= cc(col)
                             Position_Pieces -= Cav_n(col)
-                        Case -310
+                        Case -Fou
                             Position_Pieces -= Fou_n(col)
                             ' Paire_Fous nets the bishop counts (+1 computer, -1 adversary). At 15
                             ' each, any bishop surplus scores, not only a complete pair.
                             Paire_Fous -= 1
-                        Case -500
+                        Case -Tou
                             Position_Pieces -= Tou_n(col)
                             ' Squares 32-39 are rank 2. A rook there in the negative-piece half is
                             ' worth 15 to its owner. Positive rooks use 82-89, rank 7.
                             If col > 31 AndAlso col < 40 Then
                                 score_pion -= 15
                             End If
-                        Case -1000
+                        Case -Dam
                             Position_Pieces -= Dam_n(col)
-                        Case -10000
+                        Case -Roi
                             Position_Pieces -= Roi_n(col)
-                        Case 100
+                        Case Pio
                             Comp_Con_Centre += cc(col)
                             Eval_pion_blanc_passé(Ncol(col)) += 1
                             nb_pions += 1
                             source(nb_pions) = col
-                        Case 300
+                        Case Cav
                             Comp_Con_Centre += cc(col)
                             Position_Pieces += Cav_n(col)
-                        Case 310
+                        Case Fou
                             Position_Pieces += Fou_n(col)
                             Paire_Fous += 1
-                        Case 500
+                        Case Tou
                             Position_Pieces += Tou_n(col)
                             If col > 31 AndAlso col < 40 Then
                                 score_pion += 15
                             End If
-                        Case 1000
+                        Case Dam
                             Position_Pieces += Dam_n(col)
-                        Case 10000
+                        Case Roi
                             Position_Pieces += Roi_n(col)
 
                     End Select
@@ -1531,45 +1531,45 @@ Module Evaluation
 
                     Select Case fils(col) * Comp
 
-                        Case -100
+                        Case -Pio
                             Comp_Con_Centre -= cc(col)
                             Eval_pion_Noir_passé(Ncol(col)) += 1
                             nb_pions_Adver += 1
                             source_Adver(nb_pions_Adver) = col
-                        Case -300
+                        Case -Cav
                             Position_Pieces -= Cav_b(col)
                             Comp_Con_Centre -= cc(col)
-                        Case -310
+                        Case -Fou
                             Position_Pieces -= Fou_b(col)
                             Paire_Fous -= 1
-                        Case -500
+                        Case -Tou
                             Position_Pieces -= Tou_b(col)
                             If col > 81 AndAlso col < 90 Then
                                 score_pion -= 15
                             End If
-                        Case -1000
+                        Case -Dam
                             Position_Pieces -= Dam_b(col)
-                        Case -10000
+                        Case -Roi
                             Position_Pieces -= Roi_b(col)
-                        Case 100
+                        Case Pio
                             Comp_Con_Centre += cc(col)
                             Eval_pion_blanc_passé(Ncol(col)) += 1
                             nb_pions += 1
                             source(nb_pions) = col
-                        Case 300
+                        Case Cav
                             Comp_Con_Centre += cc(col)
                             Position_Pieces += Cav_b(col)
-                        Case 310
+                        Case Fou
                             Position_Pieces += Fou_b(col)
                             Paire_Fous += 1
-                        Case 500
+                        Case Tou
                             Position_Pieces += Tou_b(col)
                             If col > 81 AndAlso col < 90 Then
                                 score_pion += 15
                             End If
-                        Case 1000
+                        Case Dam
                             Position_Pieces += Dam_b(col)
-                        Case 10000
+                        Case Roi
                             Position_Pieces += Roi_b(col)
 
                     End Select

@@ -30,7 +30,7 @@ Module Generation
                 p_ind = fils(ii) * de
                 If p_ind > 0 Then
                     Select Case p_ind
-                        Case 100
+                        Case Pio
                             ind_fr = ii + (Dep(1) * de)
                             'generate quiet pawn moves 1 square forward
                             If (cp(ind_fr) + fils(ind_fr)) = 1 Then
@@ -81,7 +81,7 @@ Module Generation
                                     Ord(N) = 10
                                 End If
                             Next
-                        Case 300 ' knight
+                        Case Cav ' knight
                             ' Knight offsets are symmetric, so they are not multiplied by de. A
                             ' target qualifies when cp is 1 and it is empty or holds an enemy
                             ' piece.
@@ -95,7 +95,7 @@ Module Generation
                                     T_to(N) = ind_fr
                                 End If
                             Next
-                        Case 310 ' bishop
+                        Case Fou ' bishop
                             For j_ind = 3 To 6
                                 ind_fr = ii + (Dep(j_ind))
                                 ' unobstructed diagonal moves
@@ -113,7 +113,7 @@ Module Generation
                                     T_to(N) = ind_fr
                                 End If
                             Next
-                        Case 500 ' rook
+                        Case Tou ' rook
                             For j_ind = 7 To 10
                                 ind_fr = ii + (Dep(j_ind))
                                 ' unobstructed orthogonal moves
@@ -131,7 +131,7 @@ Module Generation
                                     T_to(N) = ind_fr
                                 End If
                             Next
-                        Case 1000 ' queen
+                        Case Dam ' queen
                             For j_ind = 3 To 10
                                 ind_fr = ii + (Dep(j_ind))
                                 ' unobstructed moves
@@ -149,7 +149,7 @@ Module Generation
                                     T_to(N) = ind_fr
                                 End If
                             Next
-                        Case 10000 ' king
+                        Case Roi ' king
                             For j_ind = 3 To 10
                                 ind_fr = ii + (Dep(j_ind))
                                 ' unobstructed moves
@@ -233,17 +233,17 @@ Module Generation
             For ii = 1 To N
                 p_ind = fils(T_fr(ii))
                 Select Case p_ind
-                    Case 100
+                    Case Pio
                         Ord(ii) += Pio_b(T_to(ii)) - Pio_b(T_fr(ii))
-                    Case 300
+                    Case Cav
                         Ord(ii) += Cav_b(T_to(ii)) - Cav_b(T_fr(ii))
-                    Case 310
+                    Case Fou
                         Ord(ii) += Fou_b(T_to(ii)) - Fou_b(T_fr(ii))
-                    Case 500
+                    Case Tou
                         Ord(ii) += Tou_b(T_to(ii)) - Tou_b(T_fr(ii))
-                    Case 1000
+                    Case Dam
                         Ord(ii) += Dam_b(T_to(ii)) - Dam_b(T_fr(ii))
-                    Case 10000
+                    Case Roi
                         Ord(ii) += Roi_b(T_to(ii)) - Roi_b(T_fr(ii))
                 End Select
 
@@ -252,17 +252,17 @@ Module Generation
             For ii = 1 To N
                 p_ind = -fils(T_fr(ii))
                 Select Case p_ind
-                    Case 100
+                    Case Pio
                         Ord(ii) += Pio_n(T_to(ii)) - Pio_n(T_fr(ii))
-                    Case 300
+                    Case Cav
                         Ord(ii) += Cav_n(T_to(ii)) - Cav_n(T_fr(ii))
-                    Case 310
+                    Case Fou
                         Ord(ii) += Fou_n(T_to(ii)) - Fou_n(T_fr(ii))
-                    Case 500
+                    Case Tou
                         Ord(ii) += Tou_n(T_to(ii)) - Tou_n(T_fr(ii))
-                    Case 1000
+                    Case Dam
                         Ord(ii) += Dam_n(T_to(ii)) - Dam_n(T_fr(ii))
-                    Case 10000
+                    Case Roi
                         Ord(ii) += Roi_n(T_to(ii)) - Roi_n(T_fr(ii))
                 End Select
             Next
@@ -508,7 +508,7 @@ Module Generation
                 j = fils(k) * C
                 If j > 0 Then
                     Select Case j
-                        Case 100 ' pawn
+                        Case Pio ' pawn
                             ind_fr = k + (Dep(3) * C)
                             ' pawn capture
                             If (cp(ind_fr) * fils(ind_fr) * C) < 0 Then
@@ -523,7 +523,7 @@ Module Generation
                                 COUP_fr(N_Ch) = k
                                 COUP_to(N_Ch) = ind_fr
                             End If
-                        Case 300 ' knight
+                        Case Cav ' knight
                             For m = 13 To 20
                                 ind_fr = k + (Dep(m))
                                 ' capture
@@ -533,7 +533,7 @@ Module Generation
                                     COUP_to(N_Ch) = ind_fr
                                 End If
                             Next
-                        Case 310 ' bishop
+                        Case Fou ' bishop
                             For m = 3 To 6
                                 ind_fr = k + (Dep(m))
                                 ' unobstructed diagonal moves
@@ -547,7 +547,7 @@ Module Generation
                                     COUP_to(N_Ch) = ind_fr
                                 End If
                             Next
-                        Case 500 ' rook
+                        Case Tou ' rook
                             For m = 7 To 10
                                 ind_fr = k + (Dep(m))
                                 ' unobstructed orthogonal moves
@@ -561,7 +561,7 @@ Module Generation
                                     COUP_to(N_Ch) = ind_fr
                                 End If
                             Next
-                        Case 1000 ' queen
+                        Case Dam ' queen
                             For m = 3 To 10
                                 ind_fr = k + (Dep(m))
                                 ' unobstructed moves
@@ -575,7 +575,7 @@ Module Generation
                                     COUP_to(N_Ch) = ind_fr
                                 End If
                             Next
-                        Case 10000 ' king
+                        Case Roi ' king
                             For m = 3 To 10
                                 ind_fr = k + (Dep(m))
                                 ' capture
@@ -682,7 +682,7 @@ Module Generation
                 j = fils(k) * C
                 If j > 0 Then
                     Select Case j
-                        Case 100 ' pawn
+                        Case Pio ' pawn
                             ind_fr = k + (Dep(1) * C)
                             'generate quiet pawn moves 1 square forward
                             If (cp(ind_fr) + fils(ind_fr) = 1) Then
@@ -714,7 +714,7 @@ Module Generation
                                 COUP_fr(N_Ch) = k
                                 COUP_to(N_Ch) = ind_fr
                             End If
-                        Case 300 ' knight
+                        Case Cav ' knight
                             For m = 13 To 20
                                 ind_fr = k + (Dep(m))
                                 ' Non Check
@@ -724,7 +724,7 @@ Module Generation
                                     COUP_to(N_Ch) = ind_fr
                                 End If
                             Next
-                        Case 310 ' bishop
+                        Case Fou ' bishop
                             For m = 3 To 6
                                 ind_fr = k + (Dep(m))
                                 ' unobstructed diagonal moves
@@ -738,7 +738,7 @@ Module Generation
                                     COUP_to(N_Ch) = ind_fr
                                 End If
                             Next
-                        Case 500 ' rook
+                        Case Tou ' rook
                             For m = 7 To 10
                                 ind_fr = k + (Dep(m))
                                 ' unobstructed orthogonal moves
@@ -752,7 +752,7 @@ Module Generation
                                     COUP_to(N_Ch) = ind_fr
                                 End If
                             Next
-                        Case 1000 ' queen
+                        Case Dam ' queen
                             For m = 3 To 10
                                 ind_fr = k + (Dep(m))
                                 ' unobstructed moves
@@ -766,7 +766,7 @@ Module Generation
                                     COUP_to(N_Ch) = ind_fr
                                 End If
                             Next
-                        Case 10000 ' king
+                        Case Roi ' king
                             For m = 3 To 10
                                 ind_fr = k + (Dep(m))
                                 ' Non Check
