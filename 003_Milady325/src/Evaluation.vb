@@ -32,7 +32,7 @@ Public Module Evaluation
                 t = fils(case1) * Comp
                 Select Case t
                     Case 0
-                    Case 100
+                    Case Pio
                         For a = 3 To 4
                             ' Pawn attack steps depend on colour: the two steps in Dep(3..4) are
                             ' taken times Comp for the computer's pawns. For the opponent's pawns
@@ -42,14 +42,14 @@ Public Module Evaluation
                                 ccc(Prof) += 1
                             End If
                         Next
-                    Case 300
+                    Case Cav
                         For a = 13 To 20
                             Prof = case1 + Dep(a)
                             If fils(Prof) <> 1 Then
                                 ccc(Prof) += 1
                             End If
                         Next
-                    Case 310
+                    Case Fou
                         For a = 3 To 6
                             Prof = case1 + Dep(a)
                             ' The ray keeps going through empty squares and through the owner's
@@ -65,7 +65,7 @@ Public Module Evaluation
                                 ccc(Prof) += 1
                             End If
                         Next
-                    Case 500
+                    Case Tou
                         For a = 7 To 10
                             Prof = case1 + Dep(a)
                             ' Rook rays pass through the owner's own rooks and queens, so doubled
@@ -78,7 +78,7 @@ Public Module Evaluation
                                 ccc(Prof) += 1
                             End If
                         Next
-                    Case 1000
+                    Case Dam
                         For a = 3 To 6
                             Prof = case1 + Dep(a)
                             ' Queen diagonals pass through own bishops and queens; the straight
@@ -101,7 +101,7 @@ Public Module Evaluation
                                 ccc(Prof) += 1
                             End If
                         Next
-                    Case 10000
+                    Case Roi
                         ' The king covers one step along each of the eight directions Dep(3..10).
                         ' The knight uses the eight jumps Dep(13..20).
                         For a = 3 To 10
@@ -110,7 +110,7 @@ Public Module Evaluation
                                 ccc(Prof) += 1
                             End If
                         Next
-                    Case -100
+                    Case -Pio
                         For a = 3 To 4
                             ' Same pawn steps as the computer's, with the sign reversed for the
                             ' opposite direction of travel.
@@ -119,14 +119,14 @@ Public Module Evaluation
                                 cca(Prof) += 1
                             End If
                         Next
-                    Case -300
+                    Case -Cav
                         For a = 13 To 20
                             Prof = case1 + Dep(a)
                             If fils(Prof) <> 1 Then
                                 cca(Prof) += 1
                             End If
                         Next
-                    Case -310
+                    Case -Fou
                         For a = 3 To 6
                             Prof = case1 + Dep(a)
                             ' The opponent's sliders use the same pass-through rules, tested
@@ -139,7 +139,7 @@ Public Module Evaluation
                                 cca(Prof) += 1
                             End If
                         Next
-                    Case -500
+                    Case -Tou
                         For a = 7 To 10
                             Prof = case1 + Dep(a)
                             Do While fils(Prof) = 0 OrElse fils(Prof) * Comp = -500 OrElse fils(Prof) * Comp = -1000
@@ -150,7 +150,7 @@ Public Module Evaluation
                                 cca(Prof) += 1
                             End If
                         Next
-                    Case -1000
+                    Case -Dam
                         For a = 3 To 6
                             Prof = case1 + Dep(a)
                             Do While fils(Prof) = 0 OrElse fils(Prof) * Comp = -310 OrElse fils(Prof) * Comp = -1000
@@ -171,7 +171,7 @@ Public Module Evaluation
                                 cca(Prof) += 1
                             End If
                         Next
-                    Case -10000
+                    Case -Roi
                         For a = 3 To 10
                             Prof = case1 + Dep(a)
                             If fils(Prof) <> 1 Then
@@ -315,11 +315,11 @@ Public Module Evaluation
             Val_Cas = fils(i) * Comp
             Select Case Val_Cas
                 Case 1, -1
-                Case 100
+                Case Pio
                     ' Maj_R_B and Maj_R_N gather pawns, Pri_B and Pri_N the other pieces with the
                     ' king, all as positive amounts. The two kings cancel in the difference below.
                     Maj_R_B += Val_Cas
-                Case -100
+                Case -Pio
                     Maj_R_N -= Val_Cas
                 Case Is > 100
                     Pri_B += Val_Cas
@@ -608,7 +608,7 @@ Public Module Evaluation
                 If Val_Cas > 0 Then
                     Val_Comp = Val_Cas * Comp
                     Select Case Val_Comp
-                        Case 100
+                        Case Pio
                             If Ncol(J) = Col_Roi_Ordi OrElse Ncol(J) = Col_Roi_Ordi - 1 OrElse Ncol(J) = Col_Roi_Ordi + 1 Then
                                 ' A computer pawn on the king's file or a neighbouring one costs
                                 ' 10 for each row it has moved past row 2. A pawn on row 4 costs
@@ -634,7 +634,7 @@ Public Module Evaluation
                                 Devel -= 10
                             End If
 
-                        Case 300
+                        Case Cav
                             ' Only pieces the opponent does not attack (cca = 0) count as
                             ' attackers or defenders.
                             If cca(J) = 0 Then
@@ -646,7 +646,7 @@ Public Module Evaluation
                                 If DS <= 8 Then NbDamB += 1
                             End If
 
-                        Case 310
+                        Case Fou
                             ' Fixed cases: +20 for a bishop on 38 with its own pawn on 48. -30 for
                             ' a bishop on 45 or 46 while its own pawn is still on the square ten
                             ' below (35 or 36).
@@ -690,7 +690,7 @@ Public Module Evaluation
                                 If DS <= 8 Then NbDamB += 1
                             End If
 
-                        Case 500
+                        Case Tou
                             If cca(J) = 0 Then
                                 ' The rook first tries the row, stepping ±1 toward the opponent
                                 ' king's column.
@@ -739,7 +739,7 @@ Public Module Evaluation
                                 If DS <= 8 Then NbDamB += 1
                             End If
 
-                        Case 1000
+                        Case Dam
                             If cca(J) = 0 Then
                                 imp = (((Col_Roi_Adver - Ncol(J)) >> 31) << 1) + 1
                                 ccn = J + imp
@@ -822,7 +822,7 @@ Public Module Evaluation
                                 Devel -= 20 * Devel1
                             End If
 
-                        Case 10000
+                        Case Roi
                             ' A king away from square 26 whose square ahead is empty or holds a
                             ' black piece is marked open. RRED1 = 1 and RRES1 = rank - 1 both
                             ' enlarge the later quadratic penalty.
@@ -837,7 +837,7 @@ Public Module Evaluation
                                 Devel -= 40
                             End If
 
-                        Case -100
+                        Case -Pio
                             If Ncol(J) = Col_Roi_Adver OrElse Ncol(J) = Col_Roi_Adver - 1 OrElse Ncol(J) = Col_Roi_Adver + 1 Then
                                 Risque += (Nlig(J) - 2) * 10
                                 If Nlig(J) > Ran_Roi_Adver Then
@@ -853,7 +853,7 @@ Public Module Evaluation
                                 Devel += 10
                             End If
 
-                        Case -300
+                        Case -Cav
                             ' For opponent pieces, the same tests use ccc: only pieces the
                             ' computer does not attack count.
                             If ccc(J) = 0 Then
@@ -863,7 +863,7 @@ Public Module Evaluation
                                 If DS <= 8 Then NbDamN += 1
                             End If
 
-                        Case -310
+                        Case -Fou
                             ' Mirror of the computer's bishop cases, with the signs reversed.
                             If J = 38 AndAlso fils(48) = 100 Then Devel -= 20
                             If J = 45 AndAlso fils(35) = 100 Then Devel += 30
@@ -889,7 +889,7 @@ Public Module Evaluation
                                 If DS <= 8 Then NbDamN += 1
                             End If
 
-                        Case -500
+                        Case -Tou
                             If ccc(J) = 0 Then
                                 imp = (((Col_Roi_Ordi - Ncol(J)) >> 31) << 1) + 1
                                 ccn = J + imp
@@ -932,7 +932,7 @@ Public Module Evaluation
                                 If DS <= 8 Then NbDamN += 1
                             End If
 
-                        Case -1000
+                        Case -Dam
                             If ccc(J) = 0 Then
                                 imp = (((Col_Roi_Ordi - Ncol(J)) >> 31) << 1) + 1
                                 ccn = J + imp
@@ -1008,7 +1008,7 @@ Public Module Evaluation
                                 Devel += 20 * Devel2
                             End If
 
-                        Case -10000
+                        Case -Roi
                             If J <> 26 AndAlso fils(J + 10) <= 0 Then
                                 Risque += 20
                                 RRES2 = Ran_Roi_Adver - 1
@@ -1022,7 +1022,7 @@ Public Module Evaluation
                 ElseIf Val_Cas < 0 Then
                     Val_Comp = Val_Cas * Comp
                     Select Case Val_Comp
-                        Case 100
+                        Case Pio
                             If Ncol(J) = Col_Roi_Ordi OrElse Ncol(J) = Col_Roi_Ordi - 1 OrElse Ncol(J) = Col_Roi_Ordi + 1 Then
                                 ' Black pawns start on row 7, so their advance is measured as 7 -
                                 ' row. A black pawn on row 5 costs 20.
@@ -1040,7 +1040,7 @@ Public Module Evaluation
                                 Devel -= 10
                             End If
 
-                        Case 300
+                        Case Cav
                             If cca(J) = 0 Then
                                 DS = (Ncol(J) - Col_Roi_Adver) * (Ncol(J) - Col_Roi_Adver) + (Nlig(J) - Ran_Roi_Adver) * (Nlig(J) - Ran_Roi_Adver)
                                 If DS <= 13 Then NbFouB += 1
@@ -1048,7 +1048,7 @@ Public Module Evaluation
                                 If DS <= 8 Then NbDamB += 1
                             End If
 
-                        Case 310
+                        Case Fou
                             If J = 88 AndAlso fils(78) = -100 Then Devel += 20
                             If J = 75 AndAlso fils(85) = -100 Then Devel -= 30
                             If J = 76 AndAlso fils(86) = -100 Then Devel -= 30
@@ -1073,7 +1073,7 @@ Public Module Evaluation
                                 If DS <= 8 Then NbDamB += 1
                             End If
 
-                        Case 500
+                        Case Tou
                             If cca(J) = 0 Then
                                 imp = (((Col_Roi_Adver - Ncol(J)) >> 31) << 1) + 1
                                 ccn = J + imp
@@ -1118,7 +1118,7 @@ Public Module Evaluation
                                 If DS <= 8 Then NbDamB += 1
                             End If
 
-                        Case 1000
+                        Case Dam
                             If cca(J) = 0 Then
                                 imp = (((Col_Roi_Adver - Ncol(J)) >> 31) << 1) + 1
                                 ccn = J + imp
@@ -1194,7 +1194,7 @@ Public Module Evaluation
                                 Devel -= 20 * Devel1
                             End If
 
-                        Case 10000
+                        Case Roi
                             If J <> 96 Then
                                 ' For a black king the square ahead is ten lower. It is open when
                                 ' empty or held by a white piece; values above 1 skip the wall
@@ -1211,7 +1211,7 @@ Public Module Evaluation
                                 Devel -= 40
                             End If
 
-                        Case -100
+                        Case -Pio
                             If Ncol(J) = Col_Roi_Adver OrElse Ncol(J) = Col_Roi_Adver - 1 OrElse Ncol(J) = Col_Roi_Adver + 1 Then
                                 Risque += (7 - Nlig(J)) * 10
                                 If Nlig(J) < Ran_Roi_Adver Then
@@ -1227,7 +1227,7 @@ Public Module Evaluation
                                 Devel += 10
                             End If
 
-                        Case -300
+                        Case -Cav
                             If ccc(J) = 0 Then
                                 DS = (Ncol(J) - Col_Roi_Ordi) * (Ncol(J) - Col_Roi_Ordi) + (Nlig(J) - Ran_Roi_Ordi) * (Nlig(J) - Ran_Roi_Ordi)
                                 If DS <= 13 Then NbFouN += 1
@@ -1235,7 +1235,7 @@ Public Module Evaluation
                                 If DS <= 8 Then NbDamN += 1
                             End If
 
-                        Case -310
+                        Case -Fou
                             If J = 88 AndAlso fils(78) = -100 Then Devel -= 20
                             If J = 75 AndAlso fils(85) = -100 Then Devel += 30
                             If J = 76 AndAlso fils(86) = -100 Then Devel += 30
@@ -1260,7 +1260,7 @@ Public Module Evaluation
                                 If DS <= 8 Then NbDamN += 1
                             End If
 
-                        Case -500
+                        Case -Tou
                             If ccc(J) = 0 Then
                                 imp = (((Col_Roi_Ordi - Ncol(J)) >> 31) << 1) + 1
                                 ccn = J + imp
@@ -1303,7 +1303,7 @@ Public Module Evaluation
                                 If DS <= 8 Then NbDamN += 1
                             End If
 
-                        Case -1000
+                        Case -Dam
                             If ccc(J) = 0 Then
                                 imp = (((Col_Roi_Ordi - Ncol(J)) >> 31) << 1) + 1
                                 ccn = J + imp
@@ -1377,7 +1377,7 @@ Public Module Evaluation
                                 Devel += 20 * Devel2
                             End If
 
-                        Case -10000
+                        Case -Roi
                             If J <> 96 Then
                                 If fils(J - 10) = 0 OrElse fils(J - 10) > 1 Then
                                     Risque += 20
@@ -1588,93 +1588,93 @@ Public Module Evaluation
                 If Val_Cas < 0 Then                                                         'Si c'est un noir
                     Exc1 = Val_Cas * Comp
                     Select Case Exc1
-                        Case -100
+                        Case -Pio
                             WContControl -= cc(Colj)
                             TabR(Ncol(Colj)) += 1
                             Nb_Pions_Adver += 1
                             Lr(Nb_Pions_Adver) = Colj
-                        Case -300
+                        Case -Cav
                             WContControl -= cc(Colj)
                             Mat_Pos -= Cav_n(Colj)
-                        Case -310
+                        Case -Fou
                             Mat_Pos -= Fou_n(Colj)
                             ' Nb_Fous ends as the computer's bishops minus the opponent's. It
                             ' becomes 15 per bishop of difference below.
                             Nb_Fous -= 1
-                        Case -500
+                        Case -Tou
                             Mat_Pos -= Tou_n(Colj)
                             ' A black rook on squares 32–39 (row 2) earns 15 for its owner; the
                             ' white case uses 82–89 (row 7).
                             If Colj > 31 AndAlso Colj < 40 Then
                                 Exc2 -= 15
                             End If
-                        Case -1000
+                        Case -Dam
                             Mat_Pos -= Dam_n(Colj)
-                        Case -10000
+                        Case -Roi
                             Mat_Pos -= Roi_n(Colj)
-                        Case 100
+                        Case Pio
                             WContControl += cc(Colj)
                             TabD(Ncol(Colj)) += 1
                             Nb_Pions_Compu += 1
                             Lp(Nb_Pions_Compu) = Colj
-                        Case 300
+                        Case Cav
                             WContControl += cc(Colj)
                             Mat_Pos += Cav_n(Colj)
-                        Case 310
+                        Case Fou
                             Mat_Pos += Fou_n(Colj)
                             Nb_Fous += 1
-                        Case 500
+                        Case Tou
                             Mat_Pos += Tou_n(Colj)
                             If Colj > 31 AndAlso Colj < 40 Then
                                 Exc2 += 15
                             End If
-                        Case 1000
+                        Case Dam
                             Mat_Pos += Dam_n(Colj)
-                        Case 10000
+                        Case Roi
                             Mat_Pos += Roi_n(Colj)
                     End Select
                 ElseIf Val_Cas > 0 Then                                                     'Si c'est un Blanc
                     Exc1 = Val_Cas * Comp
                     Select Case Exc1
-                        Case -100
+                        Case -Pio
                             WContControl -= cc(Colj)
                             TabR(Ncol(Colj)) += 1
                             Nb_Pions_Adver += 1
                             Lr(Nb_Pions_Adver) = Colj
-                        Case -300
+                        Case -Cav
                             Mat_Pos -= Cav_b(Colj)
                             WContControl -= cc(Colj)
-                        Case -310
+                        Case -Fou
                             Mat_Pos -= Fou_b(Colj)
                             Nb_Fous -= 1
-                        Case -500
+                        Case -Tou
                             Mat_Pos -= Tou_b(Colj)
                             If Colj > 81 AndAlso Colj < 90 Then
                                 Exc2 -= 15
                             End If
-                        Case -1000
+                        Case -Dam
                             Mat_Pos -= Dam_b(Colj)
-                        Case -10000
+                        Case -Roi
                             Mat_Pos -= Roi_b(Colj)
-                        Case 100
+                        Case Pio
                             WContControl += cc(Colj)
                             TabD(Ncol(Colj)) += 1
                             Nb_Pions_Compu += 1
                             Lp(Nb_Pions_Compu) = Colj
-                        Case 300
+                        Case Cav
                             WContControl += cc(Colj)
                             Mat_Pos += Cav_b(Colj)
-                        Case 310
+                        Case Fou
                             Mat_Pos += Fou_b(Colj)
                             Nb_Fous += 1
-                        Case 500
+                        Case Tou
                             Mat_Pos += Tou_b(Colj)
                             If Colj > 81 AndAlso Colj < 90 Then
                                 Exc2 += 15
                             End If
-                        Case 1000
+                        Case Dam
                             Mat_Pos += Dam_b(Colj)
-                        Case 10000
+                        Case Roi
                             Mat_Pos += Roi_b(Colj)
                     End Select
                 End If
