@@ -151,8 +151,8 @@ Module Tests
 
     Dim y As Byte
     Dim depth_max_pro As Byte
-    Dim a As Int32 = -Search.Infini
-    Dim b As Int32 = Search.Infini
+    Dim Alpha As Int32 = -Search.Infini
+    Dim Beta As Int32 = Search.Infini
     Dim temp_mat As Int32
     Dim old_nbnodes As Int32 = 1
     Dim temps As Int32 = 0
@@ -202,7 +202,7 @@ Module Tests
 
      ' The search works on fils; position keeps the root until the chosen move is played below.
      Search.position.CopyTo(Search.fils, 0)
-     temp_mat = Alpha_Beta_Perft(depth_max_pro, a, b)
+     temp_mat = Alpha_Beta_Perft(depth_max_pro, Alpha, Beta)
 
      Dim t_int32 As Int32
      t_int32 = Calc_MilliSecondes()
@@ -231,7 +231,7 @@ Module Tests
 
      Ecriture_board(depth_max_pro & " " & temp_mat & " " & temps & " " & Search.ComptA & " " & Best_Variante)
 
-     WriteLine(1, "depth " & depth_max_pro & " score " & temp_mat & " temps " & temps & " nbnod " & Search.ComptA & " B_F :" & temps_calcul & " : " & Best_Variante & " : Alpha futur " & a & " , Beta futur " & b)
+     WriteLine(1, "depth " & depth_max_pro & " score " & temp_mat & " temps " & temps & " nbnod " & Search.ComptA & " B_F :" & temps_calcul & " : " & Best_Variante & " : Alpha futur " & Alpha & " , Beta futur " & Beta)
 
      temps *= 10
 
@@ -321,17 +321,17 @@ Module Tests
  End Sub
 
  Private Function Alpha_Beta_Perft(ByVal Adepth As Byte, ByVal Alpha As Int32, ByVal Beta As Int32) As Int32
-  Dim ic As Byte
-  Dim Sc As Byte
+  Dim c_d As Byte
+  Dim c_a As Byte
   Dim x As Int32
   Dim score As Int32
   Dim depth_local As Byte
-  Dim line As Short
+  Dim C_Q_J As Short
 
   ' The root is at depth_local 1, since Adepth starts at depth_max - 1.
   depth_local = Search.depth_max - Adepth
-  line = Search.CQJ(depth_local)
-  Dim captured_piece As Short
+  C_Q_J = Search.CQJ(depth_local)
+  Dim Piece_d As Short
 
   ' Subtracting depth makes shorter lines score higher, e.g. 19997 at ply 3.
   If Not Search.Echecs(depth_local - 1) = 0 Then
@@ -341,13 +341,13 @@ Module Tests
   ' Ply 17 is a hard stop whatever Adepth is left; every leaf is counted in ComptA.
   If Adepth = 0 OrElse depth_local = 17 Then
    Search.ComptA += 1
-   Return line
+   Return C_Q_J
   End If
 
   ' Moves are indexed from 1, so at most 128 fit.
-  Dim variante_actuelle(128) As Int32
-  Dim mTabChessmove(128) As Byte
-  Dim nTabChessmove(128) As Byte
+  Dim liste_coups(128) As Int32
+  Dim liste_to(128) As Byte
+  Dim liste_from(128) As Byte
   Dim I As Int32
 
   ' Alpha is never raised and nothing is cut off, so every move is searched and ComptA counts all
@@ -356,52 +356,52 @@ Module Tests
   Dim nb_coups As Byte
   Dim y As Int32
   Dim en_passant As Byte
-  Dim prom As Byte
-  Dim promotion As Short
-  Dim casque As Short
+  Dim Ro As Byte
+  Dim Coul As Short
+  Dim Piece_a As Short
   Dim roi As Integer
 
   roi = Search.Echecs(depth_local)
 
   Evaluation.MAJ_cases_controlees()
-  Generation.Gen2(depth_local, nb_coups, nTabChessmove, mTabChessmove, variante_actuelle)
+  Generation.Gen2(depth_local, nb_coups, liste_from, liste_to, liste_coups)
 
 
-  promotion = CShort(line * Search.Comp)
+  Coul = CShort(C_Q_J * Search.Comp)
   For I = 1 To nb_coups
-   ic = nTabChessmove(I)
-   Sc = mTabChessmove(I)
-   casque = Search.fils(Sc)
-   captured_piece = Search.fils(ic)
+   c_d = liste_from(I)
+   c_a = liste_to(I)
+   Piece_a = Search.fils(c_a)
+   Piece_d = Search.fils(c_d)
 
-   If Search.P_e_P(depth_local - 1) = Sc AndAlso captured_piece = 100 * promotion AndAlso casque = 0 Then
+   If Search.P_e_P(depth_local - 1) = c_a AndAlso Piece_d = 100 * Coul AndAlso Piece_a = 0 Then
     en_passant = 1
    Else
     en_passant = 0
    End If
 
-   prom = 0
-   ' Matching Proq gives prom 1, matching Groq gives prom 2.
-   If Search.Proq(depth_local) = I Then prom = 1
-   If Search.Groq(depth_local) = I Then prom = 2
+   Ro = 0
+   ' Matching Proq gives Ro 1, matching Groq gives Ro 2.
+   If Search.Proq(depth_local) = I Then Ro = 1
+   If Search.Groq(depth_local) = I Then Ro = 2
 
-   ' casque and captured_piece, read before the move, are what UnMakeMove uses to restore fils.
-   Search.MakeMove(ic, Sc, captured_piece, en_passant, prom, promotion, depth_local)
+   ' Piece_a and Piece_d, read before the move, are what UnMakeMove uses to restore fils.
+   Search.MakeMove(c_d, c_a, Piece_d, en_passant, Ro, Coul, depth_local)
 
-   Search.tab_actuelle_variante_from(depth_local) = ic
-   Search.tab_actuelle_variante_to(depth_local) = Sc
+   Search.tab_actuelle_variante_from(depth_local) = c_d
+   Search.tab_actuelle_variante_to(depth_local) = c_a
 
    score = -Alpha_Beta_Perft(CByte(Adepth - 1), -Beta, -Alpha)
 
-   Search.UnMakeMove(ic, Sc, captured_piece, casque, en_passant, prom, promotion, depth_local)
+   Search.UnMakeMove(c_d, c_a, Piece_d, Piece_a, en_passant, Ro, Coul, depth_local)
    If score > Alpha_Beta_Perft Then
     Alpha_Beta_Perft = score
 
     ' This ply's row of the triangular table takes the move plus the child's row, only for a
     ' move that scores better than every earlier one.
     If Alpha_Beta_Perft > Alpha Then
-     Search.tab_best_variante1_from(depth_local, depth_local) = ic
-     Search.tab_best_variante1_to(depth_local, depth_local) = Sc
+     Search.tab_best_variante1_from(depth_local, depth_local) = c_d
+     Search.tab_best_variante1_to(depth_local, depth_local) = c_a
 
      For y = depth_local + 1 To Search.depth_max - 1
       Search.tab_best_variante1_from(depth_local, y) = Search.tab_best_variante1_from(depth_local + 1, y)
