@@ -468,11 +468,11 @@ Module Tests
 
     Private Sub Think_Perft()
 
-        Dim vaA As Integer
+        Dim Alpha As Integer
         Dim temps_cal As Double
         Dim nod_tot_init As Integer
         Dim ch_trav As String
-        Dim vainit As Integer
+        Dim Beta As Integer
         Dim best_move_from As Integer, best_move_to As Integer
 
         ' Nothing is searched or played unless Comp_Tour is 1.
@@ -504,8 +504,8 @@ Module Tests
                 numero_branche = 1
                 ' The window stays at (-20000, 20000) on every iteration. The "Alpha futur / Beta
                 ' futur" log fields therefore always show these values.
-                vaA = -Infini
-                vainit = Infini
+                Alpha = -Infini
+                Beta = Infini
 
                 depth_term = 20
                 depth_max = 1
@@ -559,7 +559,7 @@ Module Tests
                     ' The search works on fils, so position stays unchanged until the chosen move
                     ' is played below.
                     position.CopyTo(fils, 0)
-                    score = Alpha_Beta_Perft(1, dptA, vaA, vainit, 0)
+                    score = Alpha_Beta_Perft(1, dptA, Alpha, Beta, 0)
 
                     time_old = Now.ToBinary \ 100000
                     temps_t = time_old - time_act
@@ -586,7 +586,7 @@ Module Tests
                     Next
 
                     Ecriture_board(dptA & " " & score & " " & temps_t & " " & ComptA & " " & ch_trav)
-                    WriteLine(1, "depth " & dptA & " score " & score & " temps " & temps_t & " nbnod " & ComptA & " B_F :" & temps_cal & " : " & ch_trav & " : Alpha futur " & vaA & " , Beta futur " & vainit)
+                    WriteLine(1, "depth " & dptA & " score " & score & " temps " & temps_t & " nbnod " & ComptA & " B_F :" & temps_cal & " : " & ch_trav & " : Alpha futur " & Alpha & " , Beta futur " & Beta)
 
                     ' Elapsed time is scaled by 10 after logging. The loop test uses the scaled
                     ' value, but the log shows the raw one.
@@ -674,52 +674,52 @@ Module Tests
                               , ByVal Board As Long _
                               ) As Integer
 
-        Dim nepth As Integer
+        Dim depth_local As Integer
 
-        Dim deadd_R_N As Integer
+        Dim Coul As Integer
 
         Dim val As Integer
         Dim best_val As Integer
 
         Dim nb_g As Integer
 
-        Dim from As Integer
-        Dim toq As Integer
+        Dim c_a As Integer
+        Dim c_d As Integer
 
         ' The arrays span indices 0..128, so Gen2 must produce no more than 128 moves per node.
         Const max_gen As Integer = 128
 
         Dim liste_mouv(max_gen) As Integer
-        Dim inter1_gen(max_gen) As Integer
-        Dim inter2_gen(max_gen) As Integer
+        Dim liste_to(max_gen) As Integer
+        Dim liste_from(max_gen) As Integer
 
         Dim t As Integer
         Dim j As Integer
 
         Dim P_prise_en_passant As Integer
 
-        Dim fch_a As Integer
-        Dim fch_d As Integer
+        Dim Piece_d As Integer
+        Dim Piece_a As Integer
 
         Dim pan As Integer
-        Dim panverif As Integer
+        Dim TestPromo As Integer
         Dim nbestman As Integer
 
         Dim White_Best_move_from_local_2(8) As Integer
 
         Dim T_pck As Integer
 
-        ' Ply from the root. At the root Adepth = depth_max - 1, so nepth = 1.
-        nepth = depth_max - Adepth
+        ' Ply from the root. At the root Adepth = depth_max - 1, so depth_local = 1.
+        depth_local = depth_max - Adepth
 
         ' This check runs before the leaf test, so such a node is never counted in ComptA. The
-        ' score is larger the closer the node is to the root. Example: nepth = 3 gives 19997.
+        ' score is larger the closer the node is to the root. Example: depth_local = 3 gives 19997.
         If Echecs(-CQJ) Then
-            Return Infini - nepth
+            Return Infini - depth_local
         End If
 
         'Profondeur maxi atteinte
-        If (Adepth = 0) OrElse (nepth = 17) Then
+        If (Adepth = 0) OrElse (depth_local = 17) Then
             ' A leaf returns the side sign CQJ, not an evaluation, so ComptA counts the leaves of
             ' the tree.
             ComptA += 1
@@ -731,26 +731,26 @@ Module Tests
         'Initialisation
         best_val = -Infini
 
-        Gen2(CQJ, nepth, nb_g, inter2_gen, inter1_gen, liste_mouv, pan, nbestman, T_pck, 0, White_Best_move_from_local_2)
+        Gen2(CQJ, depth_local, nb_g, liste_from, liste_to, liste_mouv, pan, nbestman, T_pck, 0, White_Best_move_from_local_2)
         'Boucle de recherche
         '-------------------------------------------------
 
-        deadd_R_N = CQJ * Comp
+        Coul = CQJ * Comp
 
         For t = 1 To nb_g Step 1
 
             ' The chosen move must be placed at index t before the from/to arrays are read.
-            take_Next_Move(t, nb_g, nepth, inter2_gen, inter1_gen, liste_mouv)
+            take_Next_Move(t, nb_g, depth_local, liste_from, liste_to, liste_mouv)
 
-            toq = inter2_gen(t)
-            from = inter1_gen(t)
+            c_d = liste_from(t)
+            c_a = liste_to(t)
             ' The contents of both squares are saved before MakeMove so that UnMakeMove can
             ' restore them.
-            fch_d = fils(from)
-            fch_a = fils(toq)
+            Piece_a = fils(c_a)
+            Piece_d = fils(c_d)
 
             'Prise en passant
-            If (P_e_P(nepth - 1) = from) AndAlso (fch_a = 100 * deadd_R_N) AndAlso (fch_d = 0) Then
+            If (P_e_P(depth_local - 1) = c_a) AndAlso (Piece_d = 100 * Coul) AndAlso (Piece_a = 0) Then
                 ' The en passant decision uses the P_e_P entry of the previous ply.
                 P_prise_en_passant = 1
             Else
@@ -758,38 +758,38 @@ Module Tests
             End If
             'Ajout castling
             pan = 0
-            If (Proq(nepth) = t) Then
+            If (Proq(depth_local) = t) Then
                 pan = 1
             End If
             ' This test comes second, so if both tables match t, pan ends as 2.
-            If (Groq(nepth) = t) Then
+            If (Groq(depth_local) = t) Then
                 pan = 2
             End If
 
-            MakeMove(toq, from, fch_a, P_prise_en_passant, pan, deadd_R_N, nepth, panverif)
+            MakeMove(c_d, c_a, Piece_d, P_prise_en_passant, pan, Coul, depth_local, TestPromo)
 
-            tab_actuelle_variante_from(nepth) = toq
-            tab_actuelle_variante_to(nepth) = from
+            tab_actuelle_variante_from(depth_local) = c_d
+            tab_actuelle_variante_to(depth_local) = c_a
 
             ' Negamax. The child's window is (-Beta, -Alpha) and its score is negated for this
             ' side.
             val = -Alpha_Beta_Perft(-CQJ, Adepth - 1, -Beta, -Alpha, Board)
 
-            UnMakeMove(toq, from, fch_a, fch_d, P_prise_en_passant, pan, deadd_R_N, nepth)
+            UnMakeMove(c_d, c_a, Piece_d, Piece_a, P_prise_en_passant, pan, Coul, depth_local)
 
             If val > best_val Then
                 best_val = val
             End If
 
             ' Alpha is never raised here and there is no cutoff, so every generated move is
-            ' searched. The PV row for this ply is rewritten, from the child's row nepth + 1, for
+            ' searched. The PV row for this ply is rewritten, from the child's row depth_local + 1, for
             ' each move whose running best exceeds the incoming Alpha.
             If (best_val > Alpha) Then
-                tab_best_variante1_from(nepth, nepth) = toq
-                tab_best_variante1_to(nepth, nepth) = from
-                For j = nepth + 1 To depth_max - 1 Step 1
-                    tab_best_variante1_from(nepth, j) = tab_best_variante1_from(nepth + 1, j)
-                    tab_best_variante1_to(nepth, j) = tab_best_variante1_to(nepth + 1, j)
+                tab_best_variante1_from(depth_local, depth_local) = c_d
+                tab_best_variante1_to(depth_local, depth_local) = c_a
+                For j = depth_local + 1 To depth_max - 1 Step 1
+                    tab_best_variante1_from(depth_local, j) = tab_best_variante1_from(depth_local + 1, j)
+                    tab_best_variante1_to(depth_local, j) = tab_best_variante1_to(depth_local + 1, j)
                 Next
             End If
 
