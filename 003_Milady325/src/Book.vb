@@ -530,16 +530,14 @@ Module Book
         Dim Bitboard_tempo As Long
         Dim Coul_IA As Integer
         Dim flagprisepassant As Boolean
-        Dim typo_tempo, max_voix1 As Integer
-        Dim number_move(8) As Integer
-        Dim movex, type_dep, mating_val As Integer
-        Dim max_voix2, max_voix3 As Integer
-        Dim record As String
+        Dim Piece_d, nb_coups As Integer
+        Dim Ro, Piece_a, mating_val As Integer
+        Dim nb_occ, alea As Integer
         Dim r, nb_depart As Integer
-        Dim Best_C_Dep(0 To 80), Best_C_Arr(0 To 80), done_pos, Killer_val_tempo(0 To 80) As Integer
-        Dim Val_Tempo(20) As Integer
-        Dim nb_voix(20) As Integer
-        Dim table_voix(20) As Integer
+        Dim tb_From(0 To 80), tb_To(0 To 80), done_pos, tb_Value(0 To 80) As Integer
+        Dim tb_c_d(20) As Integer
+        Dim tb_c_a(20) As Integer
+        Dim Occ_sum(20) As Integer
         Coul_IA = Comp
         'on initialise les tables
         Clear_Tables()
@@ -551,7 +549,7 @@ Module Book
         ' When i_bouc is 1 or less, the lookup is skipped: the start position is never a book key,
         ' because only positions after a move are counted.
         If i_bouc > 1 AndAlso Not Mybook2.ContainsKey(Bitboard_tempo) Then
-            max_voix1 = 0
+            nb_coups = 0
             IsInBook = False ' position not found
             Exit Sub
         End If
@@ -567,62 +565,61 @@ Module Book
         Bitboard_tempo = hist_bitboard(i_bouc - 1)
         depth_max = 1
 
-        Gen2(-Infini, 1, 1, nb_depart, Best_C_Dep, Best_C_Arr, Killer_val_tempo, mating_val, done_pos, tmp, 0)
+        Gen2(-Infini, 1, 1, nb_depart, tb_From, tb_To, tb_Value, mating_val, done_pos, tmp, 0)
         For r = 1 To nb_depart
-            c_d = Best_C_Dep(r)
-            c_a = Best_C_Arr(r)
-            typo_tempo = fils(c_d)
-            type_dep = fils(c_a)
-            If P_e_P(0) = c_a AndAlso typo_tempo = 100 * Coul_IA AndAlso type_dep = 0 Then
+            c_d = tb_From(r)
+            c_a = tb_To(r)
+            Piece_d = fils(c_d)
+            Piece_a = fils(c_a)
+            If P_e_P(0) = c_a AndAlso Piece_d = 100 * Coul_IA AndAlso Piece_a = 0 Then
                 flagprisepassant = True
             Else
                 flagprisepassant = False
             End If
-            movex = 0
-            ' movex 1 or 2 flags a king moving two squares right or left, the same castling rule
+            Ro = 0
+            ' Ro 1 or 2 flags a king moving two squares right or left, the same castling rule
             ' Add_Move uses.
-            If typo_tempo = 10000 * Comp OrElse typo_tempo = -10000 * Comp Then
+            If Piece_d = 10000 * Comp OrElse Piece_d = -10000 * Comp Then
                 If c_a - c_d = 2 Then
-                    movex = 1
+                    Ro = 1
                 End If
             End If
-            If typo_tempo = 10000 * Comp OrElse typo_tempo = -10000 * Comp Then
+            If Piece_d = 10000 * Comp OrElse Piece_d = -10000 * Comp Then
                 If c_d - c_a = 2 Then
-                    movex = 2
+                    Ro = 2
                 End If
             End If
-            UpdateBoard(Bitboard_tempo, 1, c_d, c_a, typo_tempo, type_dep, flagprisepassant, movex, Coul_IA)
+            UpdateBoard(Bitboard_tempo, 1, c_d, c_a, Piece_d, Piece_a, flagprisepassant, Ro, Coul_IA)
             If Mybook2.ContainsKey(hist_bitboard(i_bouc)) Then
                 Dim num_cap As Integer = 0
-                MakeMove(c_d, c_a, typo_tempo, flagprisepassant, movex, Coul_IA, 1, num_cap)
+                MakeMove(c_d, c_a, Piece_d, flagprisepassant, Ro, Coul_IA, 1, num_cap)
                 bufval = -Quiescence(-1, 2, -Infini, +Infini, 0, 0, False)
-                UnMakeMove(c_d, c_a, typo_tempo, type_dep, flagprisepassant, movex, Coul_IA, 1)
+                UnMakeMove(c_d, c_a, Piece_d, Piece_a, flagprisepassant, Ro, Coul_IA, 1)
                 ' A move is kept only if the opponent's quiescence score, negated, is above -100,
                 ' the code of a pawn.
                 If bufval > -100 Then
-                    max_voix1 += 1
-                    max_voix2 = Mybook2.Item(hist_bitboard(i_bouc))
-                    WriteLine(1, "BookMove : " & Num2Alpha(c_d) & Num2Alpha(c_a) & " , nb_occ = " & max_voix2 & " , Val_Gen2 " & Killer_val_tempo(r) & " Val_Quiescente " & bufval)
-                    ' table_voix holds running totals, with table_voix(0) = 0. For example, counts
+                    nb_coups += 1
+                    nb_occ = Mybook2.Item(hist_bitboard(i_bouc))
+                    WriteLine(1, "BookMove : " & Num2Alpha(c_d) & Num2Alpha(c_a) & " , nb_occ = " & nb_occ & " , Val_Gen2 " & tb_Value(r) & " Val_Quiescente " & bufval)
+                    ' Occ_sum holds running totals, with Occ_sum(0) = 0. For example, counts
                     ' 5, 3 and 2 give 5, 8 and 10. At most 20 accepted moves fit in these tables.
-                    table_voix(max_voix1) = table_voix(max_voix1 - 1) + max_voix2
-                    nb_voix(max_voix1) = c_a
-                    Val_Tempo(max_voix1) = c_d
+                    Occ_sum(nb_coups) = Occ_sum(nb_coups - 1) + nb_occ
+                    tb_c_a(nb_coups) = c_a
+                    tb_c_d(nb_coups) = c_d
                 End If ' fin du if sur quiescente
             End If ' fin du if sur contains
         Next r
-        If max_voix1 > 0 Then
+        If nb_coups > 0 Then
             ' Rnd() is below 1, so this draws 1 to the total. With totals 5, 8 and 10, a draw of 6
             ' to 8 picks the second move.
-            max_voix3 = CInt(Int(Rnd() * table_voix(max_voix1)) + 1)
-            For r = 1 To max_voix1
-                If max_voix3 > table_voix(r - 1) AndAlso max_voix3 <= table_voix(r) Then
+            alea = CInt(Int(Rnd() * Occ_sum(nb_coups)) + 1)
+            For r = 1 To nb_coups
+                If alea > Occ_sum(r - 1) AndAlso alea <= Occ_sum(r) Then
                     Exit For
                 End If
             Next
-            c_d = Val_Tempo(r)
-            c_a = nb_voix(r)
-            record = Num2Alpha(c_d) & Num2Alpha(c_a)
+            c_d = tb_c_d(r)
+            c_a = tb_c_a(r)
             IsInBook = True
         Else
             IsInBook = False
