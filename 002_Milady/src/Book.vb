@@ -628,14 +628,14 @@ Module Book
 
     End Sub
     Public Sub NewReadBook(ByRef c_d As Integer, ByRef c_a As Integer)
-        Dim d, i, j, first, Coul As Integer
+        Dim Piece_d, i, j, nb_occ, Coul As Integer
         Dim Bitboard As Long
-        Dim g, ep, prom, alea, alea_move As Integer
+        Dim Piece_a, ep, Ro, alea, TestPromo As Integer
         Dim tb_From(80), tb_To(80), tb_Value(80) As Integer 'Pour stocker les listes des cases
         Dim tb_c_d(20), tb_c_a(20), Occ_sum(20) As Integer
         Dim coups_consideres(8) As Integer 'traitement des coups par priorité
         Dim nb_gen, null1, null2 As Integer
-        Dim MyChar As String
+        Dim MoveChosen As String
         Coul = Comp
 
         Clear_Tables()
@@ -678,43 +678,43 @@ Module Book
             c_d = tb_From(i)
             c_a = tb_To(i)
 
-            d = fils(c_d)
-            g = fils(c_a)
+            Piece_d = fils(c_d)
+            Piece_a = fils(c_a)
 
-            If (P_e_P(0) = c_a AndAlso d = 100 * Coul AndAlso g = 0) Then
+            If (P_e_P(0) = c_a AndAlso Piece_d = 100 * Coul AndAlso Piece_a = 0) Then
                 ep = 1
             Else
                 ep = 0
             End If
 
-            prom = 0
+            Ro = 0
 
-            If Proq(1) = i Then prom = 1
-            If Groq(1) = i Then prom = 2
+            If Proq(1) = i Then Ro = 1
+            If Groq(1) = i Then Ro = 2
 
-            UpdateBoard(Bitboard, 1, c_d, c_a, d, g, ep, prom, Coul)
+            UpdateBoard(Bitboard, 1, c_d, c_a, Piece_d, Piece_a, ep, Ro, Coul)
 
             ' UpdateBoard leaves the child hash in hist_bitboard(i_bouc). The book holds positions
             ' after a move, so that is the hash to look up.
             If Mybook2.ContainsKey(hist_bitboard(i_bouc)) Then ' la possibilité est présente dans le book avec bitboard dans le bitboard actuel
 
-                alea_move = 0
-                MakeMove(c_d, c_a, d, ep, prom, Coul, 1, alea_move)
+                TestPromo = 0
+                MakeMove(c_d, c_a, Piece_d, ep, Ro, Coul, 1, TestPromo)
 
                 ' The score is negated back to the mover's side. The next test drops moves that
                 ' lose a pawn's value (100) or more.
                 val = -Quiescence(-1, 0, -Infini, Infini, 0, 0, 0) ' 1 ply search pour evaluer le resultat du coup
 
-                UnMakeMove(c_d, c_a, d, g, ep, prom, Coul, 1)
+                UnMakeMove(c_d, c_a, Piece_d, Piece_a, ep, Ro, Coul, 1)
 
                 ' On ne prend pas en compte les positions de book qui perdent le pion
                 If val > -100 Then
                     j += 1
-                    first = Mybook2(hist_bitboard(i_bouc))
-                    WriteLine(1, "BookMove : " & Num2Alpha(c_d) & Num2Alpha(c_a) & " , nb_occ = " & first & " , Val_Gen2 " & tb_Value(i) & " Val_Quiescente " & val)
+                    nb_occ = Mybook2(hist_bitboard(i_bouc))
+                    WriteLine(1, "BookMove : " & Num2Alpha(c_d) & Num2Alpha(c_a) & " , nb_occ = " & nb_occ & " , Val_Gen2 " & tb_Value(i) & " Val_Quiescente " & val)
                     ' Occ_sum holds running totals with Occ_sum(0) = 0. There is room for 20
                     ' accepted moves.
-                    Occ_sum(j) = Occ_sum(j - 1) + first
+                    Occ_sum(j) = Occ_sum(j - 1) + nb_occ
                     tb_c_a(j) = c_a
                     tb_c_d(j) = c_d
                 End If
@@ -739,14 +739,14 @@ Module Book
             c_d = tb_c_d(i)
             c_a = tb_c_a(i)
 
-            MyChar = Num2Alpha(c_d) & Num2Alpha(c_a)
+            MoveChosen = Num2Alpha(c_d) & Num2Alpha(c_a)
 
 
-            If MyChar = "e1g1" Or MyChar = "e8g8" Then
+            If MoveChosen = "e1g1" Or MoveChosen = "e8g8" Then
                 Proq(1) = i
             End If
 
-            If MyChar = "e1c1" Or MyChar = "e8c8" Then
+            If MoveChosen = "e1c1" Or MoveChosen = "e8c8" Then
                 Groq(1) = i
             End If
 
