@@ -3,7 +3,7 @@ Module Program
     Dim Temps_total As Integer
 
     Sub Main()
-        Dim Comp_coup As String
+        Dim Console_Line As String
         Dim MessageRecu_Board(2) As String
         Dim MaxCountMoves As Integer
         Dim TempsRestant As Integer
@@ -114,24 +114,24 @@ JeuArgos:
             TimePerMove = Temps_total \ MaxCountMoves
 
 
-            Comp_coup = Test_Lect()
-            WriteLine(1, Comp_coup)
+            Console_Line = Test_Lect()
+            WriteLine(1, Console_Line)
             'passage en mode console pour compatibilite'
             Select Case Nom_interface
 
                 'format affichage console'
                 Case "Console"
-                    Select Case Comp_coup
+                    Select Case Console_Line
                         Case "white"
                             Comp = 1
                             Comp_Tour = 1
                         Case Else
-                            Select Case Comp_coup
+                            Select Case Console_Line
                                 Case "black" 'milady commence donc essais de trouver un coup'
                                     Comp = -1
                                     Comp_Tour = -1
-                                    Comp_coup = Lecture_board()
-                                    WriteLine(1, Comp_coup)
+                                    Console_Line = Lecture_board()
+                                    WriteLine(1, Console_Line)
                                 Case "new" 'quand nouvelle partie on reinitialise'
                                     Initialisation_Milady()
                                     GoTo DebutJeu
@@ -146,42 +146,42 @@ JeuArgos:
                             ' i_bouc counts plies. It is raised before each opponent move and
                             ' before each search, and reset to 0 at DebutJeu.
                             i_bouc += 1
-                            MsgBox(Comp_coup)
-                            Coup_Adverse(Comp_coup)
+                            MsgBox(Console_Line)
+                            Coup_Adverse(Console_Line)
                     End Select
 
                 Case "Winboard"
-                    If Comp_coup = "black" Or Comp_coup = "white" Then
+                    If Console_Line = "black" Or Console_Line = "white" Then
                         Change_Cote()
 
-                    ElseIf Comp_coup = "force" Then
-                        Comp_coup = Test_Lect()
-                        WriteLine(1, Comp_coup)
-                        If Comp_coup = "new" Then
+                    ElseIf Console_Line = "force" Then
+                        Console_Line = Test_Lect()
+                        WriteLine(1, Console_Line)
+                        If Console_Line = "new" Then
                             Initialisation_Milady()
                             Start_engine(MaxCountMoves)
                             GoTo DebutJeu
                         End If
-                        If Comp_coup = "Comp" Then
-                            Comp_coup = Test_Lect()
-                            WriteLine(1, Comp_coup)
+                        If Console_Line = "Comp" Then
+                            Console_Line = Test_Lect()
+                            WriteLine(1, Console_Line)
                             Change_Cote()
                             If Comp = -1 Then Comp = 1
                             If Comp_Tour = -1 Then GoTo JeuArgos
                         End If
 
-                        If Left(Comp_coup, 8) = "setboard" Or Left(Comp_coup, 4) = "edit" Then
+                        If Left(Console_Line, 8) = "setboard" Or Left(Console_Line, 4) = "edit" Then
                             'on considere qu'apres set board'
                             'on a la confirmation de blanc ou noir d'abord'
                             'on teste donc si setboard' >> c'est le setboard de start
                             'on reinitialise et on set le board'
                             Initialisation_Milady()
                             Start_engine(MaxCountMoves)
-                            Set_Position(Mid(Comp_coup, 10))
-                        ElseIf Comp_coup = "analyse" Then
+                            Set_Position(Mid(Console_Line, 10))
+                        ElseIf Console_Line = "analyse" Then
                             'on lit la prochaine ligne, on considere que c'est black'
-                            Comp_coup = Test_Lect()
-                            WriteLine(1, Comp_coup)
+                            Console_Line = Test_Lect()
+                            WriteLine(1, Console_Line)
                             Change_Cote()
                             ' The analysis budget is 6000000 ms, so the search is effectively not
                             ' limited by time.
@@ -192,13 +192,13 @@ JeuArgos:
                         'c'est le cas ou nous sommes en train de jouer et que l'on est en train de commencer'
                         'format <time> <temps> <otime> <otemps>'
 
-                        MessageRecu_Board = Split(Comp_coup)
+                        MessageRecu_Board = Split(Console_Line)
                         ' Clock values arrive in centiseconds, so x10 gives milliseconds. Field 1
                         ' of the first line is taken as TempsA and field 1 of the next line as
                         ' TempsJ.
                         TempsA = 10 * CInt(MessageRecu_Board(1))
-                        Comp_coup = Test_Lect()
-                        MessageRecu_Board = Split(Comp_coup)
+                        Console_Line = Test_Lect()
+                        MessageRecu_Board = Split(Console_Line)
                         TempsJ = 10 * CInt(MessageRecu_Board(1))
 
                         'on calcule le temps de reflexion en mililiemes de secondes'
@@ -211,7 +211,7 @@ JeuArgos:
                             TempsRestant = TempsA + (TempsA - TempsJ) \ 2
                         End If
 
-                        WriteLine(1, Comp_coup)
+                        WriteLine(1, Console_Line)
                         ' Order matters, because each later matching line overwrites Temps_total.
                         ' The upward ladder only applies after move 3. In the lower ladder the
                         ' smallest matching bound wins, so 200000 ms gives 900000, not 1200000. If
@@ -227,15 +227,15 @@ JeuArgos:
                         If TempsRestant < 10000 Then Temps_total = 6000
 
                         'on lit le coup'
-                        Comp_coup = Test_Lect()
-                        WriteLine(1, Comp_coup)
+                        Console_Line = Test_Lect()
+                        WriteLine(1, Console_Line)
                         i_bouc += 1
-                        Coup_Adverse(Comp_coup)
+                        Coup_Adverse(Console_Line)
                     End If
 
                 Case Else
-                    While Left(Comp_coup, 4) <> "time"
-                        Select Case Comp_coup
+                    While Left(Console_Line, 4) <> "time"
+                        Select Case Console_Line
                             Case "white"
                                 Comp = 1
                                 Comp_Tour = 1
@@ -257,20 +257,20 @@ JeuArgos:
                         End Select
 
 
-                        If Left(Comp_coup, 8) = "setboard" Or Left(Comp_coup, 4) = "edit" Then
+                        If Left(Console_Line, 8) = "setboard" Or Left(Console_Line, 4) = "edit" Then
                             Initialisation_Milady()
                             Start_engine(MaxCountMoves)
-                            Set_Position(Mid(Comp_coup, 10))
+                            Set_Position(Mid(Console_Line, 10))
                             GoTo CommanceBlancs
                         End If
-                        Comp_coup = Lecture_board()
-                        WriteLine(1, Comp_coup)
+                        Console_Line = Lecture_board()
+                        WriteLine(1, Console_Line)
                     End While
 
-                    MessageRecu_Board = Split(Comp_coup)
+                    MessageRecu_Board = Split(Console_Line)
                     TempsA = 10 * CInt(MessageRecu_Board(1))
-                    Comp_coup = Test_Lect()
-                    MessageRecu_Board = Split(Comp_coup)
+                    Console_Line = Test_Lect()
+                    MessageRecu_Board = Split(Console_Line)
                     TempsJ = 10 * CInt(MessageRecu_Board(1))
 
                     'on calcule le temps de reflexion en mileniemes de secondes'
@@ -280,7 +280,7 @@ JeuArgos:
                         TempsRestant = TempsA + (TempsA - TempsJ) \ 2
                     End If
 
-                    WriteLine(1, Comp_coup)
+                    WriteLine(1, Console_Line)
 
                     If TempsRestant > 180000 And Num_coup > 3 Then Temps_total = 1200000
                     If TempsRestant > 1800000 And Num_coup > 3 Then Temps_total = 3600000
@@ -292,9 +292,9 @@ JeuArgos:
                     If TempsRestant < 60000 Then Temps_total = 90000
                     If TempsRestant < 10000 Then Temps_total = 6000
 
-                    Comp_coup = Test_Lect()
-                    WriteLine(1, Comp_coup)
-                    Select Case Comp_coup
+                    Console_Line = Test_Lect()
+                    WriteLine(1, Console_Line)
+                    Select Case Console_Line
                         Case "white"
                             Comp = 1
                             Comp_Tour = 1
@@ -307,7 +307,7 @@ JeuArgos:
                             GoTo DebutJeu
                         Case Else
                             i_bouc += 1
-                            Coup_Adverse(Comp_coup)
+                            Coup_Adverse(Console_Line)
                     End Select
 
                     'milady commence'
@@ -322,20 +322,20 @@ CommanceBlancs:
     End Sub
 
     Function Test_Lect() As String
-        Dim Comp_coup As String
-        Comp_coup = Lecture_board()
+        Dim Console_Line As String
+        Console_Line = Lecture_board()
         ' "quit" ends the process right here, whatever the caller was waiting for.
-        If Comp_coup = "quit" Then
+        If Console_Line = "quit" Then
             'on quitte le jeu
             End
         End If
         ' After taking back two moves, the next line is read and returned in place of "remove".
-        If Comp_coup = "remove" Then
+        If Console_Line = "remove" Then
             'on backtrack deux coups'
             Retour_Arriere()
             Return Test_Lect()
         End If
-        Return Comp_coup
+        Return Console_Line
     End Function
 
     Sub Change_Cote()
