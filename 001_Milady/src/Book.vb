@@ -32,13 +32,9 @@ Module Book
 
         Dim chaineE As String
 
-        Dim values As [Object]() = New [Object](0) {}
-        values(0) = "***************************************************************"
-        WriteLine(1, values)
-        values(0) = "****Creation de Milady.bok à partir du fichier Milady.pgn******"
-        WriteLine(1, values)
-        values(0) = "***************************************************************"
-        WriteLine(1, values)
+        WriteLine(1, "***************************************************************")
+        WriteLine(1, "****Creation de Milady.bok à partir du fichier Milady.pgn******")
+        WriteLine(1, "***************************************************************")
 
 
         Dim str As String
@@ -158,24 +154,15 @@ Module Book
             End If
 
         Loop
-        Dim values2 As [Object]() = New [Object](0) {}
-
-        values(0) = "***************************************************************"
-        WriteLine(1, values)
-        values(0) = "************************Fin d'analyse**************************"
-        WriteLine(1, values)
-        values(0) = "***************************************************************"
-        WriteLine(1, values)
-        values(0) = "Nombre total de parties analysées " & cpt_nb_p
-        WriteLine(1, values)
-        values2(0) = "Nb gains blancs " & cpt_b & ",Nb gains noirs " & cpt_n & "Nb matchs nuls " & cpt_pat & ",Nb parties indeterminees " & cpt_part
-        WriteLine(1, values2)
+        WriteLine(1, "***************************************************************")
+        WriteLine(1, "************************Fin d'analyse**************************")
+        WriteLine(1, "***************************************************************")
+        WriteLine(1, "Nombre total de parties analysées " & cpt_nb_p)
+        WriteLine(1, "Nb gains blancs " & cpt_b & ",Nb gains noirs " & cpt_n & "Nb matchs nuls " & cpt_pat & ",Nb parties indeterminees " & cpt_part)
         ' "/" is floating-point division, so the percentages keep their decimals.
-        values2(0) = "% gains blancs " & (100 * cpt_b) / cpt_nb_p & ",% gains noirs " & (100 * cpt_n) / cpt_nb_p & "% matchs nuls " & (100 * cpt_pat) / (cpt_nb_p) & ",% parties indeterminees " & (100 * cpt_part) / (cpt_nb_p)
-        WriteLine(1, values2)
+        WriteLine(1, "% gains blancs " & (100 * cpt_b) / cpt_nb_p & ",% gains noirs " & (100 * cpt_n) / cpt_nb_p & "% matchs nuls " & (100 * cpt_pat) / (cpt_nb_p) & ",% parties indeterminees " & (100 * cpt_part) / (cpt_nb_p))
 
-        values(0) = "***************************************************************"
-        WriteLine(1, values)
+        WriteLine(1, "***************************************************************")
 
         FileClose(2)
         FileClose(1)
@@ -190,8 +177,7 @@ Module Book
         Loop
 
         ' A single 0 line separates the position counts from the hash key table.
-        values(0) = 0
-        WriteLine(1, values)
+        WriteLine(1, 0)
 
         ' Mybook2 keys are built from HashPos2 values, so a reader needs this same table to match
         ' positions.
