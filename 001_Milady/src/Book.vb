@@ -207,8 +207,6 @@ Module Book
         Dim xs As String
 
         Dim Long_coup As Integer = Chaine.Length
-
-        Long_coup = Chaine.Length
         ' The check sign is stripped before "=Q", so "e8=Q+" reduces to "e8". Only the queen
         ' promotion suffix is removed.
         If Right(Chaine, 1) = "+" Then
