@@ -179,7 +179,6 @@ Module Book
         Dim MyChar, MyChar2 As String
         Dim l_a, l_d, l, c, n As Integer
         n = Chaine.Length
-        n = Chaine.Length
 
         ' Trailing check and mate signs and annotations are removed first and then "=Q", so
         ' "e8=Q+" becomes "e8".
