@@ -180,7 +180,6 @@ Module Book
         Dim Col_d As String
 
         L = Chaine.Length
-        L = Chaine.Length
         ' Only a trailing "+" and then "=Q" are removed, in that order, so "e8=Q+" becomes "e8".
         ' Any other suffix stays part of the text.
         If Right(Chaine, 1) = "+" Then
