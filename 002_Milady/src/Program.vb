@@ -327,16 +327,13 @@ Module Program
     End Sub
 
     Sub Init_Connection()
-        Dim Temp As String
         ' The first two lines from the interface are read and dropped before replying.
-        Temp = System.Console.ReadLine()
-        Temp = System.Console.ReadLine()
+        System.Console.ReadLine()
+        System.Console.ReadLine()
 
         ' This is the xboard protocol feature reply. setboard=1 makes the interface send positions
         ' via setboard, colors=0 drops the white and black commands, and done=1 ends negotiation.
-        Temp = "feature setboard=1 analyse=1 colors=0 done=1"
-
-        System.Console.WriteLine(Temp)
+        System.Console.WriteLine("feature setboard=1 analyse=1 colors=0 done=1")
 
     End Sub
 
@@ -649,12 +646,12 @@ Module Program
     End Sub
 
     Sub SetPerso(ByVal Chaine As String)
-        Dim Perso, Tempo As String
+        Dim Perso As String
 
         FileOpen(4, "Personnalites.txt", OpenMode.Input)
-        Tempo = LineInput(4)
-        Tempo = LineInput(4)
-        Tempo = LineInput(4)
+        LineInput(4)
+        LineInput(4)
+        LineInput(4)
 
         ' The personality name is the seven characters from column 16 of the Perso line.
         Perso = Mid(Chaine, 16, 7)
@@ -664,11 +661,11 @@ Module Program
         ' wanted name or at Default, so records after Default are never reached.
         Do Until Chaine = Perso OrElse Chaine = "Default"
 
-            Tempo = LineInput(4)
-            Tempo = LineInput(4)
-            Tempo = LineInput(4)
-            Tempo = LineInput(4)
-            Tempo = LineInput(4)
+            LineInput(4)
+            LineInput(4)
+            LineInput(4)
+            LineInput(4)
+            LineInput(4)
 
             Chaine = Left(LineInput(4), 7)
         Loop
