@@ -399,15 +399,12 @@ Module Program
 
     Private Sub Init_Connection()
 
-        Dim Chaine As String
-
         ' The first two lines of the xboard handshake are read and discarded before the feature
         ' list is sent; done=1 ends that list.
-        Chaine = Console.ReadLine()
-        Chaine = Console.ReadLine()
+        Console.ReadLine()
+        Console.ReadLine()
 
-        Chaine = "feature setboard=1 analyse=1 colors=0 done=1"
-        Console.WriteLine(Chaine)
+        Console.WriteLine("feature setboard=1 analyse=1 colors=0 done=1")
 
     End Sub
 
