@@ -1210,10 +1210,10 @@ Public Module Search
             Hashed_move = New Move()
             Hashed_move = MyHash2(Board)
             Dim meilleur_depth As Integer = Hashed_move.M_depth
-            Dim hihgest_depth As Integer = Hashed_move.M_Adepth
-            Dim hihgest_depth_max As Integer = Hashed_move.M_depth_max
+            Dim highest_depth As Integer = Hashed_move.M_Adepth
+            Dim highest_depth_max As Integer = Hashed_move.M_depth_max
             ' An entry is replaced only by a search with at least as much remaining depth.
-            If Adepth >= hihgest_depth Then
+            If Adepth >= highest_depth Then
                 Hashed_move.M_Adepth = Adepth
                 Hashed_move.M_depth = depth
                 Hashed_move.M_depth_max = depth_max
@@ -1254,8 +1254,8 @@ Public Module Search
                            , ByRef Val_Stored As Integer, ByRef c_d As Integer, ByRef c_a As Integer) As Integer
 
         Dim meilleur_depth As Integer
-        Dim hihgest_depth As Integer
-        Dim hihgest_depth_max As Integer
+        Dim highest_depth As Integer
+        Dim highest_depth_max As Integer
         Dim Hashed_move As New Move()
 
         If MyHash2.Contains(Board) Then
@@ -1263,11 +1263,11 @@ Public Module Search
             SuccessHitHash += C1
             Hashed_move = MyHash2(Board)
             meilleur_depth = Hashed_move.M_depth
-            hihgest_depth = Hashed_move.M_Adepth
-            hihgest_depth_max = Hashed_move.M_depth_max
+            highest_depth = Hashed_move.M_Adepth
+            highest_depth_max = Hashed_move.M_depth_max
             ' The entry counts only if it was searched at least as deep as asked. From here on c_d
             ' and c_a are set, even when -1 is returned.
-            If (Adepth <= hihgest_depth) Then
+            If (Adepth <= highest_depth) Then
                 Dim Type_Stored As Integer = Hashed_move.M_TypeStored
                 Val_Stored = Hashed_move.M_ValStored
                 Val_Stored = Val_Stored * CQJ
