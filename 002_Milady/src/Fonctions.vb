@@ -22,11 +22,11 @@ Sub Retour_Arriere()
     Dim hist_copie() As String
     Dim A As Integer, B As Integer, coup As Integer, joueur As Integer
     Dim C_Comp As Integer = Comp, C_Comp_Tour As Integer = Comp_Tour
-'13.1 Récupérer le contenu de la partie avant les moves non-joués
+'Récupérer le contenu de la partie avant les moves non-joués
     ReDim hist_copie(history.Length - 1)
     history.CopyTo(hist_copie, 0)
     hist_bitboard.CopyTo(position_copie, 0)
-'13.2 Revenir à une position initiale connue
+'Revenir à une position initiale connue
     Initialisation_Milady()
     hist_copie.CopyTo(history, 0)
     position_copie.CopyTo(hist_bitboard, 0)
