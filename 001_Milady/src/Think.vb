@@ -149,6 +149,8 @@ Module Think
                 min_bouc = ((i_bouc + 1) \ 2) - 1
             End If
 
+            ' The ply limit of this move's searches, the book's among them.
+            depth_term = 20
             If Num_coup < 16 Then
                 ' If IsInBook is still True after this, the search is skipped and Score_future
                 ' stays 0. None of the result, resign or draw-offer tests then fire.
@@ -165,7 +167,6 @@ Module Think
                 Alpha = -Infini
                 Beta = Infini
 
-                depth_term = 20
                 depth_max = 1
 
                 Elapsed_Time = 0

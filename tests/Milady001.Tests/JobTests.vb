@@ -90,13 +90,15 @@ Public Class JobTests
     End Sub
 
     ' Book writes Milady.book from Milady.pgn, whose lines may end after white's move; the engine
-    ' then opens with the book's move.
+    ' then plays the book's moves, as white from its first move, or as black on into the third,
+    ' where the book's search meets a run of captures.
     <Theory>
-    <InlineData("1.d4 d5 2.c4 e6")>
-    <InlineData("1.d4 d5 2.c4|e6 3.Nc3 Nf6")>
-    Public Sub BookWritesTheBookThatThePlayUses(ByVal Moves As String)
-        Dim Output As String = Engine.After_Book(Cfg("Winboard", "Book"), Cfg("Winboard"), Xboard & "white|time 500|otim 500|computer|go|quit|", Moves)
-        Assert.Equal("d2d4", Engine.FirstMove(Output))
+    <InlineData("1.d4 d5 2.c4 e6", "white|time 500|otim 500|computer|go|", "d2d4")>
+    <InlineData("1.d4 d5 2.c4|e6 3.Nc3 Nf6", "white|time 500|otim 500|computer|go|", "d2d4")>
+    <InlineData("1.e4 c6 2.d4 d5 3.Nc3 dxe4 4.Nxe4 Bf5", "time 500|otim 500|e2e4|time 490|otim 490|d2d4|time 480|otim 480|b1c3|", "d5e4")>
+    Public Sub BookWritesTheBookThatThePlayUses(ByVal Moves As String, ByVal Play As String, ByVal Expected As String)
+        Dim Output As String = Engine.After_Book(Cfg("Winboard", "Book"), Cfg("Winboard", "Personnalite : Default"), Xboard & Play & "quit|", Moves)
+        Assert.Equal(Expected, Engine.Moves(Output).Last())
     End Sub
 
 End Class

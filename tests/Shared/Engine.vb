@@ -76,8 +76,8 @@ Friend Module Engine
     End Function
 
     ''' <summary>
-    ''' The book job (Book_Cfg) in a fresh folder whose Milady.pgn holds two games of 1.d4 with the
-    ''' move lines Moves ("|" between lines), with no Milady.book, then play there (Play_Cfg,
+    ''' The book job (Book_Cfg) in a fresh folder whose Milady.pgn holds the game of the move lines
+    ''' Moves twice ("|" between lines), with no Milady.book, then play there (Play_Cfg,
     ''' Play_Input); returns what the play printed.
     ''' </summary>
     Function After_Book(ByVal Book_Cfg As String, ByVal Play_Cfg As String, ByVal Play_Input As String, ByVal Moves As String) As String
